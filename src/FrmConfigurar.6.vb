@@ -1,0 +1,4 @@
+Partial Public Class FrmConfigurar
+    Inherits System.Windows.Forms.Form
+
+End Class
