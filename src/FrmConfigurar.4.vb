@@ -40,7 +40,7 @@ Partial Public Class FrmConfigurar
 		' instead of being cut at its edges.
 		Dibujo.Caja(g, New RectangleF(0.5F, 0.5F, ancho - 1.0F, alto - 1.0F), fondo, borde, 10.0F)
 
-		Dibujo.Pintar(g, If(esperando, Simbolo.Advertencia, Simbolo.Correcto),
+		Dibujo.Pintar(g, If(esperando, Simbolo.Alerta, Simbolo.Correcto),
 					  16, 32, If(esperando, Dibujo.AmbarTinta, Dibujo.VerdeTinta))
 		Dibujo.Poner(g, If(esperando, "Esperando la aprobación del administrador",
 										"PC aprobada y en línea"),

@@ -278,9 +278,6 @@ Partial Public Class FrmConfigurar
 
 #Region "La tarjeta Remoto"
 
-    Private Const FilaRemoto As Single = 52
-    Private Const AltoEstadoRemoto As Single = 86
-    Private Const AltoPasosRemoto As Single = 20
 
     Private _interRemoto As Interruptor
     Private _tarjetaRemota As Panel

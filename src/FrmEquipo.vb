@@ -845,7 +845,7 @@ Public Class FrmEquipo
         Dim grabando = _video IsNot Nothing
         btnGrabar.Simbolo = If(grabando, Simbolo.Detener, Simbolo.Video)
         btnGrabar.Text = If(grabando, "Detener video", "Grabar video")
-        btnGrabar.Estilo = If(grabando, EstiloOscuro.Rojo, EstiloOscuro.Herramienta)
+        btnGrabar.Estilo = If(grabando, EstiloOscuro.Peligro, EstiloOscuro.Herramienta)
         tipAyuda.SetToolTip(btnGrabar, If(grabando, "Detener la grabación", "Grabar video"))
         If grabando Then
             ' Started only if it is not already running, so repeated calls during one recording
@@ -905,7 +905,7 @@ Public Class FrmEquipo
         btnCompleta.Simbolo = If(completa, Simbolo.Restaurar, Simbolo.Completa)
         tipAyuda.SetToolTip(btnCompleta, If(completa, "Reducir", "Pantalla completa"))
         If btnMaximizar IsNot Nothing Then
-            btnMaximizar.Simbolo = If(completa, Simbolo.Recomponer, Simbolo.Cuadro)
+            btnMaximizar.Simbolo = If(completa, Simbolo.Restaurar, Simbolo.Cuadro)
             tipAyuda.SetToolTip(btnMaximizar, If(completa, "Restaurar", "Maximizar"))
         End If
         Acomodar()
@@ -1361,14 +1361,14 @@ Public Class FrmEquipo
     Private Function DibujarVia(g As Graphics, esc As Single, x As Single, y As Single) As Single
         ' Remote takes precedence over Wi-Fi, and anything else is shown as USB.
         Dim texto = If(_equipo.EsRemoto, "REMOTO", If(_equipo.EsWifi, "WI-FI", "USB"))
-        Dim simbolo = If(_equipo.EsRemoto, Simbolo.Internet, If(_equipo.EsWifi, Simbolo.Wifi, Simbolo.Cable))
+        Dim signo = If(_equipo.EsRemoto, Simbolo.Web, If(_equipo.EsWifi, Simbolo.Wifi, Simbolo.Usb))
         Dim ancho = 24 + AnchoLetra(g, esc, texto, 11, 600) + 8
         Dim caja As New RectangleF(x, y, ancho, 19)
         CajaRedonda(g, caja, Color.FromArgb(46, 255, 255, 255), Color.FromArgb(46, 255, 255, 255), 5)
         Dim estado = g.Save()
         g.TranslateTransform(x + 6, y + 3)
         g.ScaleTransform(26.0F / 48.0F, 26.0F / 48.0F)
-        Dibujo.Pintar(g, simbolo, 0, 0, Color.White)
+        Dibujo.Pintar(g, signo, 0, 0, Color.White)
         g.Restore(estado)
         Letra(g, esc, texto, 11, 600, Color.White, x + 24, y + 9.5F, 0, StringAlignment.Near)
         Return x + ancho

@@ -742,7 +742,7 @@ Public Class FrmInstalar
             btnInstalar.Text = "Instalar"
         End If
         ' The warning style stays on for as long as a signature conflict is pending.
-        btnInstalar.Estilo = If(_firmaDistinta, BotonDialogo.Estilos.Advertencia,
+        btnInstalar.Estilo = If(_firmaDistinta, BotonDialogo.Estilos.Peligro,
             BotonDialogo.Estilos.Principal)
         ' Even with a label counting other devices, the button needs apta. With a signature
         ' conflict it also needs the data-loss box ticked.

@@ -22,7 +22,10 @@ Public Class FrmMensaje
         ' The text is measured 6 px narrower than the box and padded by 6, then held between 40
         ' and 240 px times the DPI factor; at 144 DPI a 400 px measurement gives 360 px plus a
         ' scroll bar, and a 20 px one gives 60.
-        Dim f = Me.DeviceDpi / 96.0F
+        Dim f As Single
+        Using g = CreateGraphics()
+            f = g.DpiX / 96.0F
+        End Using
         Dim medido = TextRenderer.MeasureText(txtTexto.Text, txtTexto.Font, New Size(txtTexto.Width - 6, 0), TextFormatFlags.TextBoxControl Or TextFormatFlags.WordBreak)
         Dim maximo As Integer = CInt(240.0F * f)
         Dim nuevoAlto As Integer = Math.Max(CInt(40.0F * f), Math.Min(medido.Height + 6, maximo))

@@ -27,7 +27,7 @@ Friend Module Mensajes
     Public Function Confirmar(dueno As IWin32Window, titulo As String, texto As String,
                            accion As String, Optional delicada As Boolean = True) As Boolean
         Return Mostrar(dueno, titulo, texto,
-                       If(delicada, Simbolo.AlertaDeNo, Simbolo.Advertencia), accion, True, delicada)
+                       If(delicada, Simbolo.Octagono, Simbolo.Alerta), accion, True, delicada)
     End Function
 
     Private Function Mostrar(dueno As IWin32Window, titulo As String, texto As String,

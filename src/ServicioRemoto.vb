@@ -191,9 +191,9 @@ Public Module ServicioRemoto
             ' With CurrentUser scope, only the same Windows user account can Unprotect the data.
             ' Base64 keeps the result on one line of the "Nombre=Valor" file.
             Return Convert.ToBase64String(
-                Security.Cryptography.ProtectedData.Protect(
+                System.Security.Cryptography.ProtectedData.Protect(
                     Encoding.UTF8.GetBytes(texto), Nothing,
-                    Security.Cryptography.DataProtectionScope.CurrentUser))
+                    System.Security.Cryptography.DataProtectionScope.CurrentUser))
         Catch ex As Exception
             Registro.Escribir("No se pudo cifrar: " & ex.Message)
             ' On failure the caller stores "", exactly as if there were no value.
@@ -207,8 +207,8 @@ Public Module ServicioRemoto
             ' Corrupt Base64 and data protected by another Windows user both end up in the Catch.
             Dim datos As Byte() = Convert.FromBase64String(texto)
             Return Encoding.UTF8.GetString(
-                Security.Cryptography.ProtectedData.Unprotect(datos, Nothing,
-                    Security.Cryptography.DataProtectionScope.CurrentUser))
+                System.Security.Cryptography.ProtectedData.Unprotect(datos, Nothing,
+                    System.Security.Cryptography.DataProtectionScope.CurrentUser))
         Catch ex As Exception
             Registro.Escribir("No se pudo descifrar: " & ex.Message)
             ' Returning "" makes callers see no key or no ficha: ConsultarAsync returns False, and

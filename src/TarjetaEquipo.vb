@@ -424,7 +424,7 @@ Public Class TarjetaEquipo
         MyBase.OnMouseMove(e)
         Dim sobreMas = ZonaOpciones(e.Location)
         Dim aviso = ""
-        Dim esc = DeviceDpi / 96.0!
+        Dim esc = Dpi / 96.0!
         If sobreMas Then
             aviso = "Más opciones"
         ElseIf _equipo IsNot Nothing AndAlso _equipo.Listo AndAlso _equipo.Compilacion <> "" AndAlso
@@ -439,23 +439,32 @@ Public Class TarjetaEquipo
         Cursor = If(sobreMas OrElse ZonaVer(e.Location) OrElse ZonaActualizar(e.Location) OrElse _zonaAyuda.Contains(e.X, e.Y), Cursors.Hand, Cursors.Default)
     End Sub
 
+    ' Los PPP de la pantalla, leídos de un Graphics como en Dibujo (Mono no tiene DeviceDpi).
+    Private ReadOnly Property Dpi As Single
+        Get
+            Using g = CreateGraphics()
+                Return g.DpiX
+            End Using
+        End Get
+    End Property
+
     Private ReadOnly Property Derecha As Single
         Get
             ' Right edge of the card face in pixels, the pixel counterpart of w in OnPaint.
-            Return Width - (Hueco * DeviceDpi) / 96.0!
+            Return Width - (Hueco * Dpi) / 96.0!
         End Get
     End Property
 
     Private Function ZonaActualizar(punto As Point) As Boolean
-        Dim p = DeviceDpi / 96.0!
+        Dim p = Dpi / 96.0!
         ' Matches actRect in OnPaint: 164 to 130 units from the right edge and rows 18–52, scaled
-        ' by DeviceDpi / 96.
+        ' by Dpi / 96.
         Return punto.X >= Derecha - 164 * p AndAlso punto.X <= Derecha - 130 * p AndAlso
                punto.Y >= 18 * p AndAlso punto.Y <= 52 * p
     End Function
 
     Private Function ZonaVer(punto As Point) As Boolean
-        Dim p = DeviceDpi / 96.0!
+        Dim p = Dpi / 96.0!
         ' Matches verRect (from 124 to 56 units from the right edge), but only for a ready device.
         Return _equipo IsNot Nothing AndAlso _equipo.Listo AndAlso
                punto.X >= Derecha - 124 * p AndAlso punto.X <= Derecha - 56 * p AndAlso
@@ -527,7 +536,7 @@ Public Class TarjetaEquipo
     End Sub
 
     Private Function ZonaOpciones(punto As Point) As Boolean
-        Dim p = DeviceDpi / 96.0!
+        Dim p = Dpi / 96.0!
         ' Matches masRect in OnPaint (from 50 to 16 units from the right edge), and only when a
         ' device is shown.
         Return _equipo IsNot Nothing AndAlso

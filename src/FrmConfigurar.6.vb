@@ -1,4 +1,0 @@
-Partial Public Class FrmConfigurar
-    Inherits System.Windows.Forms.Form
-
-End Class
