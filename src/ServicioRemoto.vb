@@ -113,7 +113,7 @@ Public Module ServicioRemoto
         Try
             ' A missing file yields defaults. The Identificador block below then creates an
             ' identifier and writes the file for the first time.
-            If Not IO.File.Exists(Ruta) Then Return estado
+            If Not IO.File.Exists(Ruta) Then Exit Try
             For Each linea As String In IO.File.ReadAllLines(Ruta, Encoding.UTF8)
                 ' The split happens at the first "=" only, so a value that itself contains "=" is
                 ' kept whole.

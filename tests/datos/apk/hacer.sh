@@ -29,6 +29,7 @@ hacer firmado-b 10 1.0;  firmar firmado-b b "--v3-signing-enabled false"
 hacer mayor 20 2.0;      firmar mayor a ""
 hacer menor 5 0.5;       firmar menor a "--v3-signing-enabled false"
 hacer solo-v2 10 1.0;    firmar solo-v2 a "--v1-signing-enabled false --v3-signing-enabled false"
+hacer solo-v1 10 1.0;    firmar solo-v1 a "--v2-signing-enabled false --v3-signing-enabled false"
 hacer de-prueba 10 1.0 'android:testOnly="true"'; firmar de-prueba a "--v3-signing-enabled false"
 hacer dividido 10 1.0 'android:isSplitRequired="true"'
 echo "Esto no es un APK." > no-es-apk.apk
