@@ -25,16 +25,17 @@ Friend Module LectorApk
             Try
                 Return LeerApk(archivo)
             Catch ex As Exception
-                Throw New IO.InvalidDataException("El archivo no es un APK válido o está dañado.", ex)
+                Throw New IO.InvalidDataException(
+                    "El archivo no es un APK válido o está dañado.", ex)
             End Try
         End Using
     End Function
 
     Private Function LeerApk(archivo As IO.FileStream) As DatosApk
         Dim apk As New DatosApk
-        Using zip As New IO.Compression.ZipArchive(archivo, IO.Compression.ZipArchiveMode.Read, True)
+        Using zip As New IO.Compression.ZipArchive(archivo, IO.Compression.ZipArchiveMode.Read)
             Dim manifiesto = Contenido(zip.GetEntry("AndroidManifest.xml"))
-            If manifiesto Is Nothing Then Throw New IO.InvalidDataException("Sin AndroidManifest.xml.")
+            If manifiesto Is Nothing Then Throw New IO.InvalidDataException("Falta el manifiesto.")
             LeerManifiesto(manifiesto, Contenido(zip.GetEntry("resources.arsc")), apk)
             ' Android usa el bloque de firma v3/v2 si existe; la firma v1 solo sin él.
             Dim certificados = CertificadosDelBloque(archivo)
@@ -167,7 +168,7 @@ Friend Module LectorApk
     Private Sub LeerManifiesto(x As Byte(), tabla As Byte(), apk As DatosApk)
         If U16(x, 0) <> 3 Then Throw New IO.InvalidDataException("Manifiesto no binario.")
         Dim textos As String() = {}, ids As Integer() = {}
-        Dim codigo As Object = Nothing, mayor As Object = Nothing, conNombre = False
+        Dim codigo As Object = Nothing, mayor As Object = Nothing
         Dim p = U16(x, 2)
         Do While p + 8 <= x.Length
             Select Case U16(x, p)
@@ -183,27 +184,28 @@ Friend Module LectorApk
                         Dim clave = textos(nombre)
                         If nombre < ids.Length AndAlso _atributos.ContainsKey(ids(nombre)) Then _
                             clave = _atributos(ids(nombre))
-                        atr(clave) = Valor(x(a + 15), I32(x, a + 16), I32(x, a + 8), textos, tabla, 0)
+                        atr(clave) = Valor(x(a + 15), I32(x, a + 16), I32(x, a + 8), textos,
+                                           tabla, 0)
                     Next
-                    Dim Texto = Function(k As String) If(atr.ContainsKey(k) AndAlso atr(k) IsNot Nothing,
-                        atr(k).ToString(), "")
-                    Dim Si = Function(k As String) Texto(k).ToLowerInvariant() = "true"
+                    Dim texto = Function(k As String) If(atr.ContainsKey(k),
+                        If(atr(k), "").ToString(), "")
+                    Dim si = Function(k As String) texto(k).ToLowerInvariant() = "true"
                     Select Case textos(I32(x, ext + 4))
                         Case "manifest"
-                            apk.Paquete = Texto("package")
-                            apk.Version = Texto("versionName")
+                            apk.Paquete = texto("package")
+                            apk.Version = texto("versionName")
                             If atr.ContainsKey("versionCode") Then codigo = atr("versionCode")
-                            If atr.ContainsKey("versionCodeMajor") Then mayor = atr("versionCodeMajor")
-                            apk.Dividido = Texto("split") <> "" OrElse Si("isFeatureSplit")
+                            If atr.ContainsKey("versionCodeMajor") Then _
+                                mayor = atr("versionCodeMajor")
+                            apk.Dividido = texto("split") <> "" OrElse si("isFeatureSplit")
                         Case "application"
-                            If Not conNombre Then apk.Nombre = Texto("label")
-                            conNombre = True
-                            apk.DePrueba = Si("testOnly")
-                            If Si("isSplitRequired") OrElse Texto("requiredSplitTypes") <> "" Then _
+                            apk.Nombre = texto("label")
+                            apk.DePrueba = si("testOnly")
+                            If si("isSplitRequired") OrElse texto("requiredSplitTypes") <> "" Then _
                                 apk.Dividido = True
                         Case "meta-data"
-                            If Texto("name") = "com.android.vending.splits.required" AndAlso
-                                Si("value") Then apk.Dividido = True
+                            If texto("name") = "com.android.vending.splits.required" AndAlso
+                                si("value") Then apk.Dividido = True
                     End Select
             End Select
             p += I32(x, p + 4)
@@ -263,7 +265,7 @@ Friend Module LectorApk
     Private Function CertificadoPkcs7(d As Byte()) As Byte()
         Dim cms As New Security.Cryptography.Pkcs.SignedCms
         cms.Decode(d)
-        Return cms.SignerInfos(0).Certificate.RawData
+        Return If(cms.SignerInfos(0).Certificate, cms.Certificates(0)).RawData
     End Function
 
 End Module
