@@ -192,6 +192,15 @@ Friend Module Dibujo
         Return New Rectangle(x, y, Math.Max(1, e - x), Math.Max(1, b - y))
     End Function
 
+    ' TextRenderer pinta en pixeles de pantalla; en Mono sigue la transformacion del Graphics,
+    ' asi que se quita mientras pinta, como hace GDI en Windows.
+    Private Sub EnPixeles(ByVal g As Graphics, ByVal texto As String, ByVal f As Font, ByVal r As Rectangle, ByVal tinta As Color, ByVal modo As TextFormatFlags)
+        Dim transformacion As Matrix = g.Transform
+        g.ResetTransform()
+        TextRenderer.DrawText(g, texto, f, r, tinta, modo)
+        g.Transform = transformacion
+    End Sub
+
     ' Texto fisicamente nitido de una sola linea, centrado en vertical en el rectangulo.
     Public Sub Escribir(ByVal g As Graphics, ByVal texto As String, ByVal tamano As Single, ByVal estilo As FontStyle, ByVal tinta As Color, ByVal r As RectangleF, Optional ByVal alineacion As StringAlignment = StringAlignment.Near)
         Dim esc As Single = EscalaDe(g)
@@ -203,7 +212,7 @@ Friend Module Dibujo
         ' the right. Far keeps the right edge exact because the text is anchored there.
         Dim holgura As Single = If(alineacion = StringAlignment.Far, 0.0F, 2.0F)
         ' recortar is passed as True, so text that does not fit the box is always ellipsized.
-        TextRenderer.DrawText(g, texto, FuenteEscalada(f, esc), EnPantalla(g, New RectangleF(r.X, r.Y, r.Width + holgura, r.Height)), tinta, ModoDeTexto(alineacion, True))
+        EnPixeles(g, texto, FuenteEscalada(f, esc), EnPantalla(g, New RectangleF(r.X, r.Y, r.Width + holgura, r.Height)), tinta, ModoDeTexto(alineacion, True))
     End Sub
 
     ' Formato cuyas medidas coinciden exactamente con el dibujo del texto:
@@ -263,7 +272,7 @@ Friend Module Dibujo
         ' box is 4000 wide and never ellipsizes, and Center or Far then align inside that box
         ' starting at x, so they only make sense with a positive ancho. Any recorte other than
         ' None turns on the ellipsis; the different StringTrimming kinds are not told apart.
-        TextRenderer.DrawText(g, texto, FuenteEscalada(f, esc), EnPantalla(g, New RectangleF(x, centro - alto / 2.0F, cajaAncho, alto)), tinta, ModoDeTexto(alineacion, ancho > 0 AndAlso recorte <> StringTrimming.None))
+        EnPixeles(g, texto, FuenteEscalada(f, esc), EnPantalla(g, New RectangleF(x, centro - alto / 2.0F, cajaAncho, alto)), tinta, ModoDeTexto(alineacion, ancho > 0 AndAlso recorte <> StringTrimming.None))
     End Sub
 
     ' Espaciado alineado en pantalla: TextRenderer no admite letter-spacing,
