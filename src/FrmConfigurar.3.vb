@@ -139,6 +139,8 @@ Partial Public Class FrmConfigurar
         ' While locked, the box shows ServicioRemoto.ClaveVisible. In the editable states its text
         ' is left as typed.
         If bloquear Then Me._cajaClaveRemota.Text = ServicioRemoto.ClaveVisible
+        ' Sin registro, la clave enmascarada que quedó no sirve para conectar.
+        If Not bloquear AndAlso Me._cajaClaveRemota.Text.StartsWith("•") Then Me._cajaClaveRemota.Text = ""
         Me._btnCambiarClave.Visible = bloquear
         Me._filaClaveRemota.Visible = (situ <> "apagado")
         Me._filaNombreRemota.Visible = (situ <> "apagado")

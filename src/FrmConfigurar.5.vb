@@ -387,6 +387,11 @@ Partial Public Class FrmConfigurar
             Mensajes.Aviso(Me, "Falta la clave", "Escriba la clave del cliente que le entregó Ejemplo Soluciones.", Simbolo.Informacion)
             Return
         End If
+        ' Se registra en el servidor escrito en la caja, que queda guardado.
+        Dim falla = ServicioRemoto.RevisarServidor(_cajaServidor.Text)
+        If falla <> "" Then Mensajes.Aviso(Me, "Servidor", falla, Simbolo.Informacion) : Return
+        Preferencias.Actual.Servidor = _cajaServidor.Text.Trim()
+        Preferencias.Actual.Guardar()
         Dim equipo As String = _cajaNombrePcRemota.Text.Trim()
         ' An empty computer name falls back to Environment.MachineName.
         If equipo = "" Then equipo = Environment.MachineName
