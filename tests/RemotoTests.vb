@@ -1,34 +1,16 @@
 ' Las vueltas de ServicioRemoto con el servidor de soporte stand-in (stubs/servidor).
 Public Class RemotoTests : Implements IDisposable
 
-    Private Const Clave As String = "ANDI-7Q4M-2KX9-B5TR"
-    Private Const Correo As String = "ana.gomez@andina.example"
+    Private Const Correo As String = ServidorDePrueba.Correo
     Private ReadOnly _servidor As New ServidorDePrueba()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _servidor.Dispose()
     End Sub
 
-    ' Esta PC, registrada de nuevo con la clave del cliente (queda pendiente).
-    Private Async Function Registrar() As Task
-        ServicioRemoto.OlvidarAprobacion()
-        ServicioRemoto.Activar(True)
-        Await ServicioRemoto.RegistrarAsync(Clave, "Caja 3")
-    End Function
-
-    ' Registrada, aprobada por el administrador y con la técnica en sesión.
-    Private Async Function Ingresar(recordar As Boolean) As Task
-        Await Registrar()
-        _servidor.Admin("aprobar?codigo=" & ServicioRemoto.Codigo)
-        Await ServicioRemoto.ConsultarAsync()
-        Assert.False(Await ServicioRemoto.IngresarAsync(Correo, "Andina2024", "", recordar))
-        Dim codigo = Json.Texto(_servidor.Admin("codigo?correo=" & Correo), "codigo")
-        Assert.True(Await ServicioRemoto.IngresarAsync(Correo, "Andina2024", codigo, recordar))
-    End Function
-
     <Fact>
     Public Async Function RegistroPendienteHastaQueElAdministradorApruebe() As Task
-        Await Registrar()
+        Await _servidor.Registrar()
         Assert.Equal("pendiente", ServicioRemoto.Situacion)
         Assert.Matches("^[A-Z0-9]{3}-[A-Z0-9]{3}$", ServicioRemoto.Codigo)
         Assert.False(ServicioRemoto.SinCupo)
@@ -49,7 +31,7 @@ Public Class RemotoTests : Implements IDisposable
 
     <Fact>
     Public Async Function IngresoPideElCodigoDelCorreo() As Task
-        Await Registrar()
+        Await _servidor.Registrar()
         _servidor.Admin("aprobar?codigo=" & ServicioRemoto.Codigo)
         Await ServicioRemoto.ConsultarAsync()
         Dim fallo = Await Assert.ThrowsAsync(Of FalloRemoto)(Function() ServicioRemoto.IngresarAsync(Correo, "otra", "", False))
@@ -67,7 +49,7 @@ Public Class RemotoTests : Implements IDisposable
 
     <Fact>
     Public Async Function RecordarRecuperaLaSesionGuardada() As Task
-        Await Ingresar(True)
+        Await _servidor.Ingresar(True)
         ' Apagar y encender el modo remoto deja solo la ficha guardada, como al reabrir el programa.
         ServicioRemoto.Activar(False)
         Assert.Null(ServicioRemoto.Sesion)
@@ -78,7 +60,7 @@ Public Class RemotoTests : Implements IDisposable
 
     <Fact>
     Public Async Function SalirTerminaLaSesionEnElServidor() As Task
-        Await Ingresar(True)
+        Await _servidor.Ingresar(True)
         Dim ficha = ServicioRemoto.FichaActual()
         Assert.True(Await ServicioRemoto.SalirAsync())
         Assert.Equal("aprobada", ServicioRemoto.Situacion)
@@ -88,7 +70,7 @@ Public Class RemotoTests : Implements IDisposable
 
     <Fact>
     Public Async Function EquiposRemotosDeLaEmpresa() As Task
-        Await Ingresar(False)
+        Await _servidor.Ingresar(False)
         Dim equipos = Await ServicioRemoto.EquiposAsync()
         Assert.Equal({"remoto-1", "remoto-2"}, equipos.Select(Function(e) e.Serie))
         Assert.Equal("87 %", equipos(0).Bateria)
@@ -101,7 +83,7 @@ Public Class RemotoTests : Implements IDisposable
 
     <Fact>
     Public Async Function RevocadaOlvidaElRegistroYLaSesion() As Task
-        Await Ingresar(True)
+        Await _servidor.Ingresar(True)
         _servidor.Admin("revocar?codigo=" & ServicioRemoto.Codigo)
         ServicioRemoto.Activar(True)
         Await Esperar(Function() ServicioRemoto.Situacion = "sinconectar")
@@ -123,6 +105,8 @@ End Class
 ' El servidor de soporte stand-in, en un puerto libre de localhost y con una copia propia de sus
 ' datos (SERVIDOR_DATOS); el programa queda apuntando a él hasta que se cierra.
 Public Class ServidorDePrueba : Implements IDisposable
+
+    Public Const Correo As String = "ana.gomez@andina.example"
 
     Public ReadOnly Datos As String = IO.Path.Combine(IO.Path.GetTempPath(), "servidor-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Base As String
@@ -153,6 +137,23 @@ Public Class ServidorDePrueba : Implements IDisposable
         Next
         Preferencias.Actual.Servidor = Base
     End Sub
+
+    ' Esta PC, registrada de nuevo con la clave del cliente (queda pendiente).
+    Public Async Function Registrar() As Task
+        ServicioRemoto.OlvidarAprobacion()
+        ServicioRemoto.Activar(True)
+        Await ServicioRemoto.RegistrarAsync("ANDI-7Q4M-2KX9-B5TR", "Caja 3")
+    End Function
+
+    ' Registrada, aprobada por el administrador y con la técnica en sesión.
+    Public Async Function Ingresar(Optional recordar As Boolean = False) As Task
+        Await Registrar()
+        Admin("aprobar?codigo=" & ServicioRemoto.Codigo)
+        Await ServicioRemoto.ConsultarAsync()
+        Assert.False(Await ServicioRemoto.IngresarAsync(Correo, "Andina2024", "", recordar))
+        Dim codigo = Json.Texto(Admin("codigo?correo=" & Correo), "codigo")
+        Assert.True(Await ServicioRemoto.IngresarAsync(Correo, "Andina2024", codigo, recordar))
+    End Function
 
     ' Un acto del administrador, como "aprobar?codigo=K7P-4Q2"; devuelve el json que contesta.
     Public Function Admin(orden As String) As String

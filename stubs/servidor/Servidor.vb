@@ -1,6 +1,7 @@
 ' Stand-in del servidor de soporte remoto, para correr BriveRex en esta PC.
 ' Atiende por HTTP en localhost las llamadas de ServicioRemoto (registro y estado de
-' la PC, ingreso del técnico, sus equipos remotos) con los datos que trae a su lado
+' la PC, ingreso del técnico, sus equipos remotos y la página /visor/ de cada uno, en Visor.vb)
+' con los datos que trae a su lado
 ' y el estado que guarda en estado.txt. El administrador aprueba o revoca una PC
 ' escribiendo "aprobar CODIGO" o "revocar CODIGO" en esta consola, o por /admin/.
 ' El código que "se manda por correo" se escribe en esta consola.
@@ -64,6 +65,8 @@ Friend Module Servidor
     ' Una línea en la consola por pedido: hora, método, ruta, código y el error si lo hubo
     Private Sub Atender(contexto As HttpListenerContext)
         Dim pedido = contexto.Request
+        ' La página de los equipos remotos y su agente van aparte (Visor.vb)
+        If pedido.Url.AbsolutePath.StartsWith("/visor/") OrElse pedido.Url.AbsolutePath = "/ingresar" Then Visor.Atender(contexto) : Return
         Dim r As Respuesta
         Try
             Dim texto As String
