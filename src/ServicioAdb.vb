@@ -51,7 +51,7 @@ Friend Module ServicioAdb
         End Using
     End Sub
 
-    Private Function Info(argumentos As String) As ProcessStartInfo
+    Friend Function Info(argumentos As String) As ProcessStartInfo
         Return New ProcessStartInfo(Ruta, argumentos) With {
             .UseShellExecute = False, .CreateNoWindow = True,
             .RedirectStandardOutput = True, .RedirectStandardError = True,

@@ -45,7 +45,7 @@ Friend Module ServicioOperaciones
     End Sub
 
     ' Comillas sencillas para un comando de shell.
-    Private Function Comillas(ruta As String) As String
+    Friend Function Comillas(ruta As String) As String
         ' Each ' becomes '\'' (close, escaped quote, reopen), so a'b turns into 'a'\''b'.
         Return "'" & ruta.Replace("'", "'\''") & "'"
     End Function
