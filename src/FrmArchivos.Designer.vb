@@ -16,27 +16,27 @@ Partial Class FrmArchivos
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
         components = New System.ComponentModel.Container()
-        pnlTitulo = New Panel With {.Name = "pnlTitulo", .Dock = DockStyle.Top, .Height = 60, .BackColor = Colores.Azul}
+        pnlTitulo = New Panel With {.Name = "pnlTitulo", .Dock = DockStyle.Top, .Size = New Size(898, 60), .BackColor = Colores.Azul}
         lblTitulo = New Label With {.Name = "lblTitulo", .Location = New Point(18, 8), .Size = New Size(780, 26), .Text = "Archivos del equipo",
             .ForeColor = Color.White, .Font = New Font("Segoe UI", 11.5F, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft}
         lblSubtitulo = New Label With {.Name = "lblSubtitulo", .Location = New Point(18, 33), .Size = New Size(780, 20),
             .ForeColor = Color.FromArgb(217, 235, 243), .Font = New Font("Segoe UI", 8.5F)}
         btnCerrar = New BotonIcono With {.Name = "btnCerrar", .Location = New Point(852, 0), .Size = New Size(46, 60),
             .Simbolo = Simbolo.Cerrar, .EsCerrar = True, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
-        pnlBarra = New Panel With {.Name = "pnlBarra", .Dock = DockStyle.Top, .Height = 104, .BackColor = Color.White}
-        btnTraer = New BotonBarra With {.Name = "btnTraer", .Location = New Point(16, 12), .Size = New Size(136, 34), .Text = "Traer a la PC", .Simbolo = Simbolo.Traer, .Principal = True}
-        btnEnviar = New BotonBarra With {.Name = "btnEnviar", .Location = New Point(158, 12), .Size = New Size(150, 34), .Text = "Enviar al equipo", .Simbolo = Simbolo.Enviar, .Borde = True}
-        btnCarpeta = New BotonBarra With {.Name = "btnCarpeta", .Location = New Point(314, 12), .Size = New Size(140, 34), .Text = "Nueva carpeta", .Simbolo = Simbolo.CarpetaMas, .Borde = True}
-        btnRenombrar = New BotonBarra With {.Name = "btnRenombrar", .Location = New Point(460, 12), .Size = New Size(126, 34), .Text = "Renombrar", .Simbolo = Simbolo.Lapiz, .Borde = True}
-        btnCopiar = New BotonBarra With {.Name = "btnCopiar", .Location = New Point(592, 12), .Size = New Size(96, 34), .Text = "Copiar", .Simbolo = Simbolo.Copiar, .Borde = True}
-        btnEliminar = New BotonBarra With {.Name = "btnEliminar", .Location = New Point(694, 12), .Size = New Size(106, 34), .Text = "Eliminar", .Simbolo = Simbolo.Basura, .Borde = True}
+        pnlBarra = New Panel With {.Name = "pnlBarra", .Dock = DockStyle.Top, .Size = New Size(898, 104), .BackColor = Color.White}
+        btnTraer = New BotonBarra With {.Name = "btnTraer", .Location = New Point(16, 12), .Size = New Size(146, 34), .Text = "Traer a la PC", .Simbolo = Simbolo.Traer, .Principal = True}
+        btnEnviar = New BotonBarra With {.Name = "btnEnviar", .Location = New Point(168, 12), .Size = New Size(176, 34), .Text = "Enviar al equipo", .Simbolo = Simbolo.Enviar, .Borde = True}
+        btnCarpeta = New BotonBarra With {.Name = "btnCarpeta", .Location = New Point(350, 12), .Size = New Size(164, 34), .Text = "Nueva carpeta", .Simbolo = Simbolo.CarpetaMas, .Borde = True}
+        btnRenombrar = New BotonBarra With {.Name = "btnRenombrar", .Location = New Point(520, 12), .Size = New Size(140, 34), .Text = "Renombrar", .Simbolo = Simbolo.Lapiz, .Borde = True}
+        btnCopiar = New BotonBarra With {.Name = "btnCopiar", .Location = New Point(666, 12), .Size = New Size(100, 34), .Text = "Copiar", .Simbolo = Simbolo.Copiar, .Borde = True}
+        btnEliminar = New BotonBarra With {.Name = "btnEliminar", .Location = New Point(772, 12), .Size = New Size(112, 34), .Text = "Eliminar", .Simbolo = Simbolo.Basura, .Borde = True}
         btnSubir = New BotonBarra With {.Name = "btnSubir", .Location = New Point(16, 60), .Size = New Size(40, 34), .Simbolo = Simbolo.Arriba, .Borde = True, .SoloIcono = True}
         btnActualizar = New BotonBarra With {.Name = "btnActualizar", .Location = New Point(62, 60), .Size = New Size(40, 34), .Simbolo = Simbolo.Actualizar, .Borde = True, .SoloIcono = True}
-        txtRuta = New CajaTexto With {.Name = "txtRuta", .Location = New Point(106, 57), .Size = New Size(776, 40), .SoloLectura = True,
+        txtRuta = New CajaTexto With {.Name = "txtRuta", .Location = New Point(106, 57), .Size = New Size(780, 40), .SoloLectura = True,
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         lstArchivos = New ListView With {.Name = "lstArchivos", .Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True,
             .BorderStyle = BorderStyle.None, .HeaderStyle = ColumnHeaderStyle.Nonclickable, .HideSelection = False, .ForeColor = Colores.Texto}
-        lstArchivos.Columns.Add("Nombre", 520)
+        lstArchivos.Columns.Add("Nombre", 540)
         lstArchivos.Columns.Add("Tamaño", 130, HorizontalAlignment.Right)
         lstArchivos.Columns.Add("Modificado", 190)
         lblEstado = New Label With {.Name = "lblEstado", .Dock = DockStyle.Bottom, .Height = 32, .BackColor = Colores.Cabecera,
