@@ -173,7 +173,7 @@ Partial Public Class FrmArchivos
         End If
         Dim carpeta = _carpeta, destino = Ajustes.CarpetaDe(_equipo)
         If Await Hacer("Trayendo…", Sub() TraerTodos(carpeta, archivos, destino)) Then _
-            lblEstado.Text = "Se trajeron " & archivos.Count & " archivos a " & destino & "."
+            lblEstado.Text = archivos.Count & If(archivos.Count = 1, " archivo traído a ", " archivos traídos a ") & destino & "."
     End Sub
 
     Private Async Sub btnEnviar_Click(sender As Object, e As EventArgs) Handles btnEnviar.Click
@@ -233,11 +233,12 @@ Partial Public Class FrmArchivos
             If confirmar.ShowDialog(Me) <> DialogResult.OK Then Return
             copia = confirmar.GuardarCopia
         End Using
-        ' Con copia, los archivos vienen antes a esta PC; las carpetas solo se borran si están vacías.
+        ' Con copia, los archivos vienen antes a esta PC; las carpetas, que solo se borran si están
+        ' vacías, van al final.
         Dim carpeta = _carpeta, destino = Ajustes.CarpetaDe(_equipo)
         Await Hacer("Eliminando…", Sub()
                                        If copia Then TraerTodos(carpeta, marcados.Where(Function(a) Not a.EsCarpeta).ToList(), destino)
-                                       For Each a In marcados
+                                       For Each a In marcados.OrderBy(Function(m) m.EsCarpeta)
                                            If a.EsCarpeta Then ServicioOperaciones.EliminarCarpetaVacia(_equipo, carpeta & a.Nombre) _
                                                Else ServicioOperaciones.Eliminar(_equipo, carpeta & a.Nombre)
                                        Next
