@@ -310,6 +310,8 @@ Public Class FrmEquipo
             tmrVigilar.Start()
             tmrRaton.Start()
         Catch ex As Exception
+            ' Nothing is recording when scrcpy could not start.
+            _video = Nothing
             Informar(ex)
         Finally
             ' Also runs on the early Returns, so the busy flag never stays set. MarcarGrabacion is
