@@ -66,12 +66,12 @@ Friend Module Scrcpy
         serie = linea(0)
         Console.WriteLine("INFO: " & version)
         Console.WriteLine("INFO: Device: " & Correr(adb, "-s " & serie & " shell getprop ro.product.model").Trim() & " (" & serie & ")")
-        Console.WriteLine("INFO: Video: " & Valor("video-codec", "h264") & " " & Valor("video-bit-rate", "8M") & "bps, " &
-                          Valor("max-fps", "60") & " fps, max size " & Valor("max-size", "0") & If(_o.ContainsKey("no-control"), ", no control", ""))
         If video <> "" Then
             File.WriteAllText(video, "scrcpy stand-in " & formato & " recording of " & serie & Environment.NewLine)
             Console.WriteLine("INFO: Recording started to " & formato & " file: " & video)
         End If
+        Console.WriteLine("INFO: Video: " & Valor("video-codec", "h264") & " " & Valor("video-bit-rate", "8M") & "bps, " &
+                          Valor("max-fps", "60") & " fps, max size " & Valor("max-size", "0") & If(_o.ContainsKey("no-control"), ", no control", ""))
 
         ' Corre hasta que lo terminen; el video crece un cuadro por segundo.
         Dim cuadro = 0
