@@ -489,8 +489,9 @@ Public Class TarjetaEquipo
         ' The label is measured against the width of the note text, plus 8 units scaled. The same
         ' string is also stored in Tag.
         Dim anchoNota = MenuClaro.AnchoNota("Capturas, videos y reportes de este equipo") + CInt(8 * esc)
-        ' Ensanchar: rellena el texto con espacios hasta el ancho de la nota.
-        While TextRenderer.MeasureText(abrir.Text, _opciones.Font).Width < anchoNota
+        ' Ensanchar: rellena el texto con espacios hasta el ancho de la nota. Mono no mide los
+        ' espacios del final, así que allí el relleno para en un largo fijo.
+        While TextRenderer.MeasureText(abrir.Text, _opciones.Font).Width < anchoNota AndAlso abrir.Text.Length < 200
             abrir.Text &= " "
         End While
         abrir.Padding = New Padding(0, CInt(8 * esc), 0, CInt(26 * esc))
