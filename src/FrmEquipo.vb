@@ -862,7 +862,7 @@ Public Class FrmEquipo
         ActualizarRecientes()
     End Sub
 
-    Private Sub btnCompleta_Click(sender As Object, e As EventArgs) Handles btnCompleta.Click
+    Private Sub btnCompleta_Click(sender As Object, e As EventArgs) Handles btnCompleta.Click, btnMaximizar.Click
         AlternarCompleta()
     End Sub
 
@@ -891,8 +891,12 @@ Public Class FrmEquipo
         If Not _maximizador.Activa Then
             ' Releasing the mouse capture first lets Windows run its own move loop for the
             ' WM_NCLBUTTONDOWN. In full-screen mode the window stays where it is.
-            ReleaseCapture()
-            SendMessage(Me.Handle, WM_NCLBUTTONDOWN, New IntPtr(HTCAPTION), IntPtr.Zero)
+            ' Without user32 (Mono) the calls throw, and the window just stays where it is.
+            Try
+                ReleaseCapture()
+                SendMessage(Me.Handle, WM_NCLBUTTONDOWN, New IntPtr(HTCAPTION), IntPtr.Zero)
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 

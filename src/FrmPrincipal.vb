@@ -448,6 +448,13 @@ Public Class FrmPrincipal
         Autorizado()
     End Sub
 
+    Private Sub lnkVerDetalle_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkVerDetalle.LinkClicked
+        ' Consent is already given here, so the dialog only shows what it covers; its result is not needed.
+        Using f As New FrmConsentimiento()
+            f.ShowDialog(Me)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Trae al frente la pantalla del equipo, si ya está abierta; de lo
     ''' contrario la abre. Devuelve la ventana del equipo, o Nothing si no

@@ -94,7 +94,11 @@ Friend Class MenuClaro
         ' Sets a DWM window attribute on the menu window. When that call returns zero nothing else
         ' is done; otherwise the window is clipped to a rounded Region of radius 10 built from the
         ' current Width and Height, so the menu must already be sized.
-        If DwmSetWindowAttribute(menu.Handle, 33, esquinas, 4) = 0 Then Return
+        ' Without dwmapi (Mono) the call throws, and the rounded Region is used instead.
+        Try
+            If DwmSetWindowAttribute(menu.Handle, 33, esquinas, 4) = 0 Then Return
+        Catch ex As Exception
+        End Try
         Using trazo As GraphicsPath =
             Dibujo.Redondeado(New RectangleF(0, 0, menu.Width, menu.Height), 10)
             menu.Region = New Region(trazo)

@@ -45,8 +45,13 @@ Class SesionPantalla
         info.RedirectStandardError = True
         _Proceso = Process.Start(info)
 
-        _trabajo = CrearTrabajo()
-        AssignProcessToJobObject(_trabajo, Proceso.Handle)
+        ' Without job objects (Mono) the calls throw; the process then runs without a job.
+        Try
+            _trabajo = CrearTrabajo()
+            AssignProcessToJobObject(_trabajo, Proceso.Handle)
+        Catch ex As Exception
+            Registro.Escribir("No se pudo atar el proceso al programa: " & ex.Message)
+        End Try
 
         ' Handlers are attached before reading starts so no early line is missed.
         AddHandler Proceso.OutputDataReceived, AddressOf Anotar
@@ -85,7 +90,7 @@ Class SesionPantalla
                                           Catch ex As Exception
                                               Registro.Escribir(ex.ToString())
                                           Finally
-                                              CloseHandle(_trabajo)
+                                              If _trabajo <> IntPtr.Zero Then CloseHandle(_trabajo)
                                               _trabajo = IntPtr.Zero
                                               Proceso.Dispose()
                                           End Try

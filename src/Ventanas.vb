@@ -38,8 +38,12 @@ Module Ventanas
 
     '''Mueve la ventana con el mouse, como si arrastraran la barra de titulo.
     Public Sub Arrastrar(ventana As IntPtr)
-        ReleaseCapture()
-        SendMessage(ventana, &HA1, New IntPtr(2), IntPtr.Zero)
+        ' Without user32 (Mono) the calls throw, and the window just stays where it is.
+        Try
+            ReleaseCapture()
+            SendMessage(ventana, &HA1, New IntPtr(2), IntPtr.Zero)
+        Catch ex As Exception
+        End Try
     End Sub
 
     <DllImport("user32.dll")>

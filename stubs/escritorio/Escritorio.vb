@@ -1,0 +1,13 @@
+' Stand-in del escritorio de Windows (Explorador, Bloc de notas, Administrador de dispositivos y
+' el shell que abre carpetas y direcciones), para correr BriveRex en esta PC. El lanzador le pasa
+' primero el nombre con que lo llamaron; anota ese nombre y lo que se le pidió abrir, con la hora,
+' en ESCRITORIO_LOG o, si no, en escritorio.log junto al exe.
+Friend Module Escritorio
+
+    Sub Main(args As String())
+        Dim registro As String = Environment.GetEnvironmentVariable("ESCRITORIO_LOG")
+        If String.IsNullOrEmpty(registro) Then registro = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "escritorio.log")
+        IO.File.AppendAllText(registro, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & String.Join("  ", args) & Environment.NewLine)
+    End Sub
+
+End Module
