@@ -490,7 +490,8 @@ Public Class TarjetaEquipo
         ' string is also stored in Tag.
         Dim anchoNota = MenuClaro.AnchoNota("Capturas, videos y reportes de este equipo") + CInt(8 * esc)
         ' Ensanchar: rellena el texto con espacios hasta el ancho de la nota.
-        While TextRenderer.MeasureText(abrir.Text, _opciones.Font).Width < anchoNota
+        ' Mono leaves trailing spaces out of the measure; the text never needs more characters than pixels.
+        While TextRenderer.MeasureText(abrir.Text, _opciones.Font).Width < anchoNota AndAlso abrir.Text.Length < anchoNota
             abrir.Text &= " "
         End While
         abrir.Padding = New Padding(0, CInt(8 * esc), 0, CInt(26 * esc))

@@ -7,7 +7,9 @@ Friend Module Escritorio
     Sub Main(args As String())
         Dim registro As String = Environment.GetEnvironmentVariable("ESCRITORIO_LOG")
         If String.IsNullOrEmpty(registro) Then registro = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "escritorio.log")
-        IO.File.AppendAllText(registro, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & String.Join("  ", args) & Environment.NewLine)
+        ' Windows da a explorer.exe la línea entera, así que una ruta con espacios sin comillas se vuelve a juntar.
+        IO.File.AppendAllText(registro, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & args.FirstOrDefault() & "  " &
+                              String.Join(" ", args.Skip(1)) & Environment.NewLine)
     End Sub
 
 End Module
