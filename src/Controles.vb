@@ -406,7 +406,11 @@ Public Class CampoTexto
     Private Shared Sub QuitarMargenes(caja As TextBox)
         ' This reads the handle, so it must run only once the handle exists, which the
         ' HandleCreated hook in CrearCaja ensures.
-        SendMessage(caja.Handle, 211, New IntPtr(3), IntPtr.Zero)
+        ' Without user32 (Mono) the call throws, and the box keeps its margins.
+        Try
+            SendMessage(caja.Handle, 211, New IntPtr(3), IntPtr.Zero)
+        Catch ex As Exception
+        End Try
     End Sub
 
     ''' <summary>
