@@ -116,7 +116,11 @@ Public Class CampoTexto
             ' cbSize is taken last, from the marshaled size; that size is how the control tells a
             ' PARAFORMAT2 from the smaller PARAFORMAT.
             pf.cbSize = Runtime.InteropServices.Marshal.SizeOf(pf)
-            EnviarFormato(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+            ' Without user32 (Mono) the call throws, and the box keeps its line spacing.
+            Try
+                EnviarFormato(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+            Catch ex As Exception
+            End Try
             Me.Select(pos, r)
         End Sub
 
