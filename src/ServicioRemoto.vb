@@ -552,7 +552,6 @@ Public Module ServicioRemoto
             ",""red"":""PC"",""versionSo"":" & Json.Cadena(DatosPc.NombreWindows()) & "}"
         Dim respuesta As String = Await Pedir("/api/equipos/estado", cuerpo)
 
-        Dim antes As Boolean = _pendiente
         ' Only the exact text "pendiente" counts here, unlike RegistrarAsync. For example, a
         ' missing field gives False, so a reply without "estado" reads as approved.
         _pendiente = Json.Texto(respuesta, "estado") = "pendiente"
@@ -568,9 +567,9 @@ Public Module ServicioRemoto
         If nombre <> "" Then _nombreServidor = nombre
         ' A PC that goes back to pending loses its technician session.
         If _pendiente Then _sesion = Nothing
-        ' The interval changes only when the state flips. For example, pending True → False on
-        ' approval switches 5000 ms to 60000 ms.
-        If antes <> _pendiente Then AjustarRitmo()
+        ' The interval follows the state on every reply, also the first one after a start, which
+        ' begins at 5000 ms: approved gives 60000 ms.
+        AjustarRitmo()
         Avisar()
         Return True
     End Function
