@@ -170,9 +170,8 @@ Partial Public Class FrmConfigurar
             ' editing a package renames the entry instead of adding one.
             _aplicaciones(i) = app
         End If
-        ' Selecting before the refresh lets MostrarAppsNuevo keep the new or replaced row
-        ' highlighted.
-        _listaApps.Elegir(i)
+        ' Nada queda elegido, como las cajas vacías: la próxima se agrega en vez de reemplazar esta.
+        _listaApps.Elegir(-1)
         MostrarAppsNuevo()
         _cajaNombre.Text = ""
         _cajaPaquete.Text = ""
