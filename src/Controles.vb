@@ -116,7 +116,11 @@ Public Class CampoTexto
             ' cbSize is taken last, from the marshaled size; that size is how the control tells a
             ' PARAFORMAT2 from the smaller PARAFORMAT.
             pf.cbSize = Runtime.InteropServices.Marshal.SizeOf(pf)
-            EnviarFormato(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+            ' Without user32 (Mono) the call throws, and the box keeps its line spacing.
+            Try
+                EnviarFormato(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+            Catch ex As Exception
+            End Try
             Me.Select(pos, r)
         End Sub
 
@@ -406,7 +410,11 @@ Public Class CampoTexto
     Private Shared Sub QuitarMargenes(caja As TextBox)
         ' This reads the handle, so it must run only once the handle exists, which the
         ' HandleCreated hook in CrearCaja ensures.
-        SendMessage(caja.Handle, 211, New IntPtr(3), IntPtr.Zero)
+        ' Without user32 (Mono) the call throws, and the box keeps its margins.
+        Try
+            SendMessage(caja.Handle, 211, New IntPtr(3), IntPtr.Zero)
+        Catch ex As Exception
+        End Try
     End Sub
 
     ''' <summary>
