@@ -57,7 +57,7 @@ Public Class EquiposTests
     Public Sub AplicacionesSonLasDelCatalogoInstaladas()
         Banco.Equipos()
         IO.File.WriteAllLines(IO.Path.Combine(Ajustes.CarpetaDatos, "aplicaciones.txt"),
-            {"Ventas|com.sistemasejemplo.ventas", "Soporte|com.sistemasejemplo.soportesdn", "Mala|no es paquete"})
+            {"Ventas|com.sistemasejemplo.ventas", "Otra|com.ejemplo.ninguna", "Mala|no es paquete"})
         Dim apps = ServicioEquipos.Aplicaciones(New Equipo With {.Serie = "ACX200A1B2C3"})
         Assert.Equal({"Ventas 1.4.2"}, apps.Select(Function(a) a.Nombre & " " & a.Version))
     End Sub
