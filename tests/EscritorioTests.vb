@@ -11,10 +11,13 @@ Public Class EscritorioTests
 
     <Fact>
     Public Sub SinDwmElMenuSeRedondeaConRegion()
-        Using menu As New ContextMenuStrip() With {.Size = New Size(200, 100)}
-            MenuClaro.Redondear(menu)
-            Assert.NotNull(menu.Region)
-        End Using
+        ' En el hilo de ventanas de las pruebas: Mono no atiende bien controles de dos hilos.
+        HiloVentana.Ventana.Invoke(Sub()
+                                       Using menu As New ContextMenuStrip() With {.Size = New Size(200, 100)}
+                                           MenuClaro.Redondear(menu)
+                                           Assert.NotNull(menu.Region)
+                                       End Using
+                                   End Sub)
     End Sub
 
 End Class
