@@ -124,10 +124,10 @@ Partial Public Class FrmConfigurar
         MostrarClienteRemoto()
         ' A box with focus is not overwritten, so text the user is typing survives an incoming
         ' refresh.
-        If Not Me._cajaNombrePcRemota.Focused Then _
+        If Not Me._cajaNombrePcRemota.ContainsFocus Then _
             Me._cajaNombrePcRemota.Text = ServicioRemoto.NombreDeEstaPc
         '   Servidor
-        If Not Me._cajaServidor.Focused Then Me._cajaServidor.Text = Preferencias.Actual.Servidor
+        If Not Me._cajaServidor.ContainsFocus Then Me._cajaServidor.Text = Preferencias.Actual.Servidor
         Me._cajaServidor.SoloLectura = bloquear
         ' The Cambiar button appears only while locked. In the editable states the box itself is
         ' open for input.
