@@ -439,12 +439,17 @@ Public Class TarjetaEquipo
         Cursor = If(sobreMas OrElse ZonaVer(e.Location) OrElse ZonaActualizar(e.Location) OrElse _zonaAyuda.Contains(e.X, e.Y), Cursors.Hand, Cursors.Default)
     End Sub
 
-    ' Los PPP de la pantalla, leídos de un Graphics como en Dibujo (Mono no tiene DeviceDpi).
+    ' Los PPP de la pantalla, leídos una vez de un Graphics como en Dibujo (Mono no tiene DeviceDpi).
+    Private _dpi As Single
+
     Private ReadOnly Property Dpi As Single
         Get
-            Using g = CreateGraphics()
-                Return g.DpiX
-            End Using
+            If _dpi = 0 Then
+                Using g = CreateGraphics()
+                    _dpi = g.DpiX
+                End Using
+            End If
+            Return _dpi
         End Get
     End Property
 
