@@ -10,20 +10,10 @@ Friend Module Banco
     Public Function Equipos() As String
         If _equipos Is Nothing Then
             _equipos = IO.Path.Combine(IO.Path.GetTempPath(), "equipos-" & Guid.NewGuid().ToString("N"))
-            Copiar(IO.Path.Combine(Ajustes.CarpetaScrcpy, "equipos"), _equipos)
+            FileIO.FileSystem.CopyDirectory(IO.Path.Combine(Ajustes.CarpetaScrcpy, "equipos"), _equipos)
             Environment.SetEnvironmentVariable("ADB_EQUIPOS", _equipos)
         End If
         Return _equipos
     End Function
-
-    Private Sub Copiar(origen As String, destino As String)
-        IO.Directory.CreateDirectory(destino)
-        For Each archivo In IO.Directory.GetFiles(origen)
-            IO.File.Copy(archivo, IO.Path.Combine(destino, IO.Path.GetFileName(archivo)))
-        Next
-        For Each carpeta In IO.Directory.GetDirectories(origen)
-            Copiar(carpeta, IO.Path.Combine(destino, IO.Path.GetFileName(carpeta)))
-        Next
-    End Sub
 
 End Module
