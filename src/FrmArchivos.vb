@@ -210,8 +210,9 @@ Partial Public Class FrmArchivos
     Private Async Sub btnRenombrar_Click(sender As Object, e As EventArgs) Handles btnRenombrar.Click, btnCopiar.Click
         Dim copiar = (sender Is btnCopiar)
         Dim marcados = Elegidos()
-        If marcados.Count <> 1 Then
-            Mensajes.Aviso(Me, If(copiar, "Copiar", "Renombrar"), "Elija en la lista un solo archivo o carpeta.")
+        ' Copiar es para un archivo (cp sin -r); Renombrar vale también para una carpeta.
+        If marcados.Count <> 1 OrElse (copiar AndAlso marcados(0).EsCarpeta) Then
+            Mensajes.Aviso(Me, If(copiar, "Copiar", "Renombrar"), If(copiar, "Elija en la lista un solo archivo.", "Elija en la lista un solo archivo o carpeta."))
             Return
         End If
         Dim a = marcados(0), carpeta = _carpeta

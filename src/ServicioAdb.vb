@@ -41,13 +41,20 @@ Friend Module ServicioAdb
         End Using
     End Function
 
-    ' Copia tal cual los bytes que adb escribe en un archivo (una captura es un PNG).
+    ' Copia tal cual los bytes que adb escribe en un archivo (una captura es un PNG). Si adb
+    ' falla, borra el archivo y lanza IOException con el texto de adb.
     Public Sub GuardarSalida(argumentos As String, archivo As String)
-        Using proc = Process.Start(Info(argumentos)), destino = IO.File.Create(archivo)
+        Using proc = Process.Start(Info(argumentos))
             Dim error_ = proc.StandardError.ReadToEndAsync()
-            Dim copia = proc.StandardOutput.BaseStream.CopyToAsync(destino)
-            Esperar(proc)
-            copia.Wait()
+            Using destino = IO.File.Create(archivo)
+                Dim copia = proc.StandardOutput.BaseStream.CopyToAsync(destino)
+                Esperar(proc)
+                copia.Wait()
+            End Using
+            If proc.ExitCode <> 0 Then
+                IO.File.Delete(archivo)
+                Throw New IO.IOException(error_.Result.Trim())
+            End If
         End Using
     End Sub
 

@@ -50,8 +50,8 @@ Public Module ServicioRemoto
     ' El servidor pidió el código que le mandaron al correo para ingresar
     Private _faltaCodigo As Boolean = False
     ''' <summary>
-    ''' Filled only by IngresarAsync. After a restart it stays empty, and FichaActual then falls
-    ''' back to decrypting the stored copy.
+    ''' Filled by IngresarAsync and ResumenAsync. Until then FichaActual falls back to decrypting
+    ''' the stored copy.
     ''' </summary>
     Private _ficha As String = ""          ' ficha viva mientras dure el programa
     Private _codigo As String = ""
@@ -634,8 +634,8 @@ Public Module ServicioRemoto
         ' Failures throw FalloRemoto; Latido forgets the ficha on a 401.
         Dim respuesta As String = Await Pedir("/api/pc/resumen", cuerpo)
 
-        ' Does not fill _ficha, so FichaActual keeps decrypting the stored copy. The email comes
-        ' from the saved state.
+        ' As after a sign-in, the live ficha is the one used. The email comes from the saved state.
+        _ficha = ficha
         _sesion = New SesionRemota() With {
             .Nombre = Json.Texto(respuesta, "nombre"),
             .Rol = Json.Texto(respuesta, "rol"),

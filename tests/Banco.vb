@@ -16,4 +16,11 @@ Friend Module Banco
         Return _equipos
     End Function
 
+    ' Cambia una línea clave=valor del propiedades.txt de un equipo de la copia.
+    Public Sub Cambiar(serie As String, clave As String, valor As String)
+        Dim archivo = IO.Path.Combine(Equipos(), serie, "propiedades.txt")
+        IO.File.WriteAllLines(archivo, IO.File.ReadAllLines(archivo).
+            Select(Function(l) If(l.StartsWith(clave & "="), clave & "=" & valor, l)).ToArray())
+    End Sub
+
 End Module

@@ -108,10 +108,4 @@ Public Class EquiposTests
     End Sub
 
     ' Cambia una línea clave= del propiedades.txt de un equipo de la copia.
-    Private Sub Cambiar(serie As String, clave As String, valor As String)
-        Dim archivo = IO.Path.Combine(Banco.Equipos(), serie, "propiedades.txt")
-        IO.File.WriteAllLines(archivo, IO.File.ReadAllLines(archivo).
-            Select(Function(l) If(l.StartsWith(clave & "="), clave & "=" & valor, l)).ToArray())
-    End Sub
-
 End Class

@@ -20,6 +20,20 @@ Public Class PantallaTests
     End Sub
 
     <Fact>
+    Public Sub CapturarSinAutorizarLanzaElErrorDeAdbYNoDejaArchivo()
+        Banco.Cambiar("ACX200A1B2C3", "estado", "unauthorized")
+        Try
+            Dim e As New Equipo With {.Serie = "ACX200A1B2C3", .Modelo = "X200 Pro"}
+            Dim antes = IO.Directory.GetFiles(Ajustes.CarpetaDe(e)).Length
+            Dim ex = Assert.Throws(Of IO.IOException)(Sub() ServicioPantalla.Capturar(e))
+            Assert.StartsWith("error: device unauthorized", ex.Message)
+            Assert.Equal(antes, IO.Directory.GetFiles(Ajustes.CarpetaDe(e)).Length)
+        Finally
+            Banco.Cambiar("ACX200A1B2C3", "estado", "device")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AbrirGrabaConLasOpcionesDeConfigurar()
         Call New Preferencias With {.Resolucion = 1280, .GrabarAudio = True, .MostrarToques = True, .FormatoVideo = "mkv"}.Guardar()
         Dim e As New Equipo With {.Serie = "ORB5NOVA7788", .Modelo = "Orbita Nova 5"}

@@ -56,6 +56,9 @@ Public Class RemotoTests : Implements IDisposable
         ServicioRemoto.Activar(True)
         Await Esperar(Function() ServicioRemoto.EnSesion)
         Assert.Equal("Clínica Andina", ServicioRemoto.Sesion.Cliente)
+        ' Dejar de recordarla borra la copia guardada, no la sesión de esta corrida.
+        ServicioRemoto.RecordarAhora(False)
+        Assert.Equal({"remoto-1", "remoto-2"}, (Await ServicioRemoto.EquiposAsync()).Select(Function(e) e.Serie))
     End Function
 
     <Fact>
