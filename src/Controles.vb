@@ -208,7 +208,9 @@ Public Class CampoTexto
             ' The font is applied to the current box right away; CrearCaja also calls Letra, so a
             ' later rebuild keeps the setting.
             _mono = value
+            Dim anterior = _caja.Font
             _caja.Font = Letra()
+            anterior.Dispose()
         End Set
     End Property
 
@@ -283,7 +285,9 @@ Public Class CampoTexto
             ' The old box is removed and disposed before the new one is made, so there is only
             ' ever one inner box in Controls.
             Controls.Remove(_caja)
+            Dim letraAnterior = _caja.Font
             _caja.Dispose()
+            letraAnterior.Dispose()
         End If
         If _multilinea Then
             _caja = New CajaLarga

@@ -183,7 +183,9 @@ Friend Module Dibujo
         ' the Min and Max below keep the rectangle valid if the transform flips an axis, but the
         ' result is a true axis-aligned box only when the transform has no rotation or shear.
         Dim p As PointF() = New PointF() {New PointF(zona.Left, zona.Top), New PointF(zona.Right, zona.Bottom)}
-        g.Transform.TransformPoints(p)
+        Using transformacion = g.Transform
+            transformacion.TransformPoints(p)
+        End Using
         ' CInt rounds halves to even. A world box (10, 20, 100, 16) at scale 1.25 maps to corners
         ' (12.5, 25) and (137.5, 45), which gives x 12, a right edge of 138 and a 126 x 20
         ' rectangle.
@@ -203,6 +205,7 @@ Friend Module Dibujo
         g.ResetTransform()
         TextRenderer.DrawText(g, texto, f, r, tinta, modo)
         g.Transform = transformacion
+        transformacion.Dispose()
     End Sub
 
     ' Texto fisicamente nitido de una sola linea, centrado en vertical en el rectangulo.

@@ -92,6 +92,8 @@ Partial Public Class FrmConfigurar
             Sub(o, a) PintarTarjeta(CType(o, Panel), a)
         pag.Controls.Add(Me._panelDetalleRemoto)
         Me._nuevas.Add(Me._panelDetalleRemoto)
+        ' The new panel is empty, so the next RefrescarRemoto fills it whatever the situation.
+        Me._detalleArmado = ""
         ' Clips the card to rounded corners. The Region is fixed-size, so it must be rebuilt
         ' whenever the height changes, as RefrescarRemoto does.
         Using rr As GraphicsPath = Dibujo.Redondeado(
@@ -149,7 +151,9 @@ Partial Public Class FrmConfigurar
         Me._tarjetaRemota.SetBounds(Em(24), Em(78), Em(652), Em(altoTarjeta))
         Using rr As GraphicsPath = Dibujo.Redondeado(
                     New RectangleF(0, 0, Em(652), Em(altoTarjeta)), 10.0F * Me._escala)
+            Dim anterior = Me._tarjetaRemota.Region
             Me._tarjetaRemota.Region = New Region(rr)
+            anterior?.Dispose()
         End Using
         Me._tarjetaRemota.Invalidate()
         ' Status and steps are shown while there is a request or a session. Details are shown when

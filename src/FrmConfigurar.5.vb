@@ -179,7 +179,7 @@ Partial Public Class FrmConfigurar
         btnCancelar.Centrado = True
         btnCancelar.SetBounds(Em(666), Em(12), Em(100), Em(36))
 
-        btnRestablecer.SetBounds(Em(AltoPasosRemoto), Em(12), Em(200), Em(36))
+        btnRestablecer.SetBounds(Em(20), Em(12), Em(200), Em(36))
         btnRestablecer.Text = "Restablecer valores"
         btnRestablecer.Simbolo = Simbolo.Actualizar
         btnRestablecer.Borde = True

@@ -1058,7 +1058,7 @@ Public Class FrmEquipo
         Dim altoVideo = CInt(604 * esc)
 
         ' El marco, centrado en el espacio que dejan los botones de abajo.
-        Dim altoDisponible = Math.Max(anchoVideo, pnlEscena.Height - CInt(32 * esc) - anchoGrupo1)
+        Dim altoDisponible = Math.Max(CInt(80 * esc), pnlEscena.Height - CInt(32 * esc) - anchoGrupo1)
         Dim anchoDisponible = Math.Max(CInt(80 * esc), pnlEscena.Width - CInt(32 * esc))
         Dim esMarco = Math.Min(1.0F, Math.Min(altoDisponible / CSng(altoVideo), anchoDisponible / CSng(anchoVideo)))
         Dim anchoMarco = CInt(anchoVideo * esMarco)

@@ -1003,6 +1003,13 @@ Public Class FrmInstalar
             If turno <> _turno OrElse Me.IsDisposed Then Exit Function
             _caso = Caso.Falla
             MostrarAviso(TipoAviso.Rojo, "No se pudo revisar el archivo.", ex.Message)
+            ' A file rejected before the other devices' review started leaves their rows blank.
+            If _apk Is Nothing Then
+                For Each f In _filas
+                    f.Texto = ""
+                Next
+                lstOtros.Invalidate()
+            End If
         Finally
             ' Only the current review restores controls. «Cambiar…» stays disabled if an install
             ' is running.

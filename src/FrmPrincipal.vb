@@ -469,7 +469,7 @@ Public Class FrmPrincipal
         Dim abierta = OwnedForms.OfType(Of FrmEquipo)().FirstOrDefault(Function(v) v.Serie = eq.Serie)
         If abierta IsNot Nothing Then
             ' Restores a minimized window before activating it.
-            abierta.WindowState = FormWindowState.Normal
+            If abierta.WindowState = FormWindowState.Minimized Then abierta.WindowState = FormWindowState.Normal
             abierta.Activate()
             Return abierta
         End If
@@ -692,7 +692,7 @@ Public Class FrmPrincipal
         }
         menuIcono.Items.Add(MenuClaro.Opcion("Abrir", Simbolo.Pantalla, Dibujo.Azul, Sub(o, a) MostrarVentana()))
         menuIcono.Items.Add(MenuClaro.Opcion("Abrir carpeta de archivos", Simbolo.Carpeta, Dibujo.Azul,
-            Sub(o, a) Process.Start(Ajustes.CarpetaArchivos)))
+            Sub(o, a) btnCarpeta_Click(o, a)))
         menuIcono.Items.Add(New ToolStripSeparator() With {.AutoSize = False, .Height = 11})
         menuIcono.Items.Add(MenuClaro.Opcion("Salir", Simbolo.Cerrar, Dibujo.Azul, Sub(o, a) Close()))
         ' Keeps the tray menu's width in step with the DPI scale.
@@ -1213,8 +1213,8 @@ Public Class FrmPrincipal
 
     ''' <summary>Muestra el texto de ayuda del buscador mientras está vacío.</summary>
     Private Sub MostrarMarcador()
-        ' The hint is shown only when the box is empty and unfocused, in the muted color.
-        If txtBuscar.Text = "" AndAlso Not txtBuscar.Focused Then
+        ' The hint is shown only when the box is empty or blank and unfocused, in the muted color.
+        If txtBuscar.Text.Trim() = "" AndAlso Not txtBuscar.Focused Then
             txtBuscar.ForeColor = Dibujo.Tinta3
             txtBuscar.Text = MarcaBuscador
         End If

@@ -103,6 +103,12 @@ Public Class ListaAplicaciones
         Invalidate()
     End Sub
 
+    Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
+        MyBase.OnMouseLeave(e)
+        _encima = -1
+        Invalidate()
+    End Sub
+
     Protected Overrides Sub OnMouseClick(ByVal e As MouseEventArgs)
         MyBase.OnMouseClick(e)
         Dim fila As Integer = FilaDe(e.Y)

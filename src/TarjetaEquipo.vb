@@ -133,6 +133,9 @@ Public Class TarjetaEquipo
                 g.FillPath(relleno, ficha)
             End Using
 
+            ' Reset on every paint, so the help area exists only while the current device still
+            ' needs authorization.
+            _zonaAyuda = RectangleF.Empty
             If _equipo Is Nothing Then
                 Using marco As New Pen(Dibujo.LineaFicha)
                     g.DrawPath(marco, ficha)
@@ -147,9 +150,6 @@ Public Class TarjetaEquipo
             ' Si falta autorizar, la razón y cómo desbloquearlo van en la banda
             ' del pie, dentro de la tarjeta.
             Dim basePie = h - 30
-            ' Reset on every paint, so the help area exists only while the current device still
-            ' needs authorization.
-            _zonaAyuda = RectangleF.Empty
             If autorizacion Then
                 ' Clipping to the rounded path makes the band's fill follow the bottom corners.
                 ' Restore removes the clip before anything else is drawn.

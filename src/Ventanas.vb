@@ -10,6 +10,8 @@ Module Ventanas
     Private Const GWL_STYLE As Integer = -16
     Private Const WS_CHILD As Integer = &H40000000
     Private Const WS_POPUP As Integer = &H80000000
+    Private Const WS_CAPTION As Integer = &HC00000
+    Private Const WS_THICKFRAME As Integer = &H40000
     Private Const WM_CLOSE As Integer = 16
 
     <DllImport("user32.dll")>
@@ -56,9 +58,9 @@ Module Ventanas
 
     '''Pone la ventana adentro de otra, sin barra de titulo ni borde.
     Public Sub Incrustar(ventana As IntPtr, contenedor As IntPtr)
-        ' Not binds tighter than And, and And tighter than Or, so the popup bit is cleared and
-        ' then the child bit set, before reparenting.
-        SetWindowLong(ventana, GWL_STYLE, GetWindowLong(ventana, GWL_STYLE) And Not WS_POPUP Or WS_CHILD)
+        ' Not binds tighter than And, and And tighter than Or, so the popup, caption and frame bits
+        ' are cleared and then the child bit set, before reparenting.
+        SetWindowLong(ventana, GWL_STYLE, GetWindowLong(ventana, GWL_STYLE) And Not (WS_POPUP Or WS_CAPTION Or WS_THICKFRAME) Or WS_CHILD)
         SetParent(ventana, contenedor)
     End Sub
 

@@ -264,6 +264,8 @@ Public Class VisorRemoto
     'empieza la grabación directo al archivo. Devuelve la ruta con la extensión
     'de lo que graba el navegador (.mp4 o .webm).
     Public Async Function EmpezarGrabacionAsync(rutaSinExtension As String) As Task(Of String)
+        ' A recording already running is stopped and its file closed first.
+        If _grabacion IsNot Nothing Then Await DetenerGrabacionAsync()
         Dim extension = ""
         If Not _web.IsDisposed AndAlso _web.CoreWebView2 IsNot Nothing Then
             'MP4 (H.264) lo abre cualquier reproductor; si el navegador no lo soporta, se graba WebM.
