@@ -57,7 +57,11 @@ Partial Public Class FrmConfigurar
                     "Aplicaciones del cliente que se manejan desde Soporte Móvil.")
 
         ' A new list is made on each build and registered in _nuevas, so a later LimpiarPagina
-        ' detaches it without disposing it.
+        ' detaches it without disposing it; the list of an earlier build is disposed here.
+        If _listaApps IsNot Nothing Then
+            _nuevas.Remove(_listaApps)
+            _listaApps.Dispose()
+        End If
         _listaApps = New ListaAplicaciones()
         _listaApps.SetBounds(Em(24), Em(78), Em(652), Em(196))
         pagina.Controls.Add(_listaApps)
