@@ -169,11 +169,12 @@ Friend Module Dibujo
         ' The text is measured in device pixels with the enlarged font, then divided back to world
         ' units: a word 50 px wide at factor 1.25 returns 40. The width comes back in whole device
         ' pixels, so results step in units of 1/esc (0.8 at 125%).
-        Dim s As Size = TextRenderer.MeasureText(g, texto, FuenteEscalada(f, esc), New Size(4096, 4096), TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
+        Dim fuente As Font = FuenteEscalada(f, esc)
+        Dim s As Size = TextRenderer.MeasureText(g, texto, fuente, New Size(4096, 4096), TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
         ' Mono deja fuera los espacios del final, que GDI cuenta: se miden entre dos letras.
         Dim espacios As Integer = texto.Length - texto.TrimEnd(" "c).Length
         If espacios > 0 AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then _
-            s.Width += TextRenderer.MeasureText(g, "x" & New String(" "c, espacios) & "x", FuenteEscalada(f, esc)).Width - TextRenderer.MeasureText(g, "xx", FuenteEscalada(f, esc)).Width
+            s.Width += TextRenderer.MeasureText(g, "x" & New String(" "c, espacios) & "x", fuente).Width - TextRenderer.MeasureText(g, "xx", fuente).Width
         Return s.Width / esc
     End Function
 
