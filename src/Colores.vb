@@ -47,7 +47,7 @@ Friend Class Colores
     Public Shared ReadOnly Borde2 As Color = Color.FromArgb(207, 216, 222)
     Public Shared ReadOnly Linea As Color = Color.FromArgb(238, 241, 243)
     Public Shared ReadOnly Cabecera As Color = Color.FromArgb(250, 251, 252)
-    Public Shared ReadOnly Apagagado As Color = Color.FromArgb(180, 190, 196)
+    Public Shared ReadOnly Apagado As Color = Color.FromArgb(180, 190, 196)
     Public Shared ReadOnly Verde As Color = Color.FromArgb(27, 127, 51)
     Public Shared ReadOnly VerdeFondo As Color = Color.FromArgb(227, 243, 231)
     Public Shared ReadOnly Neutro As Color = Color.FromArgb(95, 94, 90)

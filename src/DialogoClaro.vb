@@ -361,7 +361,7 @@ Public Class DialogoClaro
                 fondo = Color.FromArgb(240, 249, 242) : cerco = Color.FromArgb(191, 224, 199)
                 tinta = Color.FromArgb(29, 90, 44) : cual = Simbolo.Correcto
             Case TipoAviso.Ambar
-                fondo = Color.FromArgb(255, 248, 234) : cerco = Color.FromArgb(241, 210, 155)
+                fondo = Color.FromArgb(255, 248, 234) : cerco = Colores.AmbarBorde
                 tinta = Color.FromArgb(107, 67, 0) : cual = Simbolo.Alerta
             Case TipoAviso.Rojo
                 fondo = Color.FromArgb(253, 243, 242) : cerco = Color.FromArgb(240, 198, 194)

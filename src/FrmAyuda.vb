@@ -466,7 +466,7 @@ Public Class FrmAyuda
             punto = Color.FromArgb(35, 160, 71)
         Else
             fondo = Color.FromArgb(255, 248, 234)
-            linea = Color.FromArgb(241, 210, 155)
+            linea = Colores.AmbarBorde
             tinta = Color.FromArgb(107, 67, 0)
             punto = Color.FromArgb(224, 154, 20)
         End If

@@ -29,7 +29,7 @@ Partial Public Class FrmConfigurar
 		Dim fondo As Color, borde As Color, tinta As Color
 		If esperando Then
 			fondo = Color.FromArgb(255, 248, 234)
-			borde = Color.FromArgb(241, 210, 155)
+			borde = Colores.AmbarBorde
 			tinta = Color.FromArgb(107, 67, 0)
 		Else
 			fondo = Color.FromArgb(240, 249, 242)

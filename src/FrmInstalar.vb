@@ -484,7 +484,7 @@ Public Class FrmInstalar
                 signo = Simbolo.Correcto
             Case TipoAviso.Ambar
                 relleno = Color.FromArgb(&HFF, &HF8, &HEA)
-                borde = Color.FromArgb(&HF1, &HD2, &H9B)
+                borde = Colores.AmbarBorde
                 texto = Color.FromArgb(&H6B, &H43, 0)
                 tinta = Dibujo.AmbarTinta
                 signo = Simbolo.Alerta
@@ -628,7 +628,7 @@ Public Class FrmInstalar
                 "Versión más nueva", "Se actualiza y conserva los datos."),
             Tuple.Create("Reinstalar", Dibujo.AzulClaro, Dibujo.AzulTinta,
                 "Misma versión", "Se vuelve a instalar; conserva los datos."),
-            Tuple.Create("No", Dibujo.NeutroFondo, Color.FromArgb(&H5F, &H5E, &H5A),
+            Tuple.Create("No", Dibujo.NeutroFondo, Colores.Neutro,
                 "Versión más antigua", "No se instala: no se baja de versión."),
             Tuple.Create("Cuidado", Color.FromArgb(&HFB, &HE8, &HE6), Dibujo.Rojo,
                 "Firma distinta", "Solo si marca «Entiendo que se perderán los datos no enviados»: " &

@@ -333,17 +333,17 @@ Public Class FrmPrincipal
         btnAyuda_Click(sender, e)
     End Sub
 
-    Private Sub MostrarVacia(si As Boolean,
+    Private Sub MostrarVacia(mostrar As Boolean,
                              Optional titulo As String = "",
                              Optional texto As String = "")
-        If si AndAlso _vacia Is Nothing Then
+        If mostrar AndAlso _vacia Is Nothing Then
             _vacia = New TarjetaVacia
             ' From the placeholder, "connect" opens the connect-by-IP dialog and "help" opens
             ' help, the same as the side buttons.
             AddHandler _vacia.PedirConectar, Sub(o, a) btnWifi_Click(o, a)
             AddHandler _vacia.PedirAyuda, Sub(o, a) btnAyuda_Click(o, a)
             pnlLista.Controls.Add(_vacia)
-        ElseIf Not si AndAlso _vacia IsNot Nothing Then
+        ElseIf Not mostrar AndAlso _vacia IsNot Nothing Then
             pnlLista.Controls.Remove(_vacia)
             ' The placeholder is disposed rather than hidden, so the next empty state builds a new
             ' one.
@@ -759,10 +759,10 @@ Public Class FrmPrincipal
         ' The separator appears only when both names are present. For example, with no client name
         ' the pill shows just the machine name.
         Dim sep = If(_cliente <> "" AndAlso _pc <> "", "  ·  ", "")
-        Dim texto As Single = Dibujo.Medir(g, _cliente, negrita) + Dibujo.Medir(g, sep, normal) + Dibujo.Medir(g, _pc, normal)
+        Dim anchoTexto As Single = Dibujo.Medir(g, _cliente, negrita) + Dibujo.Medir(g, sep, normal) + Dibujo.Medir(g, _pc, normal)
         ' Pill width is the text width plus fixed padding. The icon sits 12 in, the text starts 12
         ' + 18 + 9 = 39 in, and the rest is right padding.
-        Dim pastilla As New RectangleF(246, 12, 30 + texto + 12, 36)
+        Dim pastilla As New RectangleF(246, 12, 30 + anchoTexto + 12, 36)
         Dibujo.Caja(g, pastilla, Color.FromArgb(31, 255, 255, 255), Color.FromArgb(51, 255, 255, 255), 8)
         Dibujo.Pintar(g, Simbolo.Edificio, pastilla.X + 12, pastilla.Y + 9, Color.White)
         Dim x As Single = pastilla.X + 12 + 18 + 9
@@ -948,7 +948,7 @@ Public Class FrmPrincipal
         ' Width of the side menu, the given number of 574-unit cards and the margins, plus a
         ' scrollbar and the 6-pixel border. At 100%, one column needs 840 pixels plus the
         ' scrollbar width plus 6.
-        Return CInt((252 + 574 * cuantas + MargenContenido - 14) * Escala) + SystemInformation.VerticalScrollBarWidth + 6
+        Return CInt((252 + TarjetaEquipo.Ancho * cuantas + MargenContenido - 14) * Escala) + SystemInformation.VerticalScrollBarWidth + 6
     End Function
 
     Private Sub FrmPrincipal_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -1012,7 +1012,7 @@ Public Class FrmPrincipal
             Dim alto As Single = Math.Max(CSng(minimo), Math.Min(AltoDeFilas(cuantas, 3), CSng(disponible)))
             If _vacia IsNot Nothing Then
                 ' The placeholder card asks for a fixed 230 units instead of card rows.
-                alto = Math.Max(minimo, Math.Min(CInt(230 * Escala), disponible))
+                alto = Math.Max(minimo, Math.Min(CInt(TarjetaVacia.Alto * Escala), disponible))
             End If
             ' MinimumSize counts the whole window, so the frame difference is subtracted to get
             ' the lowest client height allowed.
@@ -1100,12 +1100,12 @@ Public Class FrmPrincipal
         Dim ancho As Integer = ClientSize.Width - 6
         Dim altoEncabezado As Integer = CInt(60 * Escala)
         Dim altoBarra As Integer = CInt(36 * Escala)
-        pnlEncabezado.SetBounds(3, 3, ancho, altoEncabezado)
-        pnlBarra.SetBounds(3, ClientSize.Height - altoBarra - 3, ancho, altoBarra)
+        pnlEncabezado.SetBounds(MargenBorde, MargenBorde, ancho, altoEncabezado)
+        pnlBarra.SetBounds(MargenBorde, ClientSize.Height - altoBarra - MargenBorde, ancho, altoBarra)
         pnlEncabezado.Invalidate()
         AcomodarBarra(ancho)
         Dim lateral As Integer = CInt(AnchoLateral * Escala)
-        pnlLateral.SetBounds(3, pnlEncabezado.Bottom, lateral, Math.Max(0, pnlBarra.Top - pnlEncabezado.Bottom))
+        pnlLateral.SetBounds(MargenBorde, pnlEncabezado.Bottom, lateral, Math.Max(0, pnlBarra.Top - pnlEncabezado.Bottom))
         AcomodarMenu()
         picIcono.SetBounds(CInt(18 * Escala), CInt(13 * Escala), CInt(34 * Escala), CInt(34 * Escala))
         lblTitulo.SetBounds(CInt(64 * Escala), CInt(9 * Escala), CInt(180 * Escala), CInt(21 * Escala))
@@ -1117,7 +1117,7 @@ Public Class FrmPrincipal
         Next
         Dim margen As Integer = CInt(MargenContenido * Escala)
         Dim izquierda As Integer = pnlLateral.Right + margen
-        Dim derecha As Integer = 3 + ancho - margen
+        Dim derecha As Integer = MargenBorde + ancho - margen
         Dim arriba As Integer = pnlEncabezado.Bottom
         lblSeccion.SetBounds(izquierda, arriba + CInt(14 * Escala), CInt(400 * Escala), CInt(32 * Escala))
         btnActualizar.SetBounds(derecha - btnActualizar.Width, arriba + CInt(26 * Escala), btnActualizar.Width, CInt(38 * Escala))
@@ -1133,8 +1133,8 @@ Public Class FrmPrincipal
         ' buttons.
         pnlSegmentos.SetBounds(pnlBuscador.Right + CInt(16 * Escala), filaBuscar - CInt(1 * Escala), AcomodarSegmentos(), CInt(38 * Escala))
         Dim inicioLista As Integer = filaBuscar + CInt(44 * Escala)
-        pnlLista.SetBounds(pnlLateral.Right, inicioLista, Math.Max(0, 3 + ancho - pnlLateral.Right), Math.Max(0, pnlBarra.Top - inicioLista))
-        Dim altoVacia As Integer = CInt(230 * Escala)
+        pnlLista.SetBounds(pnlLateral.Right, inicioLista, Math.Max(0, MargenBorde + ancho - pnlLateral.Right), Math.Max(0, pnlBarra.Top - inicioLista))
+        Dim altoVacia As Integer = CInt(TarjetaVacia.Alto * Escala)
         If _vacia IsNot Nothing Then
             ' The placeholder is at least 230 units tall. When that is taller than the list, the
             ' panel scrolls, so the scrollbar width is taken off.
@@ -1144,7 +1144,7 @@ Public Class FrmPrincipal
         ' An AutoScroll panel places children relative to the scrolled origin. Scrolling to the
         ' top while placing cards and restoring the offset afterwards keeps the layout and the
         ' user's scroll position.
-        Dim desplazado As Integer = 0 - pnlLista.AutoScrollPosition.Y
+        Dim desplazado As Integer = -pnlLista.AutoScrollPosition.Y
         pnlLista.SuspendLayout()
         pnlLista.AutoScrollPosition = Point.Empty
         Dim util As Integer = pnlLista.Width - margen - CInt(14 * Escala)
@@ -1252,7 +1252,7 @@ Public Class FrmPrincipal
         ' Inset by half a unit so the 1-unit outline falls inside the panel instead of being
         ' clipped.
         Dibujo.Caja(g, New RectangleF(0.5F, 0.5F, ancho - 1.5F, alto - 1.5F), Color.White, Dibujo.BordeBoton, 8)
-        Using pen As New Pen(Color.FromArgb(133, 146, 154), 1.6F)
+        Using pen As New Pen(Dibujo.Tinta3, 1.6F)
             ' A magnifier made of a circle and a short handle, vertically centered in the box.
             g.DrawEllipse(pen, 13.0F, alto / 2 - 6.5F, 9.0F, 9.0F)
             g.DrawLine(pen, 21.5F, alto / 2 + 1.5F, 25.0F, alto / 2 + 5.5F)

@@ -21,7 +21,7 @@ Friend Module Mensajes
     End Sub
 
     ''' <summary>
-    ''' With delicada True, which is the default, the AlertaDeNo icon is used and the flag is
+    ''' With delicada True, which is the default, the Octagono icon is used and the flag is
     ''' passed on to FrmMensaje. The result is True only when the dialog closes with OK.
     ''' </summary>
     Public Function Confirmar(dueno As IWin32Window, titulo As String, texto As String,

@@ -49,13 +49,13 @@ Module Program
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 
-        Dim acaso As Boolean
-        ' acaso is True only when this call created the mutex, which marks the first instance.
+        Dim esPrimera As Boolean
+        ' esPrimera is True only when this call created the mutex, which marks the first instance.
         ' The mutex is held until Main leaves the Using block.
-        Using vigilante As New Mutex(True, "Local\DortaRix.BriveRex", acaso)
+        Using vigilante As New Mutex(True, "Local\DortaRix.BriveRex", esPrimera)
             Using despertador As New EventWaitHandle(False, EventResetMode.AutoReset, SenalMostrar)
 
-                If Not acaso Then
+                If Not esPrimera Then
                     ' Ya hay otra instancia abierta: se le pide que se muestre.
                     AllowSetForegroundWindow(-1)
                     ' Setting the event wakes the callback registered in the running instance.

@@ -145,12 +145,12 @@ Public Class TarjetaEquipo
 
             Dim preparado = _equipo.Listo
             Dim wifi = _equipo.EsWifi
-            Dim autorizacion = _equipo.Estado = "unauthorized"
+            Dim sinAutorizar = _equipo.Estado = "unauthorized"
 
             ' Si falta autorizar, la razón y cómo desbloquearlo van en la banda
             ' del pie, dentro de la tarjeta.
             Dim basePie = h - 30
-            If autorizacion Then
+            If sinAutorizar Then
                 ' Clipping to the rounded path makes the band's fill follow the bottom corners.
                 ' Restore removes the clip before anything else is drawn.
                 Dim estado = g.Save()
@@ -159,7 +159,7 @@ Public Class TarjetaEquipo
                     g.FillRectangle(tinta, 1, basePie, w - 2, h - 1 - basePie)
                 End Using
                 g.Restore(estado)
-                Using marco As New Pen(Color.FromArgb(241, 210, 155))
+                Using marco As New Pen(Colores.AmbarBorde)
                     g.DrawLine(marco, 1, basePie, w - 1, basePie)
                 End Using
                 Dibujo.Pintar(g, Simbolo.Alerta, 16, basePie + 7, Dibujo.AmbarTinta)
@@ -185,38 +185,38 @@ Public Class TarjetaEquipo
 
             ' Readiness overrides the fallback label. A ready device reads "En línea" when remote
             ' and "Conectado" otherwise.
-            Dim estado2 = If(autorizacion, "Falta autorizar", "Sin conexión")
+            Dim textoEstado = If(sinAutorizar, "Falta autorizar", "Sin conexión")
             Dim remoto = _equipo.EsRemoto
             If preparado Then
-                estado2 = If(remoto, "En línea", "Conectado")
+                textoEstado = If(remoto, "En línea", "Conectado")
             End If
 
             ' Measured at the same size and bold weight used to write the label, so the pill fits
             ' the text exactly. The pill adds 26 units: the dot starts 9 in, the text starts 20
             ' in, and 6 remain after it. Example: a label 80 wide gives a pill 106 wide that ends
             ' 6 left of the refresh button.
-            Dim anc As Single = Dibujo.Medir(g, estado2, Dibujo.Fuente(12.5F, 700, "Segoe UI"))
-            Dim pildra As RectangleF = New RectangleF(actRect.X - 6 - (anc + 26), 23, anc + 26, 24)
+            Dim anchoEstado As Single = Dibujo.Medir(g, textoEstado, Dibujo.Fuente(12.5F, 700, "Segoe UI"))
+            Dim pildora As RectangleF = New RectangleF(actRect.X - 6 - (anchoEstado + 26), 23, anchoEstado + 26, 24)
 
             Dim estFondo As Color
             Dim estPunto As Color
             If preparado Then
                 estFondo = Dibujo.VerdeFondo
                 estPunto = Dibujo.VerdeTinta
-            ElseIf autorizacion Then
+            ElseIf sinAutorizar Then
                 estFondo = Dibujo.AmbarFondo
                 estPunto = Dibujo.AmbarTinta
             Else
                 estFondo = Dibujo.NeutroFondo
-                estPunto = Color.FromArgb(95, 94, 90)
+                estPunto = Colores.Neutro
             End If
 
-            Dibujo.Caja(g, pildra, estFondo, estFondo, 12)
+            Dibujo.Caja(g, pildora, estFondo, estFondo, 12)
             Using punto As New SolidBrush(estPunto)
-                g.FillEllipse(punto, pildra.X + 9, pildra.Y + 8.5F, 7, 7)
+                g.FillEllipse(punto, pildora.X + 9, pildora.Y + 8.5F, 7, 7)
             End Using
-            Dibujo.Escribir(g, estado2, 12.5F, FontStyle.Bold, estPunto,
-                            New RectangleF(pildra.X + 20, pildra.Y, pildra.Width - 20, pildra.Height),
+            Dibujo.Escribir(g, textoEstado, 12.5F, FontStyle.Bold, estPunto,
+                            New RectangleF(pildora.X + 20, pildora.Y, pildora.Width - 20, pildora.Height),
                             StringAlignment.Near)
 
             Dibujo.Pintar(g, Simbolo.Actualizar, actRect.X + 5, actRect.Y + 5, Dibujo.Tinta2)
@@ -241,11 +241,11 @@ Public Class TarjetaEquipo
 
             ' 3. Nombre y alcance: el nombre a la izquierda del alcance; el
             '    alcance manda y el nombre se adapta si el marco se encoge.
-            Dim ancho2 As Single = 70
+            Dim xNombre As Single = 70
             ' The name and the scope badge share the space between x 70 and 12 units before the
             ' pill. Example: w = 560, refresh at 396, pill 106 wide → pill X 284 → sitioNombre
             ' 202. A 40-wide badge leaves at most 154 for the name.
-            Dim sitioNombre As Single = pildra.X - 12 - ancho2
+            Dim sitioNombre As Single = pildora.X - 12 - xNombre
             Dim textoAlcance As String = If(remoto, "REMOTO", If(wifi, "WI-FI", "USB"))
             Dim fuenteAlcance = Dibujo.Fuente(11, 700, "Segoe UI")
             Dim fuenteNombre = Dibujo.Fuente(15.5F, 700, "Segoe UI")
@@ -254,11 +254,11 @@ Public Class TarjetaEquipo
             ' width plus 10.
             Dim wNombre As Single = Math.Max(0, Math.Min(Dibujo.Medir(g, _equipo.Nombre, fuenteNombre), sitioNombre - wAlcance - 8))
             Dibujo.Escribir(g, _equipo.Nombre, 15.5F, FontStyle.Bold, If(preparado, Dibujo.TintaFuerte, Dibujo.Tinta2),
-            New RectangleF(ancho2, 14, wNombre, 22), StringAlignment.Near)
+            New RectangleF(xNombre, 14, wNombre, 22), StringAlignment.Near)
 
             ' The badge is placed right after the name's clamped width, so a shortened name pulls
             ' the badge left with it.
-            Dim alcance As RectangleF = New RectangleF(ancho2 + wNombre + 6, 15, wAlcance, 20)
+            Dim alcance As RectangleF = New RectangleF(xNombre + wNombre + 6, 15, wAlcance, 20)
             Dim alcFondo = If(wifi, Dibujo.AzulClaro, Dibujo.NeutroFondo)
             Dim alcTinta = If(wifi, Dibujo.AzulTinta, Color.FromArgb(76, 84, 89))
             ' Remote takes priority over Wi-Fi for the badge, matching the text chosen for
@@ -275,32 +275,32 @@ Public Class TarjetaEquipo
             ' assigned after it, replaces both earlier texts.
             If wifi Then detalleSerie = _equipo.Serie.Split(":"c)(0) & " · sin cable"
             If remoto Then detalleSerie = If(_equipo.Modelo = "", "", _equipo.Modelo & " · ") & "por internet"
-            Dibujo.Escribir(g, detalleSerie, 12.5F, FontStyle.Regular, Dibujo.Tinta3, New RectangleF(ancho2, 37, Math.Max(0, sitioNombre), 18), StringAlignment.Near)
+            Dibujo.Escribir(g, detalleSerie, 12.5F, FontStyle.Regular, Dibujo.Tinta3, New RectangleF(xNombre, 37, Math.Max(0, sitioNombre), 18), StringAlignment.Near)
 
             ' 4. Grilla de datos: cuatro columnas; si falta autorizar, termina
             '    sobre la banda del pie.
-            Dim baseGrilla = If(autorizacion, basePie, h)
+            Dim baseGrilla = If(sinAutorizar, basePie, h)
             Using linea As New Pen(Dibujo.LineaDato)
                 g.DrawLine(linea, 1, 68, w - 1, 68)
                 ' The first column takes 1.25 of 4.25 parts and the other three split the rest
                 ' equally. At w = 560 the widths are about 164.7 and 131.8, so the dividers fall
                 ' near 164.7, 296.5 and 428.2.
-                Dim ancho3 = w * 1.25F / 4.25F
-                Dim ancho4 = (w - ancho3) / 3
+                Dim anchoPrimera = w * 1.25F / 4.25F
+                Dim anchoColumna = (w - anchoPrimera) / 3
                 For i = 0 To 2
-                    g.DrawLine(linea, ancho3 + ancho4 * i, 69, ancho3 + ancho4 * i, baseGrilla - 1)
+                    g.DrawLine(linea, anchoPrimera + anchoColumna * i, 69, anchoPrimera + anchoColumna * i, baseGrilla - 1)
                 Next
                 ' Android values stay blank until the device is ready, and Dato then shows a dash.
-                Dato(g, 0, ancho3, "Android", If(preparado, _equipo.Android, ""), If(preparado, _equipo.Compilacion, ""), False)
+                Dato(g, 0, anchoPrimera, "Android", If(preparado, _equipo.Android, ""), If(preparado, _equipo.Compilacion, ""), False)
                 If remoto Then
                     ' Remote devices show network name and IP directly, without the Wi-Fi checks
                     ' in PintarRed.
-                    Dato(g, ancho3, ancho4, "Red", _equipo.Red, _equipo.Ip, False)
+                    Dato(g, anchoPrimera, anchoColumna, "Red", _equipo.Red, _equipo.Ip, False)
                 Else
-                    PintarRed(g, ancho3, ancho4, preparado)
+                    PintarRed(g, anchoPrimera, anchoColumna, preparado)
                 End If
-                PintarEspacio(g, ancho3 + ancho4, ancho4, preparado)
-                PintarBateria(g, ancho3 + ancho4 * 2, ancho4, preparado)
+                PintarEspacio(g, anchoPrimera + anchoColumna, anchoColumna, preparado)
+                PintarBateria(g, anchoPrimera + anchoColumna * 2, anchoColumna, preparado)
             End Using
 
             Using marco As New Pen(Dibujo.LineaFicha)

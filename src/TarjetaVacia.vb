@@ -23,7 +23,7 @@ Public Class TarjetaVacia
     ''' Hit zones in control pixels, rebuilt on every paint; they stay empty until the first paint,
     ''' so clicks before then match nothing.
     ''' </summary>
-    Private _conectar, _ayuda As RectangleF
+    Private _zonaConectar, _zonaAyuda As RectangleF
     Private _titulo As String = "No hay equipos conectados"
     Private _texto As String = "Conecte un equipo Android con el cable USB para comenzar."
 
@@ -49,13 +49,13 @@ Public Class TarjetaVacia
         ' Dibujo.Preparar, so 960 px at a scale of 1.5 gives an = 640.
         Dim an = Width / esc
 
-        ' The content width is capped at 640 and centred; at an = 800 this gives margen = 640 and
+        ' The content width is capped at 640 and centred; at an = 800 this gives anchoCaja = 640 and
         ' x = 80.
-        Dim margen = Math.Min(an - 1, 640.0F)
-        Dim x = (an - margen) / 2
+        Dim anchoCaja = Math.Min(an - 1, 640.0F)
+        Dim x = (an - anchoCaja) / 2
 
         ' Cajita en blanco del área de dispositivos.
-        Dim caja As New RectangleF(x + 0.5F, 10, margen - 1, Alto - 20)
+        Dim caja As New RectangleF(x + 0.5F, 10, anchoCaja - 1, Alto - 20)
         Dibujo.Caja(g, caja, Color.White, Dibujo.LineaFicha, 12)
 
         ' Cuadrado del icono del teléfono.
@@ -69,25 +69,25 @@ Public Class TarjetaVacia
         g.Restore(est)
 
         ' Texto central.
-        Dibujo.Escribir(g, _titulo, 18, FontStyle.Bold, Dibujo.TintaFuerte, New RectangleF(x, 88, margen, 28), StringAlignment.Center)
-        Dibujo.Escribir(g, _texto, 13.5F, FontStyle.Regular, Dibujo.Tinta2, New RectangleF(x, 118, margen, 20), StringAlignment.Center)
+        Dibujo.Escribir(g, _titulo, 18, FontStyle.Bold, Dibujo.TintaFuerte, New RectangleF(x, 88, anchoCaja, 28), StringAlignment.Center)
+        Dibujo.Escribir(g, _texto, 13.5F, FontStyle.Regular, Dibujo.Tinta2, New RectangleF(x, 118, anchoCaja, 20), StringAlignment.Center)
 
         ' Fila inferior con la ayuda y el botón de conexión por IP.
         Using pen As New Pen(Dibujo.LineaDato)
-            g.DrawLine(pen, x, 156, x + margen, 156)
+            g.DrawLine(pen, x, 156, x + anchoCaja, 156)
         End Using
         Dim zonaAyuda As New RectangleF(x + 14, 166, 210, 34)
         Dibujo.Pintar(g, Simbolo.Pregunta, zonaAyuda.X, 171, Dibujo.Azul)
         Dibujo.Escribir(g, "¿No aparece su equipo?", 13.5F, FontStyle.Bold, Dibujo.Azul, New RectangleF(zonaAyuda.X + 30, zonaAyuda.Y, zonaAyuda.Width - 30, zonaAyuda.Height), StringAlignment.Near)
-        ' The button is right-aligned 14 units inside the box; when margen drops below 398 it
+        ' The button is right-aligned 14 units inside the box; when anchoCaja drops below 398 it
         ' starts to overlap the help zone, which spans x + 14 to x + 224.
-        Dim boton As New RectangleF(x + margen - 174, 166, 160, 34)
+        Dim boton As New RectangleF(x + anchoCaja - 174, 166, 160, 34)
         Dibujo.Caja(g, boton, Dibujo.Azul, Dibujo.Azul, 8)
         Dibujo.Escribir(g, "+  Conectar por IP", 13.5F, FontStyle.Bold, Color.White, boton, StringAlignment.Center)
 
         'Elementos cliqueables
-        _ayuda = New RectangleF(zonaAyuda.X * esc, zonaAyuda.Y * esc, zonaAyuda.Width * esc, zonaAyuda.Height * esc)
-        _conectar = New RectangleF(boton.X * esc, boton.Y * esc, boton.Width * esc, boton.Height * esc)
+        _zonaAyuda = New RectangleF(zonaAyuda.X * esc, zonaAyuda.Y * esc, zonaAyuda.Width * esc, zonaAyuda.Height * esc)
+        _zonaConectar = New RectangleF(boton.X * esc, boton.Y * esc, boton.Width * esc, boton.Height * esc)
     End Sub
 
     Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
@@ -95,9 +95,9 @@ Public Class TarjetaVacia
         If e.Button = MouseButtons.Left Then
             ' The button is tested first, so a click where the two zones overlap counts as a
             ' connect request.
-            If _conectar.Contains(e.X, e.Y) Then
+            If _zonaConectar.Contains(e.X, e.Y) Then
                 RaiseEvent PedirConectar(Me, EventArgs.Empty)
-            ElseIf _ayuda.Contains(e.X, e.Y) Then
+            ElseIf _zonaAyuda.Contains(e.X, e.Y) Then
                 RaiseEvent PedirAyuda(Me, EventArgs.Empty)
             End If
         End If
@@ -105,7 +105,7 @@ Public Class TarjetaVacia
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
         MyBase.OnMouseMove(e)
-        Cursor = If(_conectar.Contains(e.X, e.Y) OrElse _ayuda.Contains(e.X, e.Y), Cursors.Hand, Cursors.Default)
+        Cursor = If(_zonaConectar.Contains(e.X, e.Y) OrElse _zonaAyuda.Contains(e.X, e.Y), Cursors.Hand, Cursors.Default)
     End Sub
 
 End Class
