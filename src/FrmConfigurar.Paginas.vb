@@ -16,12 +16,12 @@ Partial Public Class FrmConfigurar
 		Dim panel = DirectCast(sender, Panel)
 		Dim g = e.Graphics
 		g.Clear(Colores.Fondo)
-		Dim dpiX = Dibujo.Preparar(g)
+		Dim escala = Dibujo.Preparar(g)
 		' The coordinates below use these units, the panel size divided by the factor that
 		' Dibujo.Preparar returns; for example, a panel 640 px wide with a factor of 1.25 gives
 		' ancho 512.
-		Dim ancho = panel.Width / dpiX
-		Dim alto = panel.Height / dpiX
+		Dim ancho = panel.Width / escala
+		Dim alto = panel.Height / escala
 
 		' Only the exact text "pendiente" counts as waiting; any other Situacion, including
 		' "aprobada", "sesion" or an empty one, takes the approved look and texts.
@@ -97,23 +97,23 @@ Partial Public Class FrmConfigurar
 
 	' La fecha en que se aprobó esta PC, leída de AprobadoEl: primero como
 	' «yyyy-MM-dd HH:mm:ss» en hora universal y, si no, en cualquier formato
-	' estándar. Lo que no se entienda se pinta tal cual.
+	' estándar. Lo que no se entienda se pinta texto cual.
 	Private Shared Function FechaDeAprobacion() As String
 		' Reads only ServicioRemoto.AprobadoEl; it needs no instance, which is why it is Shared.
-		Dim tal As String = ServicioRemoto.AprobadoEl
-		If tal = "" Then Return ""
+		Dim texto As String = ServicioRemoto.AprobadoEl
+		If texto = "" Then Return ""
 		Dim fecha As DateTime
 		' The exact form is read as universal time and turned into local time before formatting,
 		' so near midnight the day shown can differ from the stored one; in the custom format each
 		' "/" becomes the date separator of the current culture.
-		If DateTime.TryParseExact(tal, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture,
+		If DateTime.TryParseExact(texto, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture,
 								  DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal,
 								  fecha) Then Return fecha.ToLocalTime().ToString("dd/MM/yyyy")
 		' The fallback parse makes no time-zone change; text that neither parse accepts is
 		' returned unchanged and painted as is.
-		If DateTime.TryParse(tal, CultureInfo.InvariantCulture, DateTimeStyles.None, fecha) _
+		If DateTime.TryParse(texto, CultureInfo.InvariantCulture, DateTimeStyles.None, fecha) _
 			Then Return fecha.ToString("dd/MM/yyyy")
-		Return tal
+		Return texto
 	End Function
 
 	' La hilera de pasos del emparejamiento de la página Remoto: una viñeta
@@ -122,7 +122,7 @@ Partial Public Class FrmConfigurar
 		Dim panel = DirectCast(sender, Panel)
 		Dim g = e.Graphics
 		g.Clear(Colores.Fondo)
-		Dim dpiX = Dibujo.Preparar(g)
+		Dim escala = Dibujo.Preparar(g)
 
 		Dim pasos = {"Clave aceptada", "Aprobación del administrador", "Clave propia de la PC", "Sesión iniciada"}
 		Dim hechos = PasosHechos()
@@ -130,7 +130,7 @@ Partial Public Class FrmConfigurar
 		' Steps are laid out left to right from x = 2, all centred on half the panel height in
 		' logical units.
 		Dim x As Single = 2
-		Dim centroY = panel.Height / dpiX / 2
+		Dim centroY = panel.Height / escala / 2
 		' Each step takes a circle 18 wide, its label at x + 24, then x moves on by 24 + label
 		' width + 4, and a connector adds 18 more except after the last step; a label 100 wide
 		' moves the next step from 2 to 148.
@@ -205,11 +205,11 @@ Partial Public Class FrmConfigurar
 		' The panel is cleared before the check for Nothing, so without a session it stays plain
 		' white.
 		g.Clear(Color.White)
-		Dim dpiX = Dibujo.Preparar(g)
+		Dim escala = Dibujo.Preparar(g)
 		Dim sesion = ServicioRemoto.Sesion
 		If sesion Is Nothing Then Return
 
-		Dim alto = panel.Height / dpiX
+		Dim alto = panel.Height / escala
 		' Centres the 42-unit circle vertically; a panel 80 units high gives y = 19.
 		Dim y As Single = (alto - 42) / 2
 		Using pincel As New SolidBrush(Colores.AzulClaro)
@@ -234,7 +234,7 @@ Partial Public Class FrmConfigurar
 		Using lapiz As New Pen(Colores.Linea, 1)
 			' At alto - 0.5 the 1-unit stroke lands on the last row of the panel, with 18 units of
 			' margin at each side.
-			g.DrawLine(lapiz, 18, alto - 0.5F, panel.Width / dpiX - 18, alto - 0.5F)
+			g.DrawLine(lapiz, 18, alto - 0.5F, panel.Width / escala - 18, alto - 0.5F)
 		End Using
 	End Sub
 
@@ -246,11 +246,11 @@ Partial Public Class FrmConfigurar
 		Dim panel = DirectCast(sender, Panel)
 		Dim g = e.Graphics
 		g.Clear(Color.White)
-		Dim dpiX = Dibujo.Preparar(g)
+		Dim escala = Dibujo.Preparar(g)
 		' Leaves an 18-unit left margin and an 18-unit gap between the columns; the second column
 		' ends at the right edge, so a width of 600 gives anchoCol 282 and a second column that
 		' runs from 318 to 600.
-		Dim anchoCol = (panel.Width / dpiX - 36) / 2
+		Dim anchoCol = (panel.Width / escala - 36) / 2
 
 		Dim letraFila = Dibujo.Fuente(12.5F, 400, "Segoe UI")
 		' Las seis entradas con su estado ("si", "no" o "luego").
@@ -342,8 +342,7 @@ Partial Public Class FrmConfigurar
 		End Using
 	End Sub
 
-	' Construye, en orden, las páginas de la columna de secciones. Se llama
-	' de nuevo al traer una configuración para rehacerlas todas.
+	' Construye, en orden, las páginas de la columna de secciones.
 	Private Sub ConstruirSecciones()
 		' The list is emptied first so it holds only the controls of the current build; the pages
 		' are then built in this order.
@@ -383,14 +382,14 @@ Partial Public Class FrmConfigurar
 			.UseMnemonic = False,
 			.AutoEllipsis = True
 		}
-		etiquetaA.SetBounds(Em(24), Em(45), Em(652), Em(18))
+		etiquetaA.SetBounds(Em(24), Em(45), Em(Colores.AnchoTarjeta), Em(18))
 		pagina.Controls.Add(etiquetaA)
 		_nuevas.Add(etiquetaA)
 	End Sub
 
 	' Etiqueta en dos líneas (título y, debajo, ayuda pequeña) por dentro de una fila.
 	' El ancho es el del hueco libre, antes del control a la derecha.
-	Private Sub PonerEtiqueta(fila As Panel, titulo As String, ayuda As String, ancho As Single, Optional altoFila As Single = FilaRemoto)
+	Private Sub PonerEtiqueta(fila As Panel, titulo As String, ayuda As String, ancho As Single, Optional altoFila As Single = Colores.AltoFila)
 		Dim conAyuda = (ayuda <> "")
 		' La altura de la línea del título; sin ayuda, el título va centrado
 		' en la fila.
@@ -410,7 +409,7 @@ Partial Public Class FrmConfigurar
 		}
 		' ancho is in logical units; NuevaFila passes 292, and PonerInterruptor later widens these
 		' labels to 552.
-		etiquetaT.SetBounds(Em(18), Em(arriba), Em(ancho), Em(altoLinea))
+		etiquetaT.SetBounds(Em(Colores.RellenoLateral), Em(arriba), Em(ancho), Em(altoLinea))
 		fila.Controls.Add(etiquetaT)
 		_nuevas.Add(etiquetaT)
 
@@ -424,7 +423,7 @@ Partial Public Class FrmConfigurar
 				.UseMnemonic = False,
 				.AutoEllipsis = True
 			}
-			etiquetaA.SetBounds(Em(18), Em(30), Em(ancho), Em(17))
+			etiquetaA.SetBounds(Em(Colores.RellenoLateral), Em(30), Em(ancho), Em(17))
 			fila.Controls.Add(etiquetaA)
 			_nuevas.Add(etiquetaA)
 		End If
@@ -433,7 +432,7 @@ Partial Public Class FrmConfigurar
 	' Crea una fila de una tarjeta, la coloca debajo de las que ya hay y pone en
 	' ella su etiqueta. La línea que la separa de la de arriba la pinta la
 	' propia fila.
-	Private Function NuevaFila(tarjeta As Panel, primera As Boolean, titulo As String, Optional ayuda As String = "", Optional altoFila As Single = FilaRemoto) As Panel
+	Private Function NuevaFila(tarjeta As Panel, primera As Boolean, titulo As String, Optional ayuda As String = "", Optional altoFila As Single = Colores.AltoFila) As Panel
 		Dim fila As New Panel With {.BackColor = Color.White}
 		Dim alto = Em(altoFila)
 		Dim abajo As Integer = 0
@@ -444,7 +443,7 @@ Partial Public Class FrmConfigurar
 			abajo = Math.Max(abajo, encima.Bottom)
 		Next
 		fila.SetBounds(0, abajo, tarjeta.Width, alto)
-		PonerEtiqueta(fila, titulo, ayuda, 292, altoFila)
+		PonerEtiqueta(fila, titulo, ayuda, Colores.ColumnaEtiqueta, altoFila)
 		' The lambda keeps its own primera, so only a row created with True skips the separator
 		' line.
 		AddHandler fila.Paint, Sub(o, e) PintarLineaFila(DirectCast(o, Panel), e, primera)
@@ -460,29 +459,29 @@ Partial Public Class FrmConfigurar
 		Using lapiz As New Pen(Colores.Linea, 1)
 			' The line is drawn on the row's top edge, y = 0, with 18 logical units of margin at
 			' each side.
-			e.Graphics.DrawLine(lapiz, Em(18), 0, fila.Width - Em(18), 0)
+			e.Graphics.DrawLine(lapiz, Em(Colores.RellenoLateral), 0, fila.Width - Em(Colores.RellenoLateral), 0)
 		End Using
 	End Sub
 
 	' Coloca un control a la derecha de una fila, a 334 px, centrado en su
 	' altura, y lo guarda.
-	Private Sub PonerControl(fila As Panel, control As Control, Optional ancho As Single = 300, Optional alto As Single = 34, Optional altoFila As Single = FilaRemoto)
+	Private Sub PonerControl(fila As Panel, control As Control, Optional ancho As Single = Colores.AnchoCampo, Optional alto As Single = Colores.AltoCampo, Optional altoFila As Single = Colores.AltoFila)
 		Dim x As Single = 334
 		' The control gets 3 extra units on each side; with the defaults it spans x 331 to 637 and
 		' y 6 to 46, centred in a 52 row.
-		control.SetBounds(Em(x - 3), Em((altoFila - alto) / 2 - 3), Em(ancho + 6), Em(alto + 6))
+		control.SetBounds(Em(x - Colores.AltoHalo), Em((altoFila - alto) / 2 - Colores.AltoHalo), Em(ancho + 2 * Colores.AltoHalo), Em(alto + 2 * Colores.AltoHalo))
 		fila.Controls.Add(control)
 		_nuevas.Add(control)
 	End Sub
 
 	' El interruptor a la derecha de una fila; ensancha las etiquetas hasta
 	' justo antes de él.
-	Private Sub PonerInterruptor(fila As Panel, interruptor As Interruptor, Optional altoFila As Single = FilaRemoto)
+	Private Sub PonerInterruptor(fila As Panel, interruptor As Interruptor, Optional altoFila As Single = Colores.AltoFila)
 		' Only labels already in the row are widened, so the switch must be added after
 		' PonerEtiqueta, which NuevaFila does; the labels then run from 18 to 570, before the
 		' switch at 594 to 634.
 		For Each etiqueta As Label In fila.Controls.OfType(Of Label)()
-			etiqueta.Width = Em(552)
+			etiqueta.Width = Em(Colores.ColumnaEtiquetaInterruptor)
 		Next
 		interruptor.SetBounds(Em(594), Em((altoFila - 22) / 2), Em(40), Em(22))
 		fila.Controls.Add(interruptor)
@@ -495,7 +494,7 @@ Partial Public Class FrmConfigurar
 		' The card starts at y 78 with the height of one row, and each build sets its Height
 		' afterward, because adding rows does not grow the card: seven rows of 52 give General its
 		' 364, and four give Audio its 208.
-		tarjeta.SetBounds(Em(24), Em(78), Em(652), Em(FilaRemoto))
+		tarjeta.SetBounds(Em(24), Em(78), Em(Colores.AnchoTarjeta), Em(Colores.AltoFila))
 		AddHandler tarjeta.Paint, Sub(o, e) PintarTarjeta(DirectCast(o, Panel), e)
 		pagina.Controls.Add(tarjeta)
 		_nuevas.Add(tarjeta)
@@ -521,10 +520,10 @@ Partial Public Class FrmConfigurar
 	' iniciar junto al reloj; abajo, exportar e importar la configuración.
 
 	Private Sub ConstruirGeneral()
-		Dim g = pagGeneral
-		LimpiarPagina(g)
-		PonerTitulo(g, "General", "Lo básico del programa y de la lista de equipos.")
-		Dim tarjeta = NuevaTarjeta(g)
+		Dim pagina = pagGeneral
+		LimpiarPagina(pagina)
+		PonerTitulo(pagina, "General", "Lo básico del programa y de la lista de equipos.")
+		Dim tarjeta = NuevaTarjeta(pagina)
 		tarjeta.Height = Em(364)
 
 		Dim filaC = NuevaFila(tarjeta, True, "Cliente")
@@ -536,7 +535,7 @@ Partial Public Class FrmConfigurar
 		' The text box narrowed to 208 spans 331 to 545, and the button at 550, 84 wide, ends at
 		' 634 in line with the switches; the SetBounds below replaces the position that NuevoBoton
 		' gave it.
-		PonerControl(filaCarp, _cajaCarpeta, 208)
+		PonerControl(filaCarp, _cajaCarpeta, Colores.AnchoCampoCambiar)
 		_btnCambiarCarpeta = NuevoBoton(filaCarp, "Cambiar", Simbolo.Carpeta, 340, 8)
 		_btnCambiarCarpeta.SinIcono = True
 		_btnCambiarCarpeta.SetBounds(Em(550), Em(8), Em(84), Em(34))
@@ -567,20 +566,20 @@ Partial Public Class FrmConfigurar
 		PonerInterruptor(filaOculto, _interOculto)
 
 		' Abajo, fuera de la tarjeta: guardar o traer la configuración.
-		_btnExportar2 = NuevoBoton(g, "Exportar configuración", Simbolo.Subir, 24, 456)
+		_btnExportar2 = NuevoBoton(pagina, "Exportar configuración", Simbolo.Subir, 24, 456)
 		_btnExportar2.SetBounds(Em(24), Em(456), Em(200), Em(36))
 		AddHandler _btnExportar2.Click, Sub(o, a) Exportar()
-		_btnImportar2 = NuevoBoton(g, "Importar configuración", Simbolo.Traer, 24, 456)
+		_btnImportar2 = NuevoBoton(pagina, "Importar configuración", Simbolo.Traer, 24, 456)
 		_btnImportar2.SetBounds(Em(234), Em(456), Em(200), Em(36))
 		AddHandler _btnImportar2.Click, Sub(o, a) Importar()
 	End Sub
 
 	' ===== Equipo ========================================================
 	Private Sub ConstruirEquipo()
-		Dim g = pagEquipo
-		LimpiarPagina(g)
-		PonerTitulo(g, "Equipo", "Cómo se comporta el equipo Android mientras se le da soporte.")
-		Dim tarjeta = NuevaTarjeta(g)
+		Dim pagina = pagEquipo
+		LimpiarPagina(pagina)
+		PonerTitulo(pagina, "Equipo", "Cómo se comporta el equipo Android mientras se le da soporte.")
+		Dim tarjeta = NuevaTarjeta(pagina)
 		tarjeta.Height = Em(260)
 
 		Dim textos = {"Mantener el equipo despierto", "Mostrar los toques en pantalla", "Apagar la pantalla del equipo mientras se controla", "Apagar la pantalla al cerrar", "Solo ver, sin controlar"}
@@ -603,10 +602,10 @@ Partial Public Class FrmConfigurar
 
 	' ===== Video =========================================================
 	Private Sub ConstruirVideo()
-		Dim g = pagVideo
-		LimpiarPagina(g)
-		PonerTitulo(g, "Video", "Calidad de la imagen que llega del equipo.")
-		Dim tarjeta = NuevaTarjeta(g)
+		Dim pagina = pagVideo
+		LimpiarPagina(pagina)
+		PonerTitulo(pagina, "Video", "Calidad de la imagen que llega del equipo.")
+		Dim tarjeta = NuevaTarjeta(pagina)
 		tarjeta.Height = Em(260)
 
 		_comboPerfil = New Desplegable
@@ -626,19 +625,19 @@ Partial Public Class FrmConfigurar
 		PonerControl(filaVideoCodec, _comboVideoCodec)
 
 		' A change of profile calls AplicarPerfil, while changes to resolution, bitrate or frame
-		' rate call MarcarPerfilNuevo; the codec drop-down has no handler here.
+		' rate call MarcarPerfil; the codec drop-down has no handler here.
 		AddHandler _comboPerfil.Cambiar, Sub(o, a) AplicarPerfil()
-		AddHandler _comboResolucion.Cambiar, Sub(o, a) MarcarPerfilNuevo()
-		AddHandler _comboBitrate.Cambiar, Sub(o, a) MarcarPerfilNuevo()
-		AddHandler _comboCuadros.Cambiar, Sub(o, a) MarcarPerfilNuevo()
+		AddHandler _comboResolucion.Cambiar, Sub(o, a) MarcarPerfil()
+		AddHandler _comboBitrate.Cambiar, Sub(o, a) MarcarPerfil()
+		AddHandler _comboCuadros.Cambiar, Sub(o, a) MarcarPerfil()
 	End Sub
 
 	' ===== Audio =========================================================
 	Private Sub ConstruirAudio()
-		Dim g = pagAudio
-		LimpiarPagina(g)
-		PonerTitulo(g, "Audio", "Sonido del equipo en la PC.")
-		Dim tarjeta = NuevaTarjeta(g)
+		Dim pagina = pagAudio
+		LimpiarPagina(pagina)
+		PonerTitulo(pagina, "Audio", "Sonido del equipo en la PC.")
+		Dim tarjeta = NuevaTarjeta(pagina)
 		tarjeta.Height = Em(208)
 
 		' Four rows of 52 give the card height of 208 set above; the switch goes in the first row

@@ -3,9 +3,9 @@ Partial Public Class FrmConfigurar
 
 #Region "Leer y mostrar"
 
-    Private Sub MostrarNuevo(p As Preferencias)
+    Private Sub MostrarPreferencias(p As Preferencias)
         ' Raised for the whole fill so that the profile combo is worked out only once, by the
-        ' MarcarPerfilNuevo call at the end, against the final three values.
+        ' MarcarPerfil call at the end, against the final three values.
         _cargando = True
         _comboResolucion.Valor = Convert.ToString(p.Resolucion)
         _comboBitrate.Valor = Convert.ToString(p.VideoMbps)
@@ -33,10 +33,10 @@ Partial Public Class FrmConfigurar
         _comboConservar.Valor = Convert.ToString(p.DiasConservar)
         _interOculto.Encendido = p.IniciarOculto
         _cargando = False
-        MarcarPerfilNuevo()
+        MarcarPerfil()
     End Sub
 
-    Private Function LeerNuevo() As Preferencias
+    Private Function LeerPreferencias() As Preferencias
         ' Numeric combos go through NumeroDe, so a blank or non-numeric choice is stored as 0
         ' rather than failing.
         Return New Preferencias With {
@@ -78,42 +78,42 @@ Partial Public Class FrmConfigurar
         Return lista.Valor
     End Function
 
-    Private Sub MarcarPerfilNuevo()
+    Private Sub MarcarPerfil()
         If _cargando Then Return
         ' Builds the same key the profile entries carry, resolution|bitrate|frames; for example
         ' 1080, 8 and 60 give "1080|8|60".
-        Dim registro = ValorDe(_comboResolucion) & "|" & ValorDe(_comboBitrate) & "|" & ValorDe(_comboCuadros)
-        Dim siguiente = _cargando
+        Dim clavePerfil = ValorDe(_comboResolucion) & "|" & ValorDe(_comboBitrate) & "|" & ValorDe(_comboCuadros)
+        Dim anterior = _cargando
         _cargando = True
         Dim marcado = ""
         ' Exact text match only: if no entry equals the key, marcado stays "" and the profile
         ' combo shows no profile, which is the custom case.
         For i = 0 To _comboPerfil.Cantidad - 1
-            If _comboPerfil.ValorEn(i) = registro Then
-                marcado = registro
+            If _comboPerfil.ValorEn(i) = clavePerfil Then
+                marcado = clavePerfil
                 Exit For
             End If
         Next
         ' Setting the value here would run AplicarPerfil again if its change event is wired to it;
         ' the flag set just before makes that call return.
         _comboPerfil.Valor = marcado
-        _cargando = siguiente
+        _cargando = anterior
     End Sub
 
     Private Sub AplicarPerfil()
         If _cargando Then Return
         Dim trozos = _comboPerfil.Valor.Split("|"c)
-        ' An empty or malformed choice, such as the "" set by MarcarPerfilNuevo, splits into one
+        ' An empty or malformed choice, such as the "" set by MarcarPerfil, splits into one
         ' piece and is ignored, so the three combos are left as they are.
         If trozos.Length <> 3 OrElse trozos(0) = "" Then Return
-        Dim siguiente = _cargando
+        Dim anterior = _cargando
         _cargando = True
         ' For "1280|4|30" this sets resolution 1280, bitrate 4 and frames 30, with the flag raised
-        ' so MarcarPerfilNuevo does not run between the three assignments.
+        ' so MarcarPerfil does not run between the three assignments.
         _comboResolucion.Valor = trozos(0)
         _comboBitrate.Valor = trozos(1)
         _comboCuadros.Valor = trozos(2)
-        _cargando = siguiente
+        _cargando = anterior
     End Sub
 
 #End Region
@@ -133,7 +133,7 @@ Partial Public Class FrmConfigurar
     End Sub
 
     ' Refresca la lista visible a partir de la biblioteca interna.
-    Private Sub MostrarAppsNuevo()
+    Private Sub MostrarAplicaciones()
         Dim nombres As New List(Of String)()
         Dim paquetes As New List(Of String)()
         For Each a In _aplicaciones
@@ -172,7 +172,7 @@ Partial Public Class FrmConfigurar
         End If
         ' Nada queda elegido, como las cajas vacías: la próxima se agrega en vez de reemplazar esta.
         _listaApps.Elegir(-1)
-        MostrarAppsNuevo()
+        MostrarAplicaciones()
         _cajaNombre.Text = ""
         _cajaPaquete.Text = ""
     End Sub
@@ -181,10 +181,10 @@ Partial Public Class FrmConfigurar
         Dim i = _listaApps.Indice
         If i < 0 OrElse i >= _aplicaciones.Count Then Return
         _aplicaciones.RemoveAt(i)
-        ' Deselecting first keeps MostrarAppsNuevo from highlighting the row that slid into the
+        ' Deselecting first keeps MostrarAplicaciones from highlighting the row that slid into the
         ' removed position.
         _listaApps.Elegir(-1)
-        MostrarAppsNuevo()
+        MostrarAplicaciones()
         _cajaNombre.Text = ""
         _cajaPaquete.Text = ""
     End Sub
@@ -238,7 +238,7 @@ Partial Public Class FrmConfigurar
             Try
                 ' Only the preferences built from the controls are written; the app catalogue, the
                 ' client, startup with Windows and the remote PC name are not part of the file.
-                LeerNuevo().Escribir(d.FileName)
+                LeerPreferencias().Escribir(d.FileName)
             Catch ex As Exception
                 Informar(ex)
             End Try
@@ -252,9 +252,9 @@ Partial Public Class FrmConfigurar
             If d.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
                 ' If reading the file throws, the window keeps its current values.
-                MostrarNuevo(Preferencias.Leer(d.FileName))
+                MostrarPreferencias(Preferencias.Leer(d.FileName))
                 ' _aplicaciones is not changed by the import; this only redraws the list.
-                MostrarAppsNuevo()
+                MostrarAplicaciones()
             Catch ex As Exception
                 Informar(ex)
             End Try
@@ -270,7 +270,7 @@ Partial Public Class FrmConfigurar
                 Mensajes.Aviso(Me, "Servidor", mal, Simbolo.Informacion)
                 Return
             End If
-            LeerNuevo().Guardar()
+            LeerPreferencias().Guardar()
             ' The client box is only written while the remote service is not active.
             If Not ServicioRemoto.Actual.Activo Then Ajustes.Cliente = _cajaCliente.Text
             ServicioEquipos.GuardarCatalogo(_aplicaciones)

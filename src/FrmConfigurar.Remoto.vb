@@ -17,7 +17,6 @@ Partial Public Class FrmConfigurar
     '   ServicioRemoto; aquí solo se pinta. La tarjeta se redibuja con
     '   ServicioRemoto.Cambio.
 
-    Private Const FilaRemoto As Single = 52.0F
     '   Altura de la franja de estado, del titular hasta la barra del progreso
     '   y el renglón que anuncia el tiempo restante.
     Private Const AltoEstadoRemoto As Single = 86.0F
@@ -40,16 +39,16 @@ Partial Public Class FrmConfigurar
         ' shrinks it to a single row when the mode is off.
         tarjeta.Height = Em(208)
         Dim fila = NuevaFila(tarjeta, True, "Activar modo remoto",
-            "Si lo apaga, Soporte Móvil sigue funcionando por USB y Wi-Fi local.", FilaRemoto)
+            "Si lo apaga, Soporte Móvil sigue funcionando por USB y Wi-Fi local.", Colores.AltoFila)
         Me._interRemoto = New Interruptor()
-        PonerInterruptor(fila, Me._interRemoto, FilaRemoto)
+        PonerInterruptor(fila, Me._interRemoto, Colores.AltoFila)
         ' The switch only forwards to CambiarModoRemoto, which applies the new state and refreshes
         ' the page.
         AddHandler _interRemoto.Cambiar, Sub(o, a) CambiarModoRemoto()
 
-        Me._filaServidorRemota = NuevaFila(tarjeta, False, "Servidor", "Donde está el servidor de soporte remoto.", FilaRemoto)
+        Me._filaServidorRemota = NuevaFila(tarjeta, False, "Servidor", "Donde está el servidor de soporte remoto.", Colores.AltoFila)
         Me._cajaServidor = New CajaTexto() With {.Limite = 120}
-        PonerControl(Me._filaServidorRemota, Me._cajaServidor, 208.0F, 34.0F, FilaRemoto)
+        PonerControl(Me._filaServidorRemota, Me._cajaServidor, Colores.AnchoCampoCambiar, Colores.AltoCampo, Colores.AltoFila)
         '   La dirección del servidor se cambia con el botón.
         Me._btnCambiarServidor = New BotonBarra() With {.Text = "Cambiar", .Borde = True, .SinIcono = True, .TabStop = False}
         ' Placed at the right end of the row, over the same row as the text box; it is shown only
@@ -59,9 +58,9 @@ Partial Public Class FrmConfigurar
         Me._nuevas.Add(Me._btnCambiarServidor)
         AddHandler Me._btnCambiarServidor.Click, Sub(o, a) CambiarServidor()
 
-        Me._filaClaveRemota = NuevaFila(tarjeta, False, "Clave del cliente", "La que le entregó SELBENOR.", FilaRemoto)
+        Me._filaClaveRemota = NuevaFila(tarjeta, False, "Clave del cliente", "La que le entregó SELBENOR.", Colores.AltoFila)
         Me._cajaClaveRemota = New CajaTexto() With {.Limite = 40}
-        PonerControl(Me._filaClaveRemota, Me._cajaClaveRemota, 208.0F, 34.0F, FilaRemoto)
+        PonerControl(Me._filaClaveRemota, Me._cajaClaveRemota, Colores.AnchoCampoCambiar, Colores.AltoCampo, Colores.AltoFila)
         '   Cambiar la clave olvida la aprobación y hay que pedirla otra vez.
         Me._btnCambiarClave = New BotonBarra() With {.Text = "Cambiar", .Borde = True, .SinIcono = True, .TabStop = False}
         Me._btnCambiarClave.SetBounds(Em(550), Em(9), Em(84), Em(34))
@@ -69,25 +68,25 @@ Partial Public Class FrmConfigurar
         Me._nuevas.Add(Me._btnCambiarClave)
         AddHandler Me._btnCambiarClave.Click, Sub(o, a) CambiarClaveCliente()
 
-        Me._filaNombreRemota = NuevaFila(tarjeta, False, "Nombre de esta PC", "Así la ve el administrador en la web.", FilaRemoto)
+        Me._filaNombreRemota = NuevaFila(tarjeta, False, "Nombre de esta PC", "Así la ve el administrador en la web.", Colores.AltoFila)
         Me._cajaNombrePcRemota = New CajaTexto() With {.Limite = 40}
-        PonerControl(Me._filaNombreRemota, Me._cajaNombrePcRemota, 300.0F, 34.0F, FilaRemoto)
+        PonerControl(Me._filaNombreRemota, Me._cajaNombrePcRemota, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
         '   Estado de la sesión, restante de sesión y detalles
         Me._panelEstadoRemoto = New Panel() With {.BackColor = Colores.Fondo}
-        Me._panelEstadoRemoto.SetBounds(Em(24), Em(226), Em(652), Em(AltoEstadoRemoto))
+        Me._panelEstadoRemoto.SetBounds(Em(24), Em(226), Em(Colores.AnchoTarjeta), Em(AltoEstadoRemoto))
         AddHandler Me._panelEstadoRemoto.Paint, AddressOf PintarEstadoRemoto
         pag.Controls.Add(Me._panelEstadoRemoto)
         Me._nuevas.Add(Me._panelEstadoRemoto)
 
         Me._panelPasosRemoto = New Panel() With {.BackColor = Colores.Fondo}
-        Me._panelPasosRemoto.SetBounds(Em(24), Em(308), Em(652), Em(AltoPasosRemoto))
+        Me._panelPasosRemoto.SetBounds(Em(24), Em(308), Em(Colores.AnchoTarjeta), Em(AltoPasosRemoto))
         AddHandler Me._panelPasosRemoto.Paint, AddressOf PintarPasosRemoto
         pag.Controls.Add(Me._panelPasosRemoto)
         Me._nuevas.Add(Me._panelPasosRemoto)
 
         Me._panelDetalleRemoto = New Panel() With {.BackColor = Colores.Fondo}
-        Me._panelDetalleRemoto.SetBounds(Em(24), Em(336), Em(652), Em(FilaRemoto))
+        Me._panelDetalleRemoto.SetBounds(Em(24), Em(336), Em(Colores.AnchoTarjeta), Em(Colores.AltoFila))
         AddHandler Me._panelDetalleRemoto.Paint,
             Sub(o, a) PintarTarjeta(CType(o, Panel), a)
         pag.Controls.Add(Me._panelDetalleRemoto)
@@ -97,7 +96,7 @@ Partial Public Class FrmConfigurar
         ' Clips the card to rounded corners. The Region is fixed-size, so it must be rebuilt
         ' whenever the height changes, as RefrescarRemoto does.
         Using rr As GraphicsPath = Dibujo.Redondeado(
-                New RectangleF(0, 0, Em(652), Em(208)), 10.0F * Me._escala)
+                New RectangleF(0, 0, Em(Colores.AnchoTarjeta), Em(208)), 10.0F * Me._escala)
             tarjeta.Region = New Region(rr)
         End Using
 
@@ -147,10 +146,10 @@ Partial Public Class FrmConfigurar
         Me._filaClaveRemota.Visible = (situ <> "apagado")
         Me._filaNombreRemota.Visible = (situ <> "apagado")
         '   Alto de la tarjeta
-        Dim altoTarjeta = If(situ = "apagado", FilaRemoto, 208.0F)
-        Me._tarjetaRemota.SetBounds(Em(24), Em(78), Em(652), Em(altoTarjeta))
+        Dim altoTarjeta = If(situ = "apagado", Colores.AltoFila, 208.0F)
+        Me._tarjetaRemota.SetBounds(Em(24), Em(78), Em(Colores.AnchoTarjeta), Em(altoTarjeta))
         Using rr As GraphicsPath = Dibujo.Redondeado(
-                    New RectangleF(0, 0, Em(652), Em(altoTarjeta)), 10.0F * Me._escala)
+                    New RectangleF(0, 0, Em(Colores.AnchoTarjeta), Em(altoTarjeta)), 10.0F * Me._escala)
             Dim anterior = Me._tarjetaRemota.Region
             Me._tarjetaRemota.Region = New Region(rr)
             anterior?.Dispose()
@@ -215,9 +214,9 @@ Partial Public Class FrmConfigurar
         ' is hidden, details go straight to 296.
         Dim y = 78 + Me._tarjetaRemota.Height / Me._escala + 10
         If Me._panelEstadoRemoto.Visible Then
-            Me._panelEstadoRemoto.SetBounds(Em(24), Em(y), Em(652), Em(AltoEstadoRemoto))
+            Me._panelEstadoRemoto.SetBounds(Em(24), Em(y), Em(Colores.AnchoTarjeta), Em(AltoEstadoRemoto))
             y += 94
-            Me._panelPasosRemoto.SetBounds(Em(24), Em(y), Em(652), Em(AltoPasosRemoto))
+            Me._panelPasosRemoto.SetBounds(Em(24), Em(y), Em(Colores.AnchoTarjeta), Em(AltoPasosRemoto))
             y += 28
         End If
         ' Only left and top are set here; the width and height come from AjustarAltoDetalle when
@@ -263,7 +262,7 @@ Partial Public Class FrmConfigurar
     End Sub
 
     Private Sub ArmarSinConectar()
-        Dim fila = NuevaFila(Me._panelDetalleRemoto, True, "Conectar esta PC", "Se registra y espera la aprobación.", FilaRemoto)
+        Dim fila = NuevaFila(Me._panelDetalleRemoto, True, "Conectar esta PC", "Se registra y espera la aprobación.", Colores.AltoFila)
         Me._btnConectarRemoto = New BotonBarra() With {.Text = "Conectar", .Principal = True, .SoloIcono = False,
                                                        .SinIcono = True, .Centrado = True, .TabStop = False}
         Me._btnConectarRemoto.SetBounds(Em(334), Em(9), Em(300), Em(34))
@@ -271,42 +270,42 @@ Partial Public Class FrmConfigurar
         fila.Controls.Add(Me._btnConectarRemoto)
         Me._nuevas.Add(Me._btnConectarRemoto)
         ' A single row, so the card is 52 tall.
-        AjustarAltoDetalle(FilaRemoto)
+        AjustarAltoDetalle(Colores.AltoFila)
     End Sub
 
     Private Sub ArmarIngreso()
         '   El correo guardado se trae ya puesto; el código del celular solo se
         '   pide cuando falta.
-        Dim filaCorreo = NuevaFila(Me._panelDetalleRemoto, True, "Correo", "El de su cuenta de técnico.", FilaRemoto)
+        Dim filaCorreo = NuevaFila(Me._panelDetalleRemoto, True, "Correo", "El de su cuenta de técnico.", Colores.AltoFila)
         Me._cajaCorreo = New CajaTexto() With {.Limite = 80}
         ' An empty saved address leaves the box blank for the technician to type.
         If ServicioRemoto.CorreoGuardado <> "" Then _
             Me._cajaCorreo.Text = ServicioRemoto.CorreoGuardado
-        PonerControl(filaCorreo, Me._cajaCorreo, 300.0F, 34.0F, FilaRemoto)
+        PonerControl(filaCorreo, Me._cajaCorreo, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
-        Dim filaContrasena = NuevaFila(Me._panelDetalleRemoto, False, "Contraseña", "", FilaRemoto)
+        Dim filaContrasena = NuevaFila(Me._panelDetalleRemoto, False, "Contraseña", "", Colores.AltoFila)
         Me._cajaContrasena = New CajaTexto() With {.EsContrasena = True, .Limite = 80}
-        PonerControl(filaContrasena, Me._cajaContrasena, 300.0F, 34.0F, FilaRemoto)
+        PonerControl(filaContrasena, Me._cajaContrasena, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
         ' The six-digit code row exists only while the service asks for it. Because the key
         ' includes "+codigo", a change in this flag rebuilds the card.
         If ServicioRemoto.FaltaCodigo Then
             Dim filaCelular = NuevaFila(Me._panelDetalleRemoto, False, "Código del celular",
-                           "Los 6 dígitos de la aplicación de códigos.", FilaRemoto)
+                           "Los 6 dígitos de la aplicación de códigos.", Colores.AltoFila)
             Me._cajaCelular = New CajaTexto() With {.Limite = 6}
-            PonerControl(filaCelular, Me._cajaCelular, 300.0F, 34.0F, FilaRemoto)
+            PonerControl(filaCelular, Me._cajaCelular, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
         End If
 
         Dim filaRecordar = NuevaFila(Me._panelDetalleRemoto, False, "Recordar la sesión en esta PC",
-                       "No se vuelve a pedir el usuario al abrir Soporte Móvil.", FilaRemoto)
+                       "No se vuelve a pedir el usuario al abrir Soporte Móvil.", Colores.AltoFila)
         ' Unlike the in-session version, this switch has no handler: here the choice is only shown
         ' in the form.
         Me._interRecordarRemoto = New Interruptor() With {.Encendido = ServicioRemoto.Actual.Recordar}
-        PonerInterruptor(filaRecordar, Me._interRecordarRemoto, FilaRemoto)
+        PonerInterruptor(filaRecordar, Me._interRecordarRemoto, Colores.AltoFila)
 
         '   Ingresar.
         Dim filaIngresar = NuevaFila(Me._panelDetalleRemoto, False, "Iniciar sesión",
-                       "Con su correo y contraseña de técnico.", FilaRemoto)
+                       "Con su correo y contraseña de técnico.", Colores.AltoFila)
         Me._btnIngresarRemoto = New BotonBarra() With {.Text = "Iniciar sesión", .Principal = True,
                                                        .SinIcono = True, .Centrado = True, .TabStop = False}
         Me._btnIngresarRemoto.SetBounds(Em(334), Em(9), Em(300), Em(34))
@@ -316,7 +315,7 @@ Partial Public Class FrmConfigurar
 
         ' One row each for email, password, remember and sign in gives 4 × 52 = 208. With the code
         ' row it is 5 × 52 = 260.
-        AjustarAltoDetalle(FilaRemoto * If(ServicioRemoto.FaltaCodigo, 5, 4))
+        AjustarAltoDetalle(Colores.AltoFila * If(ServicioRemoto.FaltaCodigo, 5, 4))
     End Sub
 
     '   En sesión: el techo con el botón de cerrar la sesión, el parámetro de
@@ -341,9 +340,9 @@ Partial Public Class FrmConfigurar
 
         '   El parámetro de recordar, justo bajo el techo, guarda al apretarlo.
         Dim filaRecordar = NuevaFila(Me._panelDetalleRemoto, False, "Recordar la sesión en esta PC",
-                       "No se vuelve a pedir el usuario al abrir Soporte Móvil.", FilaRemoto)
+                       "No se vuelve a pedir el usuario al abrir Soporte Móvil.", Colores.AltoFila)
         Me._interRecordarRemoto = New Interruptor() With {.Encendido = ServicioRemoto.Actual.Recordar}
-        PonerInterruptor(filaRecordar, Me._interRecordarRemoto, FilaRemoto)
+        PonerInterruptor(filaRecordar, Me._interRecordarRemoto, Colores.AltoFila)
         ' In session the switch saves immediately through CambiarRecordar, with no sign-in button
         ' to confirm.
         AddHandler Me._interRecordarRemoto.Cambiar, Sub(o, a) CambiarRecordar()
@@ -362,7 +361,7 @@ Partial Public Class FrmConfigurar
     '   Ajusta la tarjeta del detalle a un alto y su recorte.
     Private Sub AjustarAltoDetalle(alto As Single)
         ' The width is always 652; only the height varies with the situation.
-        Dim w = Em(652), h = Em(alto)
+        Dim w = Em(Colores.AnchoTarjeta), h = Em(alto)
         ' Keeps the current top, which AcomodarRemoto set or will set, and changes only the size.
         Me._panelDetalleRemoto.SetBounds(Em(24), Me._panelDetalleRemoto.Top, w, h)
         ' Same rounded clip as the main card, rebuilt for the new height.
@@ -401,10 +400,6 @@ Partial Public Class FrmConfigurar
         If Me._interRecordarRemoto Is Nothing Then Exit Sub
         ServicioRemoto.RecordarAhora(Me._interRecordarRemoto.Encendido)
     End Sub
-
-#End Region
-
-#Region "Componentes del formulario"
 
 #End Region
 

@@ -3,8 +3,8 @@ Partial Public Class FrmConfigurar
 
     Private _detalleArmado As String = ""
     ''' <summary>
-    ''' Multiplier for the card corner radius in AjustarDibujos. At 1.0 the radius stays at 10
-    ''' units.
+    ''' The screen scale that MedirEscala measures and Em multiplies logical units by. At 1.0 the
+    ''' card corner radius in AjustarDibujos stays at 10 units.
     ''' </summary>
     Private _escala As Single = 1.0F
     ''' <summary>
@@ -31,22 +31,22 @@ Partial Public Class FrmConfigurar
         _comboFormato = New Desplegable()
         ' Only the first row of a card passes True to NuevaFila; every later row passes False. The
         ' combo is asked for 300 by 34 units.
-        PonerControl(NuevaFila(tarjeta, True, "Formato de video", "", FilaRemoto),
-                     _comboFormato, 300, 34, FilaRemoto)
+        PonerControl(NuevaFila(tarjeta, True, "Formato de video", "", Colores.AltoFila),
+                     _comboFormato, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
-        Dim filaAudio = NuevaFila(tarjeta, False, "Incluir audio en el video", "", FilaRemoto)
+        Dim filaAudio = NuevaFila(tarjeta, False, "Incluir audio en el video", "", Colores.AltoFila)
         ' A new toggle is created on every build and the field is rebound to it, so code that
         ' reads _interGrabarAudio always sees the control now on the page.
         _interGrabarAudio = New Interruptor()
-        PonerInterruptor(filaAudio, _interGrabarAudio, FilaRemoto)
+        PonerInterruptor(filaAudio, _interGrabarAudio, Colores.AltoFila)
 
-        Dim filaMostrar = NuevaFila(tarjeta, False, "Mostrar el archivo al terminar", "", FilaRemoto)
+        Dim filaMostrar = NuevaFila(tarjeta, False, "Mostrar el archivo al terminar", "", Colores.AltoFila)
         _interMostrar = New Interruptor()
-        PonerInterruptor(filaMostrar, _interMostrar, FilaRemoto)
+        PonerInterruptor(filaMostrar, _interMostrar, Colores.AltoFila)
 
-        Dim filaPortapapeles = NuevaFila(tarjeta, False, "Copiar la captura al portapapeles", "", FilaRemoto)
+        Dim filaPortapapeles = NuevaFila(tarjeta, False, "Copiar la captura al portapapeles", "", Colores.AltoFila)
         _interPortapapeles = New Interruptor()
-        PonerInterruptor(filaPortapapeles, _interPortapapeles, FilaRemoto)
+        PonerInterruptor(filaPortapapeles, _interPortapapeles, Colores.AltoFila)
     End Sub
 
     ' Página de aplicaciones: el catálogo de aplicaciones que maneja el programa.
@@ -63,7 +63,7 @@ Partial Public Class FrmConfigurar
             _listaApps.Dispose()
         End If
         _listaApps = New ListaAplicaciones()
-        _listaApps.SetBounds(Em(24), Em(78), Em(652), Em(196))
+        _listaApps.SetBounds(Em(24), Em(78), Em(Colores.AnchoTarjeta), Em(196))
         pagina.Controls.Add(_listaApps)
         _nuevas.Add(_listaApps)
         ' Picking an entry in the list runs MostrarAppElegida. btnRestablecer_Click calls the same
@@ -79,12 +79,12 @@ Partial Public Class FrmConfigurar
         tarjeta.Height = Em(104)
 
         _cajaNombre = New CajaTexto()
-        PonerControl(NuevaFila(tarjeta, True, "Nombre", "", FilaRemoto),
-                     _cajaNombre, 300, 34, FilaRemoto)
+        PonerControl(NuevaFila(tarjeta, True, "Nombre", "", Colores.AltoFila),
+                     _cajaNombre, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
         _cajaPaquete = New CajaTexto()
-        PonerControl(NuevaFila(tarjeta, False, "Paquete", "Por ejemplo com.empresa.app", FilaRemoto),
-                     _cajaPaquete, 300, 34, FilaRemoto)
+        PonerControl(NuevaFila(tarjeta, False, "Paquete", "Por ejemplo com.empresa.app", Colores.AltoFila),
+                     _cajaPaquete, Colores.AnchoCampo, Colores.AltoCampo, Colores.AltoFila)
 
         ' The card ends at 288+104=392, and 406 keeps the same 14-unit gap before the buttons.
         Dim yBotones As Single = 406
@@ -119,7 +119,7 @@ Partial Public Class FrmConfigurar
     End Sub
 
     ' Acomoda la ventana: barra de título, viñetas, páginas y pie.
-    Private Sub AcomodarNuevaVentana()
+    Private Sub AcomodarVentana()
         pnlTitulo.SetBounds(0, 0, Em(AnchoTarjetaVentana), Em(56))
         picIcono.SetBounds(Em(21), Em(15), Em(26), Em(26))
         lblTitulo.Text = "Configurar"
@@ -148,10 +148,10 @@ Partial Public Class FrmConfigurar
         btnAplicaciones.Simbolo = Simbolo.Lista
         ' Buttons are stacked in pnlSecciones.Controls order, not in the order set above. Each is
         ' 38 tall on a 42 step, so the tops fall at 14, 56, 98 and so on with a 4-unit gap.
-        Dim altura As Integer = 14
+        Dim arriba As Integer = 14
         For Each b As BotonBarra In pnlSecciones.Controls.OfType(Of BotonBarra)()
-            b.SetBounds(Em(8), Em(altura), Em(184), Em(38))
-            altura += 42
+            b.SetBounds(Em(8), Em(arriba), Em(184), Em(38))
+            arriba += 42
         Next
 
         For Each pagina As Panel In {pagGeneral, pagEquipo, pagVideo, pagAudio, _
@@ -241,15 +241,15 @@ Partial Public Class FrmConfigurar
         ' remote state and the startup toggle are filled in afterward, and the General section is
         ' shown last.
         _aplicaciones = ServicioEquipos.Catalogo()
-        PrepararNuevaVentana()
+        PrepararVentana()
         picIcono.Image = FrmPrincipal.Reducida(Recursos.Imagen("soporte.png"), picIcono.Size)
 
-        MostrarNuevo(Preferencias.Actual)
+        MostrarPreferencias(Preferencias.Actual)
         _cajaCliente.Text = Ajustes.Cliente
         MostrarClienteRemoto()
         _interConWindows.Encendido = ServicioInicio.ConWindows
 
-        MostrarAppsNuevo()
+        MostrarAplicaciones()
         VerSeccion(btnGeneral)
     End Sub
 
@@ -307,9 +307,9 @@ Partial Public Class FrmConfigurar
     Private Sub btnRestablecer_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRestablecer.Click
         ' A fresh Preferencias is shown instead of Preferencias.Actual, so the defaults appear in
         ' the controls.
-        MostrarNuevo(New Preferencias())
+        MostrarPreferencias(New Preferencias())
         ' The startup toggle is read from ServicioInicio rather than from the object passed to
-        ' MostrarNuevo, so it is cleared separately.
+        ' MostrarPreferencias, so it is cleared separately.
         _interConWindows.Encendido = False
         MostrarAppElegida()
     End Sub

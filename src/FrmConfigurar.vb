@@ -38,15 +38,15 @@ Partial Public Class FrmConfigurar
 
     ''' <summary>
     ''' Order matters: OnLoad and the later steps size things with _escala, so MedirEscala runs
-    ''' first. LlenarCombosNuevos calls Agregar on the _combo fields, so they must already be
+    ''' first. LlenarCombos calls Agregar on the _combo fields, so they must already be
     ''' assigned when it runs; here it comes after ConstruirSecciones.
     ''' </summary>
-    Private Sub PrepararNuevaVentana()
+    Private Sub PrepararVentana()
         MedirEscala()
         PrepararLienzo()
         ConstruirSecciones()
-        LlenarCombosNuevos()
-        AcomodarNuevaVentana()
+        LlenarCombos()
+        AcomodarVentana()
         AjustarDibujos()
     End Sub
 
@@ -122,12 +122,12 @@ Partial Public Class FrmConfigurar
         ' Any earlier backdrop is released before a new one replaces it, so the form keeps only
         ' one composed bitmap.
         _fondo?.Dispose()
-        Using suelo = DialogoClaro.Capturar(total)
-            ' vistaP is the owner area expressed in the form's coordinates, the same frame as
+        Using captura = DialogoClaro.Capturar(total)
+            ' velo is the owner area expressed in the form's coordinates, the same frame as
             ' _tarjeta. The logical width and alto / _escala are passed so that Componer receives
             ' the card size before scaling.
-            Dim vistaP = New Rectangle(zona.X - total.X, zona.Y - total.Y, zona.Width, zona.Height)
-            _fondo = DialogoClaro.Componer(suelo, vistaP, _tarjeta, _escala, AnchoTarjetaVentana, alto / _escala, 0.0F, -1000.0F, 199)
+            Dim velo = New Rectangle(zona.X - total.X, zona.Y - total.Y, zona.Width, zona.Height)
+            _fondo = DialogoClaro.Componer(captura, velo, _tarjeta, _escala, AnchoTarjetaVentana, alto / _escala, 0.0F, -1000.0F, 199)
         End Using
 
         ' alto here may already be clamped, so the card and the heights set by RepartirAlto follow
@@ -180,15 +180,15 @@ Partial Public Class FrmConfigurar
 
 #End Region
 
-#Region "Llenado de combos nuevos"
+#Region "Llenado de combos"
 
     ''' <summary>
     ''' Every entry is "value|text" split on the pipe, and Agregar receives the visible text first
     ''' and the stored value second. For example, "60|1 minuto" shows "1 minuto" and stores "60".
     ''' Items appear in array order.
     ''' </summary>
-    Private Sub LlenarCombosNuevos()
-        Dim cada As Char() = {"|"c}
+    Private Sub LlenarCombos()
+        Dim separador As Char() = {"|"c}
 
         ' The values are seconds; "0" stands for the manual-only choice.
         Dim intervalos As String() = {
@@ -196,14 +196,14 @@ Partial Public Class FrmConfigurar
             "45|45 segundos", "60|1 minuto", "120|2 minutos", "300|5 minutos",
             "600|10 minutos", "900|15 minutos", "0|Solo manual"}
         For Each pieza In intervalos
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboActualizar.Agregar(p(1), p(0))
         Next
 
         ' The values are days; "0" is the "Nunca" choice.
         Dim conservar As String() = {"0|Nunca", "30|Después de 30 días", "90|Después de 90 días"}
         For Each pieza In conservar
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboConservar.Agregar(p(1), p(0))
         Next
 
@@ -213,7 +213,7 @@ Partial Public Class FrmConfigurar
         Dim perfiles As String() = {
             "1024|8|30|Equilibrado", "800|2|15|Equipo o PC lenta", "1920|16|60|Alta calidad"}
         For Each pieza In perfiles
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboPerfil.Agregar(p(3), p(0) & "|" & p(1) & "|" & p(2))
         Next
         ' "Personalizado" is always the last item and stores an empty value.
@@ -223,56 +223,52 @@ Partial Public Class FrmConfigurar
         Dim resoluciones As String() = {
             "0|La del equipo", "800|800 px", "1024|1024 px", "1280|1280 px", "1920|1920 px"}
         For Each pieza In resoluciones
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboResolucion.Agregar(p(1), p(0))
         Next
 
         Dim bitrates As String() = {"2|2 Mbps", "4|4 Mbps", "8|8 Mbps", "16|16 Mbps"}
         For Each pieza In bitrates
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboBitrate.Agregar(p(1), p(0))
         Next
 
         Dim cuadros As String() = {"15|15", "30|30", "60|60"}
         For Each pieza In cuadros
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboCuadros.Agregar(p(1), p(0))
         Next
 
         Dim videoCodec As String() = {"h264|H.264", "h265|H.265", "av1|AV1"}
         For Each pieza In videoCodec
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboVideoCodec.Agregar(p(1), p(0))
         Next
 
         Dim audioOrigen As String() = {"output|Sonido del equipo", "mic|Micrófono"}
         For Each pieza In audioOrigen
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboAudioOrigen.Agregar(p(1), p(0))
         Next
 
         Dim audioCodec As String() = {"opus|Opus", "aac|AAC", "flac|FLAC", "raw|Sin comprimir"}
         For Each pieza In audioCodec
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboAudioCodec.Agregar(p(1), p(0))
         Next
 
         Dim audioBitrate As String() = {"64|64 kbps", "128|128 kbps", "256|256 kbps"}
         For Each pieza In audioBitrate
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboAudioBitrate.Agregar(p(1), p(0))
         Next
 
         Dim formatos As String() = {"mp4|MP4", "mkv|MKV"}
         For Each pieza In formatos
-            Dim p = pieza.Split(cada)
+            Dim p = pieza.Split(separador)
             _comboFormato.Agregar(p(1), p(0))
         Next
     End Sub
-
-#End Region
-
-#Region "Avisos del servicio"
 
 #End Region
 
