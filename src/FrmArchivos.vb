@@ -78,10 +78,10 @@ Partial Public Class FrmArchivos
         End Try
     End Function
 
-    Private Sub Ocupar(si As Boolean, aviso As String)
-        _ocupado = si
-        pnlBarra.Enabled = Not si
-        UseWaitCursor = si
+    Private Sub Ocupar(ocupado As Boolean, aviso As String)
+        _ocupado = ocupado
+        pnlBarra.Enabled = Not ocupado
+        UseWaitCursor = ocupado
         lblEstado.Text = aviso
     End Sub
 

@@ -374,9 +374,9 @@ Public Class FrmEquipo
                 ' The pending action is captured and cleared first so it runs only once;
                 ' BeginInvoke defers it until this handler has returned.
                 If _alVerse IsNot Nothing Then
-                    Dim cuando = _alVerse
+                    Dim accion = _alVerse
                     _alVerse = Nothing
-                    BeginInvoke(New Action(Sub() cuando(Me)))
+                    BeginInvoke(New Action(Sub() accion(Me)))
                 End If
             Else
                 ' Losing the video resets the clock. An ongoing recording is stopped through
@@ -1034,10 +1034,10 @@ Public Class FrmEquipo
     Private Sub AcomodarEncabezado(esc As Single)
         Dim alturaBarra = pnlTitulo.Height
         ' Los botones de la ventana, apretados a la orilla derecha.
-        Dim bf = CInt(46 * esc)
-        btnCerrar.SetBounds(pnlTitulo.Width - bf, 0, bf, alturaBarra)
-        btnMaximizar.SetBounds(btnCerrar.Left - bf, 0, bf, alturaBarra)
-        btnMinimizar.SetBounds(btnMaximizar.Left - bf, 0, bf, alturaBarra)
+        Dim anchoBoton = CInt(46 * esc)
+        btnCerrar.SetBounds(pnlTitulo.Width - anchoBoton, 0, anchoBoton, alturaBarra)
+        btnMaximizar.SetBounds(btnCerrar.Left - anchoBoton, 0, anchoBoton, alturaBarra)
+        btnMinimizar.SetBounds(btnMaximizar.Left - anchoBoton, 0, anchoBoton, alturaBarra)
         ' El botón volver.
         btnVolver.SetBounds(CInt(16 * esc), CInt(12 * esc), btnVolver.AnchoIdeal, CInt(36 * esc))
         ' El botón de pantalla completa, con el ancho que pide su texto.
@@ -1050,36 +1050,36 @@ Public Class FrmEquipo
     ''' <summary>La escena: el marco con el video, centrado y reducido si no cabe, y
     '''     debajo los dos grupos de botones físicos; más abajo, las pistas.</summary>
     Private Sub AcomodarEscena(esc As Single)
-        ' anchoGrupo1 is the vertical space kept below the frame for the buttons: 14 + 46 + 8 + 18
+        ' altoBajoMarco is the vertical space kept below the frame for the buttons: 14 + 46 + 8 + 18
         ' = 86 units at scale 1.
         Dim alturaBotones = CInt(46 * esc)
-        Dim anchoGrupo1 = CInt(14 * esc) + alturaBotones + CInt(8 * esc) + CInt(18 * esc)
-        Dim anchoVideo = CInt(348 * esc)
-        Dim altoVideo = CInt(604 * esc)
+        Dim altoBajoMarco = CInt(14 * esc) + alturaBotones + CInt(8 * esc) + CInt(18 * esc)
+        Dim anchoMarcoNativo = CInt(348 * esc)
+        Dim altoMarcoNativo = CInt(604 * esc)
 
         ' El marco, centrado en el espacio que dejan los botones de abajo.
-        Dim altoDisponible = Math.Max(CInt(80 * esc), pnlEscena.Height - CInt(32 * esc) - anchoGrupo1)
+        Dim altoDisponible = Math.Max(CInt(80 * esc), pnlEscena.Height - CInt(32 * esc) - altoBajoMarco)
         Dim anchoDisponible = Math.Max(CInt(80 * esc), pnlEscena.Width - CInt(32 * esc))
-        Dim esMarco = Math.Min(1.0F, Math.Min(altoDisponible / CSng(altoVideo), anchoDisponible / CSng(anchoVideo)))
-        Dim anchoMarco = CInt(anchoVideo * esMarco)
-        Dim altoMarco = CInt(altoVideo * esMarco)
+        Dim escalaMarco = Math.Min(1.0F, Math.Min(altoDisponible / CSng(altoMarcoNativo), anchoDisponible / CSng(anchoMarcoNativo)))
+        Dim anchoMarco = CInt(anchoMarcoNativo * escalaMarco)
+        Dim altoMarco = CInt(altoMarcoNativo * escalaMarco)
         Dim xMarco = Math.Max(0, (pnlEscena.Width - anchoMarco) \ 2)
         ' Frame and buttons are centered together vertically, never closer than 8 units to the
         ' top. For example, (772 − (604 + 86)) \ 2 = 41.
-        Dim yMarco = Math.Max(CInt(8 * esc), (pnlEscena.Height - (altoMarco + anchoGrupo1)) \ 2)
+        Dim yMarco = Math.Max(CInt(8 * esc), (pnlEscena.Height - (altoMarco + altoBajoMarco)) \ 2)
         pnlMarco.SetBounds(xMarco, yMarco, anchoMarco, altoMarco)
 
         ' El video dentro del marco, dejando su orilla.
-        Dim grosor = Math.Max(1, CInt(2 * esc * esMarco))
+        Dim grosor = Math.Max(1, CInt(2 * esc * escalaMarco))
         pnlVideo.SetBounds(grosor, grosor, Math.Max(1, anchoMarco - grosor * 2), Math.Max(1, altoMarco - grosor * 2))
 
         ' Los dos grupos de botones físicos, centrados debajo del marco.
-        Dim anchoGrupo0 = AcomodarGrupo(New BotonOscuro() {btnAtras, btnInicio, btnRecientes}, esc)
+        Dim anchoGrupo1 = AcomodarGrupo(New BotonOscuro() {btnAtras, btnInicio, btnRecientes}, esc)
         Dim anchoGrupo2 = AcomodarGrupo(New BotonOscuro() {btnEncender, btnVolumenBajar, btnVolumenSubir}, esc)
         yMarco += altoMarco + CInt(14 * esc)
-        Dim xGrupo0 = Math.Max(0, (pnlEscena.Width - (anchoGrupo0 + CInt(10 * esc) + anchoGrupo2)) \ 2)
-        pnlGrupo1.SetBounds(xGrupo0, yMarco, anchoGrupo0, alturaBotones)
-        pnlGrupo2.SetBounds(xGrupo0 + anchoGrupo0 + CInt(10 * esc), yMarco, anchoGrupo2, alturaBotones)
+        Dim xGrupos = Math.Max(0, (pnlEscena.Width - (anchoGrupo1 + CInt(10 * esc) + anchoGrupo2)) \ 2)
+        pnlGrupo1.SetBounds(xGrupos, yMarco, anchoGrupo1, alturaBotones)
+        pnlGrupo2.SetBounds(xGrupos + anchoGrupo1 + CInt(10 * esc), yMarco, anchoGrupo2, alturaBotones)
 
         ' The hint line sits 8 units below the buttons.
         _yPistas = yMarco + alturaBotones + CInt(8 * esc)
@@ -1089,16 +1089,16 @@ Public Class FrmEquipo
     '''     ancho del grupo completo.</summary>
     Private Function AcomodarGrupo(botones() As BotonOscuro, esc As Single) As Int32
         ' At scale 1 with widths 72, 74 and 100, the running x goes 4, 78, 154, 256; the group
-        ' width is 256 − 2 + 4 = 258, which matches the designer's size.
-        Dim margen = CInt(4 * esc)
+        ' width is 256 − 2 + 4 = 258.
+        Dim x = CInt(4 * esc)
         Dim arriba = CInt(4 * esc)
-        Dim boton_Alto = CInt(36 * esc)
+        Dim altoBoton = CInt(36 * esc)
         For Each boton In botones
             Dim ancho = boton.AnchoIdeal
-            boton.SetBounds(margen, arriba, ancho, boton_Alto)
-            margen += ancho + CInt(2 * esc)
+            boton.SetBounds(x, arriba, ancho, altoBoton)
+            x += ancho + CInt(2 * esc)
         Next
-        Return margen - CInt(2 * esc) + CInt(4 * esc)
+        Return x - CInt(2 * esc) + CInt(4 * esc)
     End Function
 
     ''' <summary>Las cuatro cajas del lateral: herramientas, modo, equipo y lo
@@ -1172,7 +1172,7 @@ Public Class FrmEquipo
         ' Tries sizes from largest to smallest and keeps the first one at which every label, bold,
         ' plus 40 units of padding fits the button width in 96-dpi units. If none fits, 10.5 is
         ' still returned.
-        Dim grande As Single = 10.5
+        Dim tamanoElegido As Single = 10.5
         Dim anchoBtn = anchoBoton / Math.Max(0.01F, esc)
         Const relleno = 40 ' el margen interior más el símbolo
         Using g = CreateGraphics()
@@ -1182,10 +1182,10 @@ Public Class FrmEquipo
                 For Each boton In botones
                     If relleno + AnchoLetra(g, esc, boton.Text, tamano, 600) > anchoBtn Then cabe = False : Exit For
                 Next
-                If cabe Then grande = tamano : Exit For
+                If cabe Then tamanoElegido = tamano : Exit For
             Next
         End Using
-        Return grande
+        Return tamanoElegido
     End Function
 
     ' ── Las medidas y su impresión ───────────────────────────────────────────────
@@ -1272,11 +1272,11 @@ Public Class FrmEquipo
                                       x As Single, centro As Single, espacio As Single)
         ' Each character is drawn on its own and the pen advances by its measured width plus
         ' espacio; the box titles use 0.8.
-        Dim x_temp = x
+        Dim xActual = x
         For Each l As Char In texto
             Dim s = l.ToString()
-            Letra(g, esc, s, tamano, peso, tinta, x_temp, centro)
-            x_temp += AnchoLetra(g, esc, s, tamano, peso) + espacio
+            Letra(g, esc, s, tamano, peso, tinta, xActual, centro)
+            xActual += AnchoLetra(g, esc, s, tamano, peso) + espacio
         Next
     End Sub
 
@@ -1288,34 +1288,34 @@ Public Class FrmEquipo
 
         ' Positions are in units of the 60-tall bar. The divider goes 16 units to the right of the
         ' back button, from 15 to 45.
-        Dim x_temp = btnVolver.Right / esc + 16
+        Dim xActual = btnVolver.Right / esc + 16
         Using pluma As New Pen(Color.FromArgb(64, 255, 255, 255))
-            g.DrawLine(pluma, x_temp, 15F, x_temp, 45F)
+            g.DrawLine(pluma, xActual, 15F, xActual, 45F)
         End Using
-        x_temp += 16
+        xActual += 16
 
         ' El teléfono blanco en su caja redondeada.
-        Dim caja_pantalla_movil = New RectangleF(x_temp, 12, 36, 36)
-        CajaRedonda(g, caja_pantalla_movil, Color.FromArgb(41, 255, 255, 255), Color.FromArgb(41, 255, 255, 255), 9)
+        Dim cajaTelefono = New RectangleF(xActual, 12, 36, 36)
+        CajaRedonda(g, cajaTelefono, Color.FromArgb(41, 255, 255, 255), Color.FromArgb(41, 255, 255, 255), 9)
         Dim estadoTel = g.Save()
-        g.TranslateTransform(x_temp + 8, 20)
+        g.TranslateTransform(xActual + 8, 20)
         g.ScaleTransform(10.0F / 12.0F, 10.0F / 12.0F)
         Dibujo.Pintar(g, Simbolo.Telefono, 0, 0, Color.White)
         g.Restore(estadoTel)
-        x_temp += 47
+        xActual += 47
 
         ' El modelo y, a su lado, la vía de conexión.
-        Dim anchoLibre = Math.Max(CSng(120), btnCompleta.Left / esc - 16)
+        Dim anchoLibre = Math.Max(120.0F, btnCompleta.Left / esc - 16)
         Dim anchoModelo = AnchoLetra(g, esc, _modelo, 15, 600)
-        Letra(g, esc, _modelo, 15, 600, Color.White, x_temp, 21, anchoLibre - x_temp, StringAlignment.Near)
+        Letra(g, esc, _modelo, 15, 600, Color.White, xActual, 21, anchoLibre - xActual, StringAlignment.Near)
         ' The connection label follows the full, uncut width of the model plus 8 units; finModelo
         ' is where it ends.
-        Dim finModelo = DibujarVia(g, esc, x_temp + anchoModelo + 8, 12)
+        Dim finModelo = DibujarVia(g, esc, xActual + anchoModelo + 8, 12)
 
         ' El subtítulo: el nombre o la serie del equipo y el cliente, en gris.
         Letra(g, esc, _subtitulo, 12, 400, Color.FromArgb(235, 255, 255, 255),
-              x_temp, 43, anchoLibre - x_temp, StringAlignment.Near)
-        Dim finSub = AnchoLetra(g, esc, _subtitulo, 12, 400)
+              xActual, 43, anchoLibre - xActual, StringAlignment.Near)
+        Dim anchoSubtitulo = AnchoLetra(g, esc, _subtitulo, 12, 400)
 
         ' El estado de la conexión.
         Dim conexion As String
@@ -1334,7 +1334,7 @@ Public Class FrmEquipo
         ' Chips start 16 units after the wider of the model line and the subtitle, and are drawn
         ' only if they start at least 90 units left of the full-screen button. The recording chip
         ' follows 10 units later.
-        Dim xEstado = Math.Max(finModelo, x_temp + finSub) + 16
+        Dim xEstado = Math.Max(finModelo, xActual + anchoSubtitulo) + 16
         If xEstado < btnCompleta.Left / esc - 90 Then
             xEstado = DibujarChip(g, esc, xEstado, conexion, Color.FromArgb(46, 0, 0, 0),
                                   Color.FromArgb(95, 212, 126), Color.White)
@@ -1399,18 +1399,18 @@ Public Class FrmEquipo
         Dim gestos = {"Clic", "Arrastrar", "Clic derecho", "Teclado de la PC"}
         Dim acciones = {" tocar", " deslizar", " atrás", " escribe en el equipo"}
         Dim separador As Single = 16 ' entre los gestos
-        Dim ancho_total As Single = 0
+        Dim anchoTotal As Single = 0
         For i = 0 To gestos.Length - 1
-            ancho_total += AnchoLetra(g, esc, gestos(i), 12, 600) + AnchoLetra(g, esc, acciones(i), 12, 400)
-            If i < gestos.Length - 1 Then ancho_total += separador
+            anchoTotal += AnchoLetra(g, esc, gestos(i), 12, 600) + AnchoLetra(g, esc, acciones(i), 12, 400)
+            If i < gestos.Length - 1 Then anchoTotal += separador
         Next
-        Dim x_temp = Math.Max(CSng(0), (pnlEscena.Width / esc - ancho_total) / 2)
+        Dim xActual = Math.Max(0.0F, (pnlEscena.Width / esc - anchoTotal) / 2)
         Dim centro = _yPistas / esc + 9
         For i = 0 To gestos.Length - 1
-            Letra(g, esc, gestos(i), 12, 600, Color.FromArgb(219, 229, 234), x_temp, centro)
-            x_temp += AnchoLetra(g, esc, gestos(i), 12, 600)
-            Letra(g, esc, acciones(i), 12, 400, Color.FromArgb(158, 176, 186), x_temp, centro)
-            x_temp += AnchoLetra(g, esc, acciones(i), 12, 400) + separador
+            Letra(g, esc, gestos(i), 12, 600, Color.FromArgb(219, 229, 234), xActual, centro)
+            xActual += AnchoLetra(g, esc, gestos(i), 12, 600)
+            Letra(g, esc, acciones(i), 12, 400, Color.FromArgb(158, 176, 186), xActual, centro)
+            xActual += AnchoLetra(g, esc, acciones(i), 12, 400) + separador
         Next
         g.Restore(estado)
     End Sub
@@ -1427,12 +1427,12 @@ Public Class FrmEquipo
         Using pluma As New Pen(Color.FromArgb(36, 48, 56))
             g.DrawLine(pluma, 0.5F, 0, 0.5F, pnlLateral.Height / esc)
         End Using
-        Dim r_herramientas = En96(_rcHerramientas, esc)
+        Dim rHerramientas = En96(_rcHerramientas, esc)
         Dim rModo = En96(_rcModo, esc)
         Dim rEquipo = En96(_rcEquipo, esc)
         Dim rGuardado = En96(_rcGuardado, esc)
         ' Las cajas, un poco más claras que el fondo, con una orilla tenue.
-        For Each r In {r_herramientas, rModo, rEquipo, rGuardado}
+        For Each r In {rHerramientas, rModo, rEquipo, rGuardado}
             ' The half-unit inset keeps the one-unit outline inside the box.
             Dim en As New RectangleF(r.X + 0.5F, r.Y + 0.5F, r.Width - 1, r.Height - 1)
             CajaRedonda(g, en, Color.FromArgb(28, 38, 44), Color.FromArgb(42, 55, 64), 12)
@@ -1442,7 +1442,7 @@ Public Class FrmEquipo
         Dim hundido As New RectangleF(btnControlar.Left / esc - 3, btnControlar.Top / esc - 3,
                                       (btnSoloVer.Right - btnControlar.Left) / esc + 6, btnControlar.Height / esc + 6)
         CajaRedonda(g, hundido, Color.FromArgb(17, 24, 28), Color.FromArgb(17, 24, 28), 9)
-        TituloCaja(g, esc, r_herramientas, "HERRAMIENTAS", "")
+        TituloCaja(g, esc, rHerramientas, "HERRAMIENTAS", "")
         TituloCaja(g, esc, rModo, "MODO", "también en Configurar › Equipo")
         TituloCaja(g, esc, rEquipo, "EQUIPO", TextoBateria())
         TituloCaja(g, esc, rGuardado, "GUARDADO EN ESTA PC", "")
@@ -1462,16 +1462,16 @@ Public Class FrmEquipo
     ''' <summary>El título espaciado de una caja y, a la derecha, un texto opcional
     '''     (la batería, en verde, para EQUIPO).</summary>
     Private Sub TituloCaja(g As Graphics, esc As Single, marco As RectangleF, texto As String, derecha As String)
-        Dim x_temp = marco.X + 14
+        Dim xTexto = marco.X + 14
         Dim centro = marco.Y + 21
-        LetraEspaciada(g, esc, texto, 11.5, 600, Color.FromArgb(167, 186, 196), x_temp, centro, 0.8)
+        LetraEspaciada(g, esc, texto, 11.5, 600, Color.FromArgb(167, 186, 196), xTexto, centro, 0.8)
         If Not derecha = "" Then
             ' Only the EQUIPO title gets its right text in larger bold green; the others use the
             ' title gray.
-            Dim batería_temp = texto = "EQUIPO"
-            Letra(g, esc, derecha, If(batería_temp, 12, 11.5), If(batería_temp, 600, 400),
-                  If(batería_temp, Color.FromArgb(140, 226, 164), Color.FromArgb(167, 186, 196)),
-                  x_temp, centro, marco.Width - 28, StringAlignment.Far)
+            Dim esEquipo = texto = "EQUIPO"
+            Letra(g, esc, derecha, If(esEquipo, 12, 11.5), If(esEquipo, 600, 400),
+                  If(esEquipo, Color.FromArgb(140, 226, 164), Color.FromArgb(167, 186, 196)),
+                  xTexto, centro, marco.Width - 28, StringAlignment.Far)
         End If
     End Sub
 
@@ -1486,28 +1486,28 @@ Public Class FrmEquipo
         ' Two columns 165 units apart, each 151 wide, with rows every 42 units. The build line in
         ' the last row spans the whole box.
         Dim marco = En96(_rcEquipo, esc)
-        Dim x_temp = marco.X + 14
-        Dim xSegunda = x_temp + 165
-        Dim correccion = 151 ' el ancho de cada columna
-        Dim y_temp = marco.Y + 39
-        Dato(g, esc, x_temp, y_temp, correccion, "Modelo", Valor(_equipo.Modelo))
-        Dato(g, esc, xSegunda, y_temp, correccion, "Android", Valor(_equipo.Android))
-        y_temp += 42
-        Dato(g, esc, x_temp, y_temp, correccion, "Red Wi-Fi", Valor(_equipo.Red))
-        Dato(g, esc, xSegunda, y_temp, correccion, "Dirección IP", Valor(_equipo.Ip))
-        y_temp += 42
-        Dato(g, esc, x_temp, y_temp, correccion, "Espacio libre", Espacio())
-        Dato(g, esc, xSegunda, y_temp, correccion, "Video", If(_equipo.EsRemoto, "Por internet", Video()))
-        y_temp += 42
-        Dato(g, esc, x_temp, y_temp, marco.Width - 28, "Compilación", Valor(_equipo.Compilacion))
+        Dim xPrimera = marco.X + 14
+        Dim xSegunda = xPrimera + 165
+        Dim anchoColumna = 151 ' el ancho de cada columna
+        Dim yFila = marco.Y + 39
+        Dato(g, esc, xPrimera, yFila, anchoColumna, "Modelo", Valor(_equipo.Modelo))
+        Dato(g, esc, xSegunda, yFila, anchoColumna, "Android", Valor(_equipo.Android))
+        yFila += 42
+        Dato(g, esc, xPrimera, yFila, anchoColumna, "Red Wi-Fi", Valor(_equipo.Red))
+        Dato(g, esc, xSegunda, yFila, anchoColumna, "Dirección IP", Valor(_equipo.Ip))
+        yFila += 42
+        Dato(g, esc, xPrimera, yFila, anchoColumna, "Espacio libre", Espacio())
+        Dato(g, esc, xSegunda, yFila, anchoColumna, "Video", If(_equipo.EsRemoto, "Por internet", TextoVideo()))
+        yFila += 42
+        Dato(g, esc, xPrimera, yFila, marco.Width - 28, "Compilación", Valor(_equipo.Compilacion))
     End Sub
 
     ''' <summary>Los archivos recientes que caben en la caja de lo guardado.</summary>
     Private Sub PintarRecientes(g As Graphics, esc As Single)
         ' Rows are 31 units tall, starting 36 units below the top of the box.
         Dim marco = En96(_rcGuardado, esc)
-        Dim x_marca = marco.X + 14
-        Dim anchoTitulo = Math.Max(CSng(40), marco.Width - 28)
+        Dim xTexto = marco.X + 14
+        Dim anchoTitulo = Math.Max(40.0F, marco.Width - 28)
         Dim renglón = marco.Y + 36
 
         If _recientes.Count = 0 Then
@@ -1515,7 +1515,7 @@ Public Class FrmEquipo
             ' tall.
             If marco.Height < 60 Then Exit Sub
             Letra(g, esc, "Todavía no hay capturas, videos ni registros.",
-                  12, 400, Color.FromArgb(167, 186, 196), x_marca, renglón + 8, anchoTitulo, StringAlignment.Near)
+                  12, 400, Color.FromArgb(167, 186, 196), xTexto, renglón + 8, anchoTitulo, StringAlignment.Near)
             Exit Sub
         End If
 
@@ -1524,9 +1524,9 @@ Public Class FrmEquipo
         Dim visibles = Math.Min(_recientes.Count, Math.Max(0, CInt(Math.Floor((marco.Height - 36 - 4) / 31))))
         For i = 0 To visibles - 1
             Dim r = _recientes(i)
-            Dim largo = renglón + 15.5
+            Dim centroFila = renglón + 15.5
             Dim estado = g.Save()
-            g.TranslateTransform(x_marca, largo - 8)
+            g.TranslateTransform(xTexto, centroFila - 8)
             g.ScaleTransform(16.0F / 24.0F, 16.0F / 24.0F)
             Dibujo.Pintar(g, SimboloDe(r.Ruta), 0, 0, Color.FromArgb(167, 186, 196))
             g.Restore(estado)
@@ -1534,12 +1534,12 @@ Public Class FrmEquipo
             Dim hora = If(r.Ruta = _video, "grabando…", r.Hora)
             Dim anchoHora = AnchoLetra(g, esc, hora, 12.5, 400) + 4
             Letra(g, esc, IO.Path.GetFileName(r.Ruta), 12.5, 400, Color.FromArgb(238, 244, 247),
-                  x_marca + 26, largo, Math.Max(20, anchoTitulo - 26 - anchoHora), StringAlignment.Near)
+                  xTexto + 26, centroFila, Math.Max(20, anchoTitulo - 26 - anchoHora), StringAlignment.Near)
             Letra(g, esc, hora, 12.5, 400, Color.FromArgb(167, 186, 196),
-                  x_marca + anchoTitulo - anchoHora, largo, anchoHora, StringAlignment.Far)
+                  xTexto + anchoTitulo - anchoHora, centroFila, anchoHora, StringAlignment.Far)
             If i < visibles - 1 Then
                 Using pluma As New Pen(Color.FromArgb(38, 50, 58))
-                    g.DrawLine(pluma, x_marca, renglón + 30, x_marca + anchoTitulo, renglón + 30)
+                    g.DrawLine(pluma, xTexto, renglón + 30, xTexto + anchoTitulo, renglón + 30)
                 End Using
             End If
             renglón += 31
@@ -1607,7 +1607,7 @@ Public Class FrmEquipo
     End Function
 
     ''' <summary>La resolución, la tasa y los cuadros por segundo del video.</summary>
-    Private Shared Function Video() As String
+    Private Shared Function TextoVideo() As String
         Dim pref = Preferencias.Actual
         ' A resolution of zero or less means the device's own resolution is kept.
         Dim resolucion = If(pref.Resolucion > 0, pref.Resolucion.ToString(), "la del equipo")

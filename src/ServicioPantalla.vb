@@ -38,29 +38,29 @@ Friend Module ServicioPantalla
     ' Arranca scrcpy con las opciones de Configurar; con video, además graba en ese archivo.
     Public Function Abrir(e As Equipo, titulo As String, video As String) As SesionPantalla
         Dim p = Preferencias.Actual
-        Dim a As New List(Of String) From {"--serial=" & e.Serie, "--window-title=""" & titulo & """", "--window-borderless",
+        Dim argumentos As New List(Of String) From {"--serial=" & e.Serie, "--window-title=""" & titulo & """", "--window-borderless",
             "--video-bit-rate=" & p.VideoMbps & "M", "--max-fps=" & p.Cuadros, "--video-codec=" & p.VideoCodec}
-        If p.Resolucion > 0 Then a.Add("--max-size=" & p.Resolucion)
+        If p.Resolucion > 0 Then argumentos.Add("--max-size=" & p.Resolucion)
         ' scrcpy no puede oír sin grabar lo que oye: al grabar, manda "Incluir audio en el video".
         If If(video Is Nothing, p.EscucharAudio, p.GrabarAudio) Then
-            a.Add("--audio-source=" & p.AudioOrigen)
-            a.Add("--audio-codec=" & p.AudioCodec)
-            a.Add("--audio-bit-rate=" & p.AudioKbps & "K")
-            If Not p.EscucharAudio Then a.Add("--no-audio-playback")
+            argumentos.Add("--audio-source=" & p.AudioOrigen)
+            argumentos.Add("--audio-codec=" & p.AudioCodec)
+            argumentos.Add("--audio-bit-rate=" & p.AudioKbps & "K")
+            If Not p.EscucharAudio Then argumentos.Add("--no-audio-playback")
         Else
-            a.Add("--no-audio")
+            argumentos.Add("--no-audio")
         End If
         ' Con --no-control scrcpy no arranca si se le pide algo que necesita controlar el equipo.
         If p.SoloVer Then
-            a.Add("--no-control")
+            argumentos.Add("--no-control")
         Else
-            If p.MantenerDespierto Then a.Add("--stay-awake")
-            If p.MostrarToques Then a.Add("--show-touches")
-            If p.ApagarPantalla Then a.Add("--turn-screen-off")
-            If p.ApagarAlCerrar Then a.Add("--power-off-on-close")
+            If p.MantenerDespierto Then argumentos.Add("--stay-awake")
+            If p.MostrarToques Then argumentos.Add("--show-touches")
+            If p.ApagarPantalla Then argumentos.Add("--turn-screen-off")
+            If p.ApagarAlCerrar Then argumentos.Add("--power-off-on-close")
         End If
-        If video IsNot Nothing Then a.Add("--record=""" & video & """")
-        Dim info As New ProcessStartInfo(IO.Path.Combine(Ajustes.CarpetaScrcpy, "scrcpy.exe"), String.Join(" ", a)) With {
+        If video IsNot Nothing Then argumentos.Add("--record=""" & video & """")
+        Dim info As New ProcessStartInfo(IO.Path.Combine(Ajustes.CarpetaScrcpy, "scrcpy.exe"), String.Join(" ", argumentos)) With {
             .UseShellExecute = False, .CreateNoWindow = True}
         info.EnvironmentVariables("ADB") = ServicioAdb.Ruta
         Return New SesionPantalla(info)

@@ -10,8 +10,8 @@ Imports System.Text
 ''' </summary>
 Class SesionPantalla
 
-    Private Const InformacionExtendida As Integer = 9
-    Private Const CerrarAlTerminar As Integer = &H2000
+    Private Const JobObjectExtendedLimitInformation As Integer = 9
+    Private Const JOB_OBJECT_LIMIT_KILL_ON_JOB_CLOSE As Integer = &H2000
 
     Private ReadOnly _mensajes As New StringBuilder()
     ''' <summary>
@@ -79,7 +79,7 @@ Class SesionPantalla
 
     Private Shared ReadOnly _cierres As New List(Of Task)
 
-    '''Espera a que adb se vaya a la fuerza, pero en segundo plano, para no trabar la ventana.
+    '''Espera a que scrcpy se vaya a la fuerza, pero en segundo plano, para no trabar la ventana.
     Public Function Terminar(milisegundos As Integer) As Task
         Dim cierre As Task = Task.Run(Sub()
                                           Try
@@ -104,7 +104,7 @@ Class SesionPantalla
         Return cierre
     End Function
 
-    '''Espera a todas las esperas del cierre de adb que hayan quedado pendientes.
+    '''Espera a todas las esperas del cierre de scrcpy que hayan quedado pendientes.
     Public Shared Sub EsperarCierres(milisegundos As Integer)
         Dim pendientes As Task()
         SyncLock _cierres
@@ -132,8 +132,8 @@ Class SesionPantalla
             For i As Integer = 0 To tamano - 1
                 Marshal.WriteByte(datos, i, 0)
             Next
-            Marshal.WriteInt32(datos, 16, CerrarAlTerminar)
-            SetInformationJobObject(trabajo, InformacionExtendida, datos, tamano)
+            Marshal.WriteInt32(datos, 16, JOB_OBJECT_LIMIT_KILL_ON_JOB_CLOSE)
+            SetInformationJobObject(trabajo, JobObjectExtendedLimitInformation, datos, tamano)
         Finally
             Marshal.FreeHGlobal(datos)
         End Try

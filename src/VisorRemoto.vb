@@ -33,7 +33,7 @@ Public Class VisorRemoto
     Private _numeroPedido As Integer  'lleva la cuenta de los pedidos de archivo, hacia el equipo y de vuelta
     Private _equipoId As Integer
     ''' <summary>
-    ''' Nothing means no recording is in progress, so Pedazo drops any incoming chunk.
+    ''' Nothing means no recording is in progress, so EscribirPedazo drops any incoming chunk.
     ''' </summary>
     Private _grabacion As IO.FileStream  'el video de la pantalla, pedazo a pedazo, directo al archivo
     ''' <summary>
@@ -46,8 +46,8 @@ Public Class VisorRemoto
     Private Sub Mensaje(origen As Object, e As CoreWebView2WebMessageReceivedEventArgs)
         ' WebMessageAsJson returns JSON, so a string message starts with a quote and the prefix
         ' test includes it; the state object starts with "{" and reaches the last branch.
-        Dim rastro = e.WebMessageAsJson
-        If rastro.StartsWith("""A:", StringComparison.Ordinal) Then
+        Dim mensajeJson = e.WebMessageAsJson
+        If mensajeJson.StartsWith("""A:", StringComparison.Ordinal) Then
             ' The raw string is read, and Substring(2) drops the "A:" marker added by the wrapper
             ' that Cargada installs.
             Dim aviso = e.TryGetWebMessageAsString.Substring(2)
@@ -93,12 +93,12 @@ Public Class VisorRemoto
         End If
         ' The chunk arrives as JSON text such as "G:QUJD" in quotes (length 8); Substring(3, 4)
         ' strips the quote and "G:" at the front and the quote at the end, leaving QUJD.
-        If rastro.StartsWith("""G:", StringComparison.Ordinal) Then
+        If mensajeJson.StartsWith("""G:", StringComparison.Ordinal) Then
             'un pedazo de la grabación de pantalla: se escribe tal cual al archivo
-            Pedazo(rastro.Substring(3, rastro.Length - 4))
+            EscribirPedazo(mensajeJson.Substring(3, mensajeJson.Length - 4))
         Else
             'el estado, si hay video y quién tiene el control
-            RaiseEvent Cambio(Json.Texto(rastro, "estado"), Json.Booleano(rastro, "video"), Json.Texto(rastro, "controla"))
+            RaiseEvent Cambio(Json.Texto(mensajeJson, "estado"), Json.Booleano(mensajeJson, "video"), Json.Texto(mensajeJson, "controla"))
         End If
     End Sub
 
@@ -129,7 +129,7 @@ Public Class VisorRemoto
     End Sub
 
     'recibe un pedazo de la grabación y lo escribe al archivo
-    Private Sub Pedazo(texto As String)
+    Private Sub EscribirPedazo(texto As String)
         ' Chunks that arrive with no open file are dropped, including a late FIN, so
         ' GrabacionTerminada is only raised while a file is open.
         If _grabacion Is Nothing Then Return
@@ -371,8 +371,8 @@ Public Class VisorRemoto
         Do
             If _web.IsDisposed OrElse _web.CoreWebView2 Is Nothing Then Exit Do
             ' The script result comes back as JSON text, so the cases compare against "1" and "0".
-            Dim acomodado = Await _web.CoreWebView2.ExecuteScriptAsync(codigo)
-            Select Case acomodado
+            Dim resultado = Await _web.CoreWebView2.ExecuteScriptAsync(codigo)
+            Select Case resultado
                 Case "1"
                     Return
                 Case "0"  'lleno: un respiro y otra vez
