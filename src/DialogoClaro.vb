@@ -71,12 +71,6 @@ Public Class DialogoClaro
     Public Shared ReadOnly FondoPie As Color = Color.FromArgb(248, 250, 251)
 
     ''' <summary>
-    ''' Compared against whole regex matches in Parrafo. A carriage return is not a break, so in
-    ''' CR+LF text it stays attached to the word before it.
-    ''' </summary>
-    Private Shared ReadOnly Salto As String = Convert.ToChar(10).ToString()
-
-    ''' <summary>
     ''' Set from DpiX / 96 in OnLoad and zero until then. EnDialogo, Recomponer and OnPaint return
     ''' early while it is zero.
     ''' </summary>
@@ -418,8 +412,10 @@ Public Class DialogoClaro
         For Each trozo In trozos
             ' Each match is either a lone line feed or a word with its trailing spaces. Spaces at
             ' the very start of a text, or right after a line feed, match neither and are dropped.
+            ' A carriage return is not a break, so in CR+LF text it stays attached to the word
+            ' before it.
             For Each pieza As Match In Regex.Matches(trozo.Item1, "\n|[^ \n]+ *")
-                If pieza.Value = Salto Then
+                If pieza.Value = vbLf Then
                     x0 = 0
                     y0 += altoLinea
                 Else

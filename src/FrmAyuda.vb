@@ -90,10 +90,6 @@ Public Class FrmAyuda
         Tuple.Create(Simbolo.Llamada, "Contacto")}
 
     ''' <summary>
-    ''' A bare line-feed, used to break lines inside the body texts below.
-    ''' </summary>
-    Private Shared ReadOnly Salto As String = Chr(10)
-    ''' <summary>
     ''' Both arrays are indexed by CInt(_seccion). Their first entry is empty because the Conectar
     ''' section draws the step guide instead of a list.
     ''' </summary>
@@ -122,7 +118,7 @@ Public Class FrmAyuda
         "Conecte el cable", "Autorice esta computadora", "Listo"}
 
     Private Shared ReadOnly Textos() As String = {
-        "En el equipo: Ajustes › Acerca del teléfono. Toque 7 veces «Número de compilación» hasta ver el aviso." & Salto & "En Samsung está dentro de Información de software.",
+        "En el equipo: Ajustes › Acerca del teléfono. Toque 7 veces «Número de compilación» hasta ver el aviso." & vbLf & "En Samsung está dentro de Información de software.",
         "Vuelva a Ajustes, entre en Sistema › Opciones de desarrollador y encienda «Depuración por USB».",
         "Use un cable o una base que transmita datos, no solo carga.",
         "En el equipo marque «Permitir siempre desde esta computadora» y toque Permitir.",
@@ -887,7 +883,7 @@ Public Class FrmAyuda
 
     Private Sub LlenarContacto()
         Agregar(Seccion.Contacto, Simbolo.Llamada, "Empresa Ejemplo",
-            "Teléfono 5555-0100" & Salto & "informatica@empresa-ejemplo.example",
+            "Teléfono 5555-0100" & vbLf & "informatica@empresa-ejemplo.example",
             NuevoBoton("Abrir sitio web", Sub() Abrir("https://empresa-ejemplo.example")))
 
         Agregar(Seccion.Contacto, Simbolo.Informacion, "Antes de llamar",

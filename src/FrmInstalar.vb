@@ -98,7 +98,7 @@ Public Class FrmInstalar
     ''' <summary>
     ''' Shared by the footer buttons and the side panel, so both sit on the same light grey.
     ''' </summary>
-    Private Shared ReadOnly FondoGris As Color = Color.FromArgb(248, 250, 251)
+    Private Shared ReadOnly FondoGris As Color = DialogoClaro.FondoPie
 
     ' Datos de la aplicación que se cargan en segundo plano (revisar el APK y la versión instalada
     ' puede tardar).
@@ -446,15 +446,15 @@ Public Class FrmInstalar
 
         ' Width for the file name: from x 99 to 14 units left of «Cambiar…», converted from
         ' pixels. A button at design x 447 leaves 447 − 14 − 99 = 334.
-        Dim mitad = (btnCambiar.Left - _tarjeta.X) / _esc - 14 - 99
+        Dim anchoNombre = (btnCambiar.Left - _tarjeta.X) / _esc - 14 - 99
         Dibujo.Poner(g, Path.GetFileName(_archivo), Dibujo.Fuente(14.5F, 600, "Segoe UI"),
-            Dibujo.TintaFuerte, 99, 125.9F, mitad, StringAlignment.Near, StringTrimming.EllipsisCharacter)
+            Dibujo.TintaFuerte, 99, 125.9F, anchoNombre, StringAlignment.Near, StringTrimming.EllipsisCharacter)
 
         Dim letra = Dibujo.Fuente(12.5F, 400, "Segoe UI")
         ' Empty while the size is unknown, so no stray separator is shown.
         Dim tam = If(_tamano = "", "", " · " & _tamano)
         ' The path always keeps at least 20 units, even when the size text is wide.
-        Dim hueco = Math.Max(20.0F, mitad - Dibujo.Medir(g, tam, letra))
+        Dim hueco = Math.Max(20.0F, anchoNombre - Dibujo.Medir(g, tam, letra))
         ' La ruta se acota al hueco: si es larga, se acorta por el centro y el tamaño va donde
         ' termina.
         Dim anchoRuta = Math.Min(Dibujo.Medir(g, _ruta, letra), hueco)
@@ -551,7 +551,7 @@ Public Class FrmInstalar
         Dim gris = Dibujo.Tinta3
         Dim fRotulo = Dibujo.Fuente(11.5F, 600, "Segoe UI")
         Dim letra = Dibujo.Fuente(19, 600, "Segoe UI")
-        Dim fecha = Dibujo.Fuente(12.5F, 400, "Segoe UI")
+        Dim letraDebajo = Dibujo.Fuente(12.5F, 400, "Segoe UI")
         Dim cols = {41.0F, 322.0F}
         Dim rot = {"VERSIÓN INSTALADA", "VERSIÓN DEL ARCHIVO"}
         Dim ver = {vInst, vArch}
@@ -561,7 +561,7 @@ Public Class FrmInstalar
             Dibujo.Espaciado(g, rot(i), fRotulo, gris, cols(i), y + 21.34F, 0.5)
             Dibujo.Poner(g, ver(i), letra, If(i = 0, Dibujo.TintaFuerte, Dibujo.AzulTinta),
                 cols(i), y + 43.45F, 209, StringAlignment.Near, StringTrimming.EllipsisCharacter)
-            Dibujo.Poner(g, debajo(i), fecha, gris, cols(i), y + 66.29F, 209,
+            Dibujo.Poner(g, debajo(i), letraDebajo, gris, cols(i), y + 66.29F, 209,
                 StringAlignment.Near, StringTrimming.EllipsisCharacter)
         Next
 
@@ -611,8 +611,8 @@ Public Class FrmInstalar
     Private Sub PintarLado(g As Graphics)
         ' The side panel runs from y 100.5 down to 18 units above the footer, like the list on the
         ' left.
-        Dim alto = _alto - AltoPie - 18
-        Dibujo.Caja(g, New RectangleF(568.5F, 100.5F, 267, alto - 101), FondoGris,
+        Dim tope = _alto - AltoPie - 18
+        Dibujo.Caja(g, New RectangleF(568.5F, 100.5F, 267, tope - 101), FondoGris,
             Dibujo.LineaFicha, 10)
         Dim x = 583.0F
         Dim y = 115.0F
@@ -657,8 +657,8 @@ Public Class FrmInstalar
         ' Measured first so the note can be aligned to the bottom of the panel.
         Dim altoN = Parrafo(g, nota, 0, 0, anchoN, 18.125F, Dibujo.Tinta3, False)
         ' The note is pinned 15 units above the panel bottom unless the legend already reaches
-        ' lower. For example, alto 663 and a note 36.25 high give 611.75.
-        Dim yN = Math.Max(y, alto - 15 - altoN)
+        ' lower. For example, tope 663 and a note 36.25 high give 611.75.
+        Dim yN = Math.Max(y, tope - 15 - altoN)
         Icono(g, Simbolo.Informacion, x, yN, 15, Dibujo.Tinta3)
         Parrafo(g, nota, x + 24, yN, anchoN, 18.125F, Dibujo.Tinta3, True)
     End Sub
@@ -855,10 +855,6 @@ Public Class FrmInstalar
         Close()
     End Sub
 
-    ''' <summary>
-    ''' A line feed, used to put each device's result on its own line in the final notice.
-    ''' </summary>
-    Private Shared ReadOnly Salto As String = Convert.ToChar(10).ToString()
 
     ' Iniciales para el icono de aplicación a partir del nombre: las mayúsculas con que empiezan
     ' las dos primeras palabras que las tengan; si no, la primera letra de las dos primeras
@@ -1030,22 +1026,22 @@ Public Class FrmInstalar
         Dim texto As String = ""
         Dim instala As Boolean = True
         Try
-            Dim m = Await Task.Run(Function() ServicioInstalacion.Instalada(equipo, apk.Paquete))
-            Dim misma = ServicioInstalacion.MismaFirma(apk, m)
-            If m Is Nothing Then
+            Dim instalada = Await Task.Run(Function() ServicioInstalacion.Instalada(equipo, apk.Paquete))
+            Dim misma = ServicioInstalacion.MismaFirma(apk, instalada)
+            If instalada Is Nothing Then
                 texto = "No la tiene · instalación nueva"
                 instala = True
-            ElseIf apk.Codigo < m.Codigo Then
-                texto = "Tiene " & Corta(m) & " · no se baja de versión"
+            ElseIf apk.Codigo < instalada.Codigo Then
+                texto = "Tiene " & Corta(instalada) & " · no se baja de versión"
                 instala = False
             ElseIf misma.HasValue AndAlso Not misma.Value Then
                 texto = "Firma distinta · no se instala"
                 instala = False
-            ElseIf apk.Codigo = m.Codigo Then
-                texto = "Tiene " & Corta(m) & " · se reinstala"
+            ElseIf apk.Codigo = instalada.Codigo Then
+                texto = "Tiene " & Corta(instalada) & " · se reinstala"
                 instala = True
             Else
-                texto = "Tiene " & Corta(m) & " · se actualiza"
+                texto = "Tiene " & Corta(instalada) & " · se actualiza"
                 instala = True
             End If
         Catch ex As Exception
@@ -1131,8 +1127,7 @@ Public Class FrmInstalar
                         ". No desconecte el cable.")
                     ' Each other device is installed on a background thread; its row then shows
                     ' the returned result.
-                    Dim texto = Await Task.Run(Function() InstalarEnOtro(otro, abrir))
-                    fila.Texto = texto
+                    fila.Texto = Await Task.Run(Function() InstalarEnOtro(otro, abrir))
                     lineas.Add(otro.Modelo & ": " & fila.Texto & ".")
                     lstOtros.Invalidate()
                 Next
@@ -1158,7 +1153,7 @@ Public Class FrmInstalar
             btnInstalar.Visible = False
             btnCancelar.Text = "Cerrar"
             ' The leading line feed starts the result list on its own line after the title.
-            MostrarAviso(TipoAviso.Verde, "Terminado.", Salto & String.Join(Salto, lineas))
+            MostrarAviso(TipoAviso.Verde, "Terminado.", vbLf & String.Join(vbLf, lineas))
         Catch ex As Exception
             Registro.Escribir(ex.ToString())
             MostrarAviso(TipoAviso.Rojo, "No se pudo instalar.", ex.Message)
@@ -1248,9 +1243,9 @@ Public Class FrmInstalar
             ' For example, five rows at scale 1.25 give (5 × 37 + 1) × 1.25 = 232.5, rounded up to
             ' 233 px. With a height of 150, the bar shows with Maximum 232 and LargeChange 150.
             Dim total = CInt(Math.Ceiling((_filas.Count * AltoFila + 1) * esc))
-            Dim haySaltos = total > Height
-            _barra.Visible = haySaltos
-            If haySaltos Then
+            Dim conBarra = total > Height
+            _barra.Visible = conBarra
+            If conBarra Then
                 Dim ancho = SystemInformation.VerticalScrollBarWidth
                 _barra.SetBounds(Width - 1 - ancho, 1, ancho, Math.Max(0, Height - 2))
                 _barra.Minimum = 0
@@ -1299,11 +1294,11 @@ Public Class FrmInstalar
                 g.TranslateTransform(0, -_barra.Value / esc)
                 ' With the bar visible, the row text ends 8 units before it; otherwise 15 units
                 ' before the right edge.
-                Dim finCasilla = If(_barra.Visible, _barra.Left / esc - 8, w - 15)
+                Dim finTexto = If(_barra.Visible, _barra.Left / esc - 8, w - 15)
                 For i = 0 To _filas.Count - 1
                     ' Rows start 1 unit down and follow each other every AltoFila. The last row
                     ' gets no divider line.
-                    PintarFila(g, _filas(i), 1 + i * AltoFila, w, finCasilla, i < _filas.Count - 1)
+                    PintarFila(g, _filas(i), 1 + i * AltoFila, w, finTexto, i < _filas.Count - 1)
                 Next
                 g.Restore(guardado)
                 Using borde As New Pen(Dibujo.LineaFicha)

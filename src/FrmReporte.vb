@@ -104,13 +104,13 @@ Public Class FrmReporte : Inherits DialogoClaro
     End Function
 
     Protected Overrides Sub Ubicar()
-        Const e = 3.0!
-        ' e widens each field by 3 on every side. For txtCliente this gives x 17, y 113.9, 200 by
+        Const forro = CampoTexto.Anillo
+        ' forro widens each field by 3 on every side. For txtCliente this gives x 17, y 113.9, 200 by
         ' 44, which matches the designer values.
-        Colocar(txtCliente, 20.0! - e, _yFila + 24.85! - e, 194.0! + e * 2, 38.0! + e * 2)
-        Colocar(txtCaso, 226.0! - e, _yFila + 24.85! - e, 194.0! + e * 2, 38.0! + e * 2)
-        Colocar(cboAplicacion, 20.0! - e, _yAplicacion + 24.85! - e, 400.0! + e * 2, 38.0! + e * 2)
-        Colocar(txtDescripcion, 20.0! - e, _yDescripcion + 24.85! - e, 400.0! + e * 2, 100.3! + e * 2)
+        Colocar(txtCliente, 20.0! - forro, _yFila + 24.85! - forro, 194.0! + forro * 2, 38.0! + forro * 2)
+        Colocar(txtCaso, 226.0! - forro, _yFila + 24.85! - forro, 194.0! + forro * 2, 38.0! + forro * 2)
+        Colocar(cboAplicacion, 20.0! - forro, _yAplicacion + 24.85! - forro, 400.0! + forro * 2, 38.0! + forro * 2)
+        Colocar(txtDescripcion, 20.0! - forro, _yDescripcion + 24.85! - forro, 400.0! + forro * 2, 100.3! + forro * 2)
         Colocar(btnGenerar, 420.0! - _anchoGenerar, AltoActual - AltoPie + 13.0!, _anchoGenerar, 38.0!)
         ' Cancel sits 10 to the left of Generar, and Generar's right edge is held at 420.
         Colocar(btnCancelar, 420.0! - _anchoGenerar - 10.0! - _anchoCancelar, AltoActual - AltoPie + 13.0!, _anchoCancelar, 38.0!)
@@ -152,7 +152,7 @@ Public Class FrmReporte : Inherits DialogoClaro
 
         ' The menu is narrowed by 2r and shown r in from the left, so it lines up with the inner
         ' edge of the field inside its widened bounds.
-        Dim r = CInt(3.0! * Escala)
+        Dim r = CInt(CampoTexto.Anillo * Escala)
         _menu.MinimumSize = New Size(cboAplicacion.Width - r * 2, 0)
         _menu.Show(cboAplicacion, New Point(r, cboAplicacion.Height - r + CInt(4.0! * Escala)))
         elegido?.Select()

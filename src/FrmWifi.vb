@@ -5,7 +5,7 @@
 Partial Public Class FrmWifi
 
     ''' <summary>
-    ''' Drawn by PintarHeader in Pintar under the dialog title.
+    ''' Drawn by PintarCabeza in Pintar under the dialog title.
     ''' </summary>
     Private Const Subtitulo As String = "Para equipos que ya se prepararon una vez con cable."
 
@@ -119,7 +119,7 @@ Partial Public Class FrmWifi
     End Function
 
     Protected Overrides Sub Ubicar()
-        Dim forro As Single = 3.0F
+        Dim forro As Single = CampoTexto.Anillo
         ' The text box is widened by 3 units on every side so its visible box lines up with the
         ' 38-high button; if AnchoDe gives 89, this yields 17, 113.9, 309 × 44, leaving an 8-unit
         ' gap before Conectar at 331.
@@ -184,8 +184,8 @@ Partial Public Class FrmWifi
     ''' stored address; an empty result or no match gives -1, which clears the mark.
     ''' </summary>
     Private Sub Marcar()
-        Dim se = ServicioWifi.Direccion(txtIp.Text)
-        lstAntes.Seleccion = If(se = "", -1, _recordados.FindIndex(Function(x) x.Direccion = se))
+        Dim direccion = ServicioWifi.Direccion(txtIp.Text)
+        lstAntes.Seleccion = If(direccion = "", -1, _recordados.FindIndex(Function(x) x.Direccion = direccion))
     End Sub
 
     Private Sub txtIp_TextChanged(sender As Object, e As EventArgs) Handles txtIp.TextChanged
@@ -450,10 +450,10 @@ Partial Public Class FrmWifi
             End Using
 
             Dim total As Integer = CInt(Math.Ceiling((_equipos.Count * Paso + 1.0F) * escala))
-            Dim hay As Boolean = total > Height
+            Dim conBarra As Boolean = total > Height
 
-            _barra.Visible = hay
-            If hay Then
+            _barra.Visible = conBarra
+            If conBarra Then
                 Dim ancho As Integer = SystemInformation.VerticalScrollBarWidth
                 _barra.SetBounds(Width - 1 - ancho, 1, ancho, Math.Max(0, Height - 2))
                 _barra.Minimum = 0
@@ -478,15 +478,15 @@ Partial Public Class FrmWifi
         Private Sub AsegurarVisible(fila As Integer)
             If fila < 0 OrElse Not _barra.Visible Then Exit Sub
             Dim escala As Single = EscalaPantalla()
-            Dim up As Integer = CInt(Math.Round((1.0F + fila * Paso) * escala))
-            Dim down As Integer = CInt(Math.Ceiling((1.0F + fila * Paso + AltoFila) * escala))
+            Dim arriba As Integer = CInt(Math.Round((1.0F + fila * Paso) * escala))
+            Dim abajo As Integer = CInt(Math.Ceiling((1.0F + fila * Paso + AltoFila) * escala))
             ' A scroll bar only reaches Maximum − LargeChange + 1 through user input, so
             ' programmatic moves are clamped to the same bound.
             Dim maxima As Integer = Math.Max(0, _barra.Maximum - _barra.LargeChange + 1)
-            If up < _barra.Value Then
-                _barra.Value = Math.Max(0, up)
-            ElseIf down > _barra.Value + Height Then
-                _barra.Value = Math.Min(maxima, down - Height)
+            If arriba < _barra.Value Then
+                _barra.Value = Math.Max(0, arriba)
+            ElseIf abajo > _barra.Value + Height Then
+                _barra.Value = Math.Min(maxima, abajo - Height)
             End If
         End Sub
 

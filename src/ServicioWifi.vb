@@ -16,13 +16,13 @@ Module ServicioWifi
 
     '''Pasa el USB de un equipo a Wifi.
     Public Function Activar(e As Equipo) As Boolean
-        ServicioAdb.Ejecutar("-s " & e.Serie & " tcpip 5555")
+        ServicioAdb.Ejecutar("-s " & e.Serie & " tcpip " & Puerto)
 
         '--- Igual que el celular, el equipo reinicia y tarda en volver a responder ---
         For Intento As Integer = 1 To 5
             Threading.Thread.Sleep(1500)
-            If Conectar(e.Ip & ":5555") Then
-                Recordar(e.Modelo, e.Ip & ":5555")
+            If Conectar(e.Ip & ":" & Puerto) Then
+                Recordar(e.Modelo, e.Ip & ":" & Puerto)
                 Return True
             End If
         Next
