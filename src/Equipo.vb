@@ -16,7 +16,7 @@ Public Class Equipo
     ''' <summary>Versión de Android.</summary>
     Public Property Android As String = ""
 
-    ''' <summary>Estado de la batería en palabras.</summary>
+    ''' <summary>La carga de la batería como texto, por ejemplo «87 %».</summary>
     Public Property Bateria As String = ""
 
     ''' <summary>Nivel de batería en porcentaje. -1 si se desconoce.</summary>
@@ -28,7 +28,7 @@ Public Class Equipo
     ''' <summary>Número de compilación del sistema.</summary>
     Public Property Compilacion As String = ""
 
-    ''' <summary>Tipo de red en uso.</summary>
+    ''' <summary>Nombre de la red Wi-Fi en uso.</summary>
     Public Property Red As String = ""
 
     ''' <summary>Dirección IP del dispositivo.</summary>

@@ -855,7 +855,6 @@ Public Class FrmInstalar
         Close()
     End Sub
 
-
     ' Iniciales para el icono de aplicación a partir del nombre: las mayúsculas con que empiezan
     ' las dos primeras palabras que las tengan; si no, la primera letra de las dos primeras
     ' palabras o, con una sola, sus dos primeras letras.

@@ -279,17 +279,17 @@ Public Class BotonBarra : Inherits Button
     ''' <summary>El ancho en píxeles de pantalla que necesita el botón en modo segmento: el
     ''' texto, los márgenes, el ícono (solo si <see cref="SinIcono"/> es False) y la cuenta.</summary>
     Public Function AnchoSegmento() As Integer
-        Using cr As Graphics = CreateGraphics()
+        Using g As Graphics = CreateGraphics()
             ' Measurement happens in the logical units set up by Dibujo.Preparar; its factor u
             ' converts the total back to screen pixels at the end.
-            Dim u = Dibujo.Preparar(cr)
+            Dim u = Dibujo.Preparar(g)
             ' The constants mirror OnPaint in segment mode: 26 for the margins, 21 for the icon
             ' and its gap, 7 before the count. Example: text 50 and count 10 with an icon give
             ' 26+50+21+7+10 = 114; at u = 1.25 that is 142.5, rounded up to 143 pixels.
-            Dim antot = 26 + Dibujo.Medir(cr, Text, Dibujo.Fuente(13, 600, "Segoe UI"))
-            If Not _sinIcono Then antot += 21
-            If _cuenta <> "" Then antot += 7 + Dibujo.Medir(cr, _cuenta, Dibujo.Fuente(12, 600, "Segoe UI"))
-            Return CInt(Math.Ceiling(antot * u))
+            Dim anchoTotal = 26 + Dibujo.Medir(g, Text, Dibujo.Fuente(13, 600, "Segoe UI"))
+            If Not _sinIcono Then anchoTotal += 21
+            If _cuenta <> "" Then anchoTotal += 7 + Dibujo.Medir(g, _cuenta, Dibujo.Fuente(12, 600, "Segoe UI"))
+            Return CInt(Math.Ceiling(anchoTotal * u))
         End Using
     End Function
 
@@ -431,7 +431,7 @@ Public Class BotonBarra : Inherits Button
 
             If conTexto Then
                 ' Cuenta sobre el costado derecho, encerrada en una pill celeste
-                Dim derecha = CSng(w - 8)
+                Dim derecha = w - 8
                 If _cuenta <> "" Then
                     ' The pill is a fixed 28 by 18 box ending 12 units from the right edge, and
                     ' the text is limited to 4 units before it. Example: w = 200 puts the pill at

@@ -42,10 +42,10 @@ Friend Module ServicioArchivos
         End Try
         ' Tipo y permisos, enlaces (solo toybox), dueño, grupo, tamaño (no en carpetas del
         ' toolbox), fecha y nombre; los enlaces traen además " -> destino".
-        Dim linea As New Text.RegularExpressions.Regex("^([-dl])\S+\s+(?:\d+\s+)?\S+\s+\S+\s+(?:(\d+)\s+)?(\d{4}-\d\d-\d\d \d\d:\d\d) (.+?)(?: -> .*)?$")
+        Dim formato As New Text.RegularExpressions.Regex("^([-dl])\S+\s+(?:\d+\s+)?\S+\s+\S+\s+(?:(\d+)\s+)?(\d{4}-\d\d-\d\d \d\d:\d\d) (.+?)(?: -> .*)?$")
         Dim cultura = Globalization.CultureInfo.InvariantCulture
         Dim todas As New List(Of ArchivoEquipo)
-        For Each m As Text.RegularExpressions.Match In salida.Split({vbLf}, StringSplitOptions.None).Select(Function(l) linea.Match(l.TrimEnd(ChrW(13))))
+        For Each m As Text.RegularExpressions.Match In salida.Split({vbLf}, StringSplitOptions.None).Select(Function(l) formato.Match(l.TrimEnd(ChrW(13))))
             If Not m.Success OrElse m.Groups(4).Value = "." OrElse m.Groups(4).Value = ".." Then Continue For
             todas.Add(New ArchivoEquipo With {.Nombre = m.Groups(4).Value, .EsCarpeta = (m.Groups(1).Value = "d"),
                 .Bytes = If(m.Groups(2).Success, Long.Parse(m.Groups(2).Value, cultura), 0),

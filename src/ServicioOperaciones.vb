@@ -54,7 +54,7 @@ Friend Module ServicioOperaciones
     Private Sub Cambiar(e As Equipo, comando As String, anotacion As String)
         ' The marker is echoed only if the command succeeds, and 2>&1 puts its error text into the
         ' same output for the exception.
-        Dim salida = Ejecutar(e, comando & " 2>&1 && echo SELBENOR_OK")
+        Dim salida = Ejecutar(e, comando & " 2>&1 && echo " & Correcto)
         If Not salida.Contains(Correcto) Then _
             Throw New IO.IOException("El equipo no permitió el cambio: " & salida.Trim())
         ' The change is logged only after the marker is seen.

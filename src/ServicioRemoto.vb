@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Runtime.CompilerServices
 Imports System.Text
 Imports System.Web.Script.Serialization
 Imports System.Windows.Forms
@@ -78,8 +77,7 @@ Public Module ServicioRemoto
     ''' </summary>
     Private Const ArchivoEstado As String = "remoto.txt"
     ''' <summary>
-    ''' AjustarRitmo multiplies this by 1000, giving 5000 ms, the same value that Iniciar and
-    ''' Activar set directly as a literal.
+    ''' Iniciar, Activar and AjustarRitmo multiply this by 1000, giving 5000 ms.
     ''' </summary>
     Private Const SegundosPendiente As Integer = 5
     ''' <summary>
@@ -158,18 +156,18 @@ Public Module ServicioRemoto
 
     Private Sub Guardar(ByVal datos As EstadoRemoto)
         Try
-            Dim datos_remotos As New List(Of String)()
+            Dim lineas As New List(Of String)()
             ' Writes every public instance property, so the file format follows EstadoRemoto's
             ' members and Leer reads back exactly these names. A Nothing value is written as empty
             ' text.
             For Each prop In GetType(EstadoRemoto).GetProperties(
                 Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public)
-                datos_remotos.Add(prop.Name & "=" &
+                lineas.Add(prop.Name & "=" &
                     Convert.ToString(prop.GetValue(datos)))
             Next
             ' Rewrites the whole file. A failure is only logged, so callers are not told, and
             ' memory and disk can then differ.
-            IO.File.WriteAllLines(Ruta, datos_remotos.ToArray(), Encoding.UTF8)
+            IO.File.WriteAllLines(Ruta, lineas.ToArray(), Encoding.UTF8)
         Catch ex As Exception
             Registro.Escribir("No se pudo guardar el modo remoto: " & ex.Message)
         End Try
@@ -393,7 +391,7 @@ Public Module ServicioRemoto
         ' A second call returns here without creating a second timer or attaching a second
         ' handler.
         If _timer IsNot Nothing Then Return
-        _timer = New Timer() With {.Interval = 5000}
+        _timer = New Timer() With {.Interval = SegundosPendiente * 1000}
         ' A Windows Forms timer, so each tick runs Latido on the UI thread.
         AddHandler _timer.Tick, AddressOf Latido
         If Actual.Activo Then
@@ -414,7 +412,7 @@ Public Module ServicioRemoto
             _aviso = ""
             ' El ciclo corto mientras no se sabe si esta PC está aprobada.
             If _timer IsNot Nothing Then
-                _timer.Interval = 5000
+                _timer.Interval = SegundosPendiente * 1000
                 _timer.Start()
             End If
             ' Latido ignores its sender, so passing a Nothing timer works. Because Latido is Async
@@ -795,9 +793,8 @@ Public Module ServicioRemoto
 
         ' A bare host gains https from BaseDe, so "localhost:8080" passes as https. Plain http
         ' must be typed explicitly.
-        Dim direccion As String = BaseDe(dir)
         Dim enlace As Uri = Nothing
-        If Not Uri.TryCreate(direccion, UriKind.Absolute, enlace) Then
+        If Not Uri.TryCreate(BaseDe(dir), UriKind.Absolute, enlace) Then
             Return "La dirección no es válida."
         End If
         If enlace.Scheme = Uri.UriSchemeHttps Then Return ""

@@ -20,7 +20,7 @@ Module ServicioReporte
         Directory.CreateDirectory(dir)
 
         Try
-            Dim s = "-s " & e.Serie & " "
+            Dim prefijo = "-s " & e.Serie & " "
             Dim errores = Path.Combine(dir, "registro-errores.txt")
             Dim completo = Path.Combine(dir, "registro-completo.txt")
 
@@ -30,11 +30,11 @@ Module ServicioReporte
                 ServicioArchivosRemoto.TraerRegistro(e, True, errores)
                 ServicioArchivosRemoto.TraerRegistro(e, False, completo)
             Else
-                ServicioAdb.GuardarSalida(s & "exec-out screencap -p", Path.Combine(dir, "pantalla.png"))
-                ServicioAdb.GuardarSalida(s & "logcat -b crash -d -v time", errores)
+                ServicioAdb.GuardarSalida(prefijo & "exec-out screencap -p", Path.Combine(dir, "pantalla.png"))
+                ServicioAdb.GuardarSalida(prefijo & "logcat -b crash -d -v time", errores)
                 ' -d makes logcat dump and exit instead of streaming; the full log is capped by -t
                 ' at its last 5000 lines.
-                ServicioAdb.GuardarSalida(s & "logcat -d -v time -t 5000", completo)
+                ServicioAdb.GuardarSalida(prefijo & "logcat -d -v time -t 5000", completo)
             End If
 
             '--- Solo las lineas que mencionan la app ---
