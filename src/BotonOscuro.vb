@@ -212,11 +212,10 @@ Public Class BotonOscuro
         Dim t = MedirTexto(g, esc)
         ' El enlace de texto no lleva icono: se mide lo escrito, nada más.
         If _estilo = EstiloOscuro.Enlace Then Return t + 8
-        Dim i = TamanoIcono()
         ' Separation and text count only when there is text to show: Herramienta with SoloIcono is
         ' 10 + 17 + 12 = 39 units wide; Grupo with 50 units of text is 13 + 16 + 8 + 50 + 12 = 99.
         Dim s = If(_soloIcono OrElse Text = "", 0.0F, Separacion() + t)
-        Return MargenIzquierdo() + i + s + MargenDerecho()
+        Return MargenIzquierdo() + TamanoIcono() + s + MargenDerecho()
     End Function
 
     Protected Overrides Sub OnMouseEnter(ByVal e As EventArgs)

@@ -120,13 +120,13 @@ Public Class CajaTexto
         ' OnHandleCreated runs it later.
         If Not IsHandleCreated Then Return
         Using g = CreateGraphics()
-            Dim f = Colores.Escala(g)
-            _caja.Font = Dibujo.Fuente(13.5F * f, 400, "Segoe UI")
+            Dim esc = Colores.Escala(g)
+            _caja.Font = Dibujo.Fuente(13.5F * esc, 400, "Segoe UI")
             ' At factor 1.5 on a 300-pixel-wide control: Left = CInt(19.5) = 20 and Width = 300 −
             ' 39 = 261; Max(8, …) keeps a minimum width when the control is narrower than the side
             ' padding.
-            _caja.Left = CInt(13 * f)
-            _caja.Width = Math.Max(8, Width - CInt(26 * f))
+            _caja.Left = CInt(13 * esc)
+            _caja.Width = Math.Max(8, Width - CInt(26 * esc))
             ' Halving the spare height with integer division centres the box vertically in the
             ' frame.
             _caja.Top = (Height - _caja.PreferredHeight) \ 2
@@ -138,7 +138,7 @@ Public Class CajaTexto
         ' no halo is drawn.
         Dim g = e.Graphics : g.Clear(If(Parent Is Nothing, Color.White, Parent.BackColor))
         Dim esc = Dibujo.Preparar(g), w = Width / esc, h = Height / esc
-        Dim m As Single = 3
+        Dim m As Single = Colores.AltoHalo
         Dim caja = New RectangleF(m, m, w - m * 2, h - m * 2)
         ' Con el foco la recuadra un halo azul claro y el borde se vuelve azul.
         If _conFoco Then Dibujo.Caja(g, New RectangleF(caja.X - m, caja.Y - m, caja.Width + m * 2, caja.Height + m * 2), Colores.AzulClaro, Colores.AzulClaro, 8)

@@ -18,7 +18,7 @@ Public Class CampoTexto
 
     Private Declare Function SendMessage Lib "user32.dll" (
         ventana As IntPtr, mensaje As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
-    Private Declare Function EnviarFormato Lib "user32.dll" Alias "SendMessageW" (
+    Private Declare Function SendMessage Lib "user32.dll" Alias "SendMessageW" (
         ventana As IntPtr, mensaje As Integer, wParam As IntPtr, ByRef formato As PARAFORMAT2) As IntPtr
 
     ''' <summary>
@@ -118,7 +118,7 @@ Public Class CampoTexto
             pf.cbSize = Runtime.InteropServices.Marshal.SizeOf(pf)
             ' Without user32 (Mono) the call throws, and the box keeps its line spacing.
             Try
-                EnviarFormato(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+                SendMessage(Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
             Catch ex As Exception
             End Try
             Me.Select(pos, r)
@@ -393,7 +393,7 @@ Public Class CampoTexto
             ' The ring is a translucent 3-unit stroke centered 1.5 units in, so it fills the outer
             ' 3 units that the frame at 3.5 leaves free.
             Using marco = Dibujo.Redondeado(New RectangleF(1.5!, 1.5!, w - 3, h - 3), 9.5!)
-                Using n = New Pen(Color.FromArgb(38, Dibujo.Azul), 3)
+                Using n = New Pen(Color.FromArgb(38, Dibujo.Azul), Anillo)
                     g.DrawPath(n, marco)
                 End Using
             End Using
@@ -519,18 +519,18 @@ Public Class Casilla
         Dim g = e.Graphics
         g.Clear(_fondo)
         Dim esc = Dibujo.Preparar(g)
-        ' alto is half the height in 96-dpi units: the vertical center that the square, the check
+        ' centro is half the height in 96-dpi units: the vertical center that the square, the check
         ' and the text all line up on.
-        Dim alto As Single = Height / esc / 2.0!
-        ' The square runs from alto - 8.2 to alto + 8.2, so it is centered on alto; the 0.8 offset
+        Dim centro As Single = Height / esc / 2.0!
+        ' The square runs from centro - 8.2 to centro + 8.2, so it is centered on centro; the 0.8 offset
         ' keeps the 1.6-unit border inside the left edge.
-        Dim cuadro As New RectangleF(0.8!, alto - 9 + 0.8!, 16.4!, 16.4!)
+        Dim cuadro As New RectangleF(0.8!, centro - 9 + 0.8!, 16.4!, 16.4!)
         Dim relleno, trazo As Color
         If Not Enabled Then
             ' When disabled, a checked box is solid gray with a border of the same color, and an
             ' unchecked one is pale with a gray border.
             relleno = If(Checked, Color.FromArgb(165, 175, 181), Color.FromArgb(238, 241, 243))
-            trazo = If(Checked, relleno, Color.FromArgb(207, 216, 222))
+            trazo = If(Checked, relleno, Dibujo.BordeBoton)
         ElseIf Checked Then
             'lo prendido se queda fuerte, para que se vea que se marcó la cajita.
             relleno = If(_encima, Dibujo.AzulTinta, Dibujo.Azul)
@@ -550,9 +550,9 @@ Public Class Casilla
         If Focused AndAlso ShowFocusCues Then
             ' The ring is 20 by 21 units and starts one unit left of the square, so it surrounds
             ' the 16.4-unit box with a small gap.
-            Using marco = Dibujo.Redondeado(New RectangleF(-1, alto - 10.5!, 20, 21), 5)
-                Using ojo = New Pen(Color.FromArgb(110, Dibujo.Azul), 1.5!)
-                    g.DrawPath(ojo, marco)
+            Using marco = Dibujo.Redondeado(New RectangleF(-1, centro - 10.5!, 20, 21), 5)
+                Using pluma = New Pen(Color.FromArgb(110, Dibujo.Azul), 1.5!)
+                    g.DrawPath(pluma, marco)
                 End Using
             End Using
         End If
@@ -561,14 +561,14 @@ Public Class Casilla
             ' The check is designed on a 24-unit grid and scaled by 13/24, so the pen is 3 *
             ' 13/24, about 1.63 units wide.
             Dim esp = 13 / 24.0!
-            Dim x! = 2.5!, y! = alto - 6.5!
+            Dim x! = 2.5!, y! = centro - 6.5!
             Using paloma = New Pen(Color.White, 3 * esp)
                 paloma.StartCap = Drawing2D.LineCap.Round
                 paloma.EndCap = Drawing2D.LineCap.Round
                 paloma.LineJoin = Drawing2D.LineJoin.Round
-                ' Example: the first point is at x = 2.5 + 20 * 13/24, about 13.33, and y = alto -
-                ' 3.25; the stroke runs down-left to the corner near alto + 2.71 and back up to
-                ' the short end at alto.
+                ' Example: the first point is at x = 2.5 + 20 * 13/24, about 13.33, and y = centro -
+                ' 3.25; the stroke runs down-left to the corner near centro + 2.71 and back up to
+                ' the short end at centro.
                 g.DrawLines(paloma, New PointF() {New PointF(x + 20 * esp, y + 6 * esp),
                                                   New PointF(x + 9 * esp, y + 17 * esp),
                                                   New PointF(x + 4 * esp, y + 12 * esp)})
@@ -577,7 +577,7 @@ Public Class Casilla
         ' The text starts at 27 units, just past the square and its gap, and is cut with an
         ' ellipsis when it is wider than the rest of the control.
         Dibujo.Poner(g, Text, Letra, If(Enabled, Dibujo.TintaFuerte, Dibujo.Tinta3),
-                     27, alto, Width / esc - 27, StringAlignment.Near, StringTrimming.EllipsisCharacter)
+                     27, centro, Width / esc - 27, StringAlignment.Near, StringTrimming.EllipsisCharacter)
     End Sub
 
 End Class
@@ -784,12 +784,12 @@ Public Class Desplegable
         Dibujo.Poner(g, Texto, Dibujo.Fuente(13.5!, 400, "Segoe UI"), Colores.Texto,
                      cuadro.X + 10, cy, cuadro.Width - 34, StringAlignment.Near, StringTrimming.EllipsisCharacter)
         Dim flecha = cuadro.Right - 10 - 16
-        Dim ojo = cy - 8
+        Dim yFlecha = cy - 8
         ' The icon is drawn at 0,0 on a 24-unit grid; translating and then scaling by 16/24 makes
         ' it a 16-unit arrow 10 units from the right and centered in height, and Restore puts the
         ' transform back for anything drawn later.
         Dim previo = g.Save()
-        g.TranslateTransform(flecha, ojo)
+        g.TranslateTransform(flecha, yFlecha)
         g.ScaleTransform(16 / 24.0!, 16 / 24.0!)
         Dibujo.Pintar(g, Simbolo.Abajo, 0, 0, Colores.Texto2)
         g.Restore(previo)

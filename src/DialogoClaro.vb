@@ -487,7 +487,7 @@ Public Class DialogoClaro
             ' The scale is the ratio of physical to logical monitor width. Example: 1920 / 1536 =
             ' 1.25, so an area 100 logical pixels from the monitor's left starts 125 physical
             ' pixels in.
-            Dim escala = (dFisico.Monitor.Derecha - dFisico.Monitor.Izquierda) / CDbl(d.Monitor.Derecha - d.Monitor.Izquierda)
+            Dim escala = (dFisico.Monitor.Derecha - dFisico.Monitor.Izquierda) / (d.Monitor.Derecha - d.Monitor.Izquierda)
             Dim origen = New Point(dFisico.Monitor.Izquierda + CInt((limites.X - d.Monitor.Izquierda) * escala),
                                    dFisico.Monitor.Arriba + CInt((limites.Y - d.Monitor.Arriba) * escala))
             ' The physical-size copy is scaled down to the logical size with bicubic
@@ -622,26 +622,26 @@ Public Class DialogoClaro
         ' Example: a spread of 8 gives (Sqrt(257) - 1) / 2 ≈ 7.52, so a radius of 8. The radius is
         ' never below 1.
         Dim radioBlur = Math.Max(1, CInt((Math.Sqrt(4 * extension * extension + 1.0!) - 1) / 2))
-        Dim tmp(bruta.Length - 1) As Single
-        ' Each round goes horizontal into tmp, then vertical back, so after three rounds the
+        Dim intermedio(bruta.Length - 1) As Single
+        ' Each round goes horizontal into intermedio, then vertical back, so after three rounds the
         ' result is in bruta.
         For i = 1 To 3
-            Promediar(bruta, tmp, w, h, radioBlur, horizontal:=True)
-            Promediar(tmp, bruta, w, h, radioBlur, horizontal:=False)
+            Promediar(bruta, intermedio, w, h, radioBlur, horizontal:=True)
+            Promediar(intermedio, bruta, w, h, radioBlur, horizontal:=False)
         Next
 
         Dim salida As New Bitmap(w, h, PixelFormat.Format32bppArgb)
         Dim datosSalida = salida.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
-        Dim fuente(datosSalida.Stride * h - 1) As Byte
+        Dim pixelesSalida(datosSalida.Stride * h - 1) As Byte
         For y = 0 To h - 1
             For x = 0 To w - 1
                 Dim i = y * datosSalida.Stride + x * 4
                 ' Colour bytes are fixed. Alpha is coverage times 0.4, so full coverage gives 102.
-                fuente(i) = 30 : fuente(i + 1) = 20 : fuente(i + 2) = 0
-                fuente(i + 3) = CByte(Math.Min(255.0!, bruta(y * w + x) * 0.4! * 255.0!))
+                pixelesSalida(i) = 30 : pixelesSalida(i + 1) = 20 : pixelesSalida(i + 2) = 0
+                pixelesSalida(i + 3) = CByte(Math.Min(255.0!, bruta(y * w + x) * 0.4! * 255.0!))
             Next
         Next
-        Marshal.Copy(fuente, 0, datosSalida.Scan0, fuente.Length)
+        Marshal.Copy(pixelesSalida, 0, datosSalida.Scan0, pixelesSalida.Length)
         salida.UnlockBits(datosSalida)
         Return salida
     End Function

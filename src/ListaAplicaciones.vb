@@ -12,7 +12,7 @@ Public Class ListaAplicaciones
     ''' them by Escala to compare them with pixel positions.
     ''' </summary>
     Private Const FilaAlto As Single = 40
-    Private Const Cabecera As Single = 34
+    Private Const AltoCabecera As Single = 34
 
     Public Event Elegida As EventHandler
 
@@ -86,8 +86,8 @@ Public Class ListaAplicaciones
     ''' </summary>
     Private Function FilaDe(ByVal y As Integer) As Integer
         Dim esc As Single = Escala()
-        If y < Cabecera * esc Then Return -1
-        Dim fila As Integer = CInt(Math.Floor((y - Cabecera * esc) / (FilaAlto * esc)))
+        If y < AltoCabecera * esc Then Return -1
+        Dim fila As Integer = CInt(Math.Floor((y - AltoCabecera * esc) / (FilaAlto * esc)))
         If fila < 0 Then Return -1
         Dim indice As Integer = _desde + fila
         If indice >= _nombres.Count Then Return -1
@@ -133,7 +133,7 @@ Public Class ListaAplicaciones
         Dim esc As Single = Escala()
         ' Counts whole rows under the header, at least 1; at scale 1 a height of 274 gives (274 -
         ' 34) / 40 = 6. CInt rounds, so a row that only partly fits can still count.
-        Return Math.Max(1, CInt((Height / esc - Cabecera) / FilaAlto))
+        Return Math.Max(1, CInt((Height / esc - AltoCabecera) / FilaAlto))
     End Function
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
@@ -152,14 +152,14 @@ Public Class ListaAplicaciones
                 g.FillPath(pincel, trazo)
             End Using
 
-            Dim tablero As GraphicsState = g.Save()
+            Dim previo As GraphicsState = g.Save()
             g.SetClip(trazo)
 
             Using pincel As New SolidBrush(Colores.Cabecera)
-                g.FillRectangle(pincel, 1, 1, w - 2, Cabecera - 1)
+                g.FillRectangle(pincel, 1, 1, w - 2, AltoCabecera - 1)
             End Using
             Using pluma As New Pen(Colores.Linea)
-                g.DrawLine(pluma, 1, Cabecera, w - 1, Cabecera)
+                g.DrawLine(pluma, 1, AltoCabecera, w - 1, AltoCabecera)
             End Using
 
             ' Column titles sit at x = 18 and x = 334, where 334 is 18 + 292 + 24, the name column
@@ -172,7 +172,7 @@ Public Class ListaAplicaciones
             For fila As Integer = 0 To FilasVisibles() - 1
                 Dim indice As Integer = _desde + fila
                 If indice >= _nombres.Count Then Exit For
-                Dim y As Single = Cabecera + fila * FilaAlto
+                Dim y As Single = AltoCabecera + fila * FilaAlto
                 Dim rect As New RectangleF(1, y, w - 2, FilaAlto)
                 ' The selected row gets a pale-blue fill and a 3-unit blue bar on the left; the
                 ' hover fill is used only when the row is not selected.
@@ -203,7 +203,7 @@ Public Class ListaAplicaciones
 
             ' Clipping is removed before the border is drawn, so the outline shows in full over
             ' the row fills.
-            g.Restore(tablero)
+            g.Restore(previo)
             Using pluma As New Pen(Colores.Borde)
                 g.DrawPath(pluma, trazo)
             End Using

@@ -45,12 +45,12 @@ Friend Class MenuClaro
     Public Shared Sub AjustarAnchos(ByVal menu As ToolStripDropDown)
         Dim ancho As Integer = 0
         For Each opcion As ToolStripItem In menu.Items
-            Dim breve As Integer = opcion.GetPreferredSize(Size.Empty).Width
+            Dim anchoOpcion As Integer = opcion.GetPreferredSize(Size.Empty).Width
             Dim nota As String = TryCast(opcion.Tag, String)
             If Not String.IsNullOrEmpty(nota) Then
-                breve = Math.Max(breve, 44 + AnchoNota(nota) + 12)
+                anchoOpcion = Math.Max(anchoOpcion, 44 + AnchoNota(nota) + 12)
             End If
-            ancho = Math.Max(ancho, breve)
+            ancho = Math.Max(ancho, anchoOpcion)
         Next
         ' An empty menu leaves ancho at 0, and no item is resized.
         If ancho <= 0 Then Return

@@ -72,11 +72,11 @@ Friend Class VentanaDesplegable
             ElseIf i = _encima Then
                 Dibujo.Caja(g, fila, Colores.Fondo, Colores.Fondo, 5)
             End If
-            Dim trecha = If(elegida, Colores.AzulOscuro, Colores.Texto)
-            Dim fono = If(elegida, 700, 400)
+            Dim tinta = If(elegida, Colores.AzulOscuro, Colores.Texto)
+            Dim peso = If(elegida, 700, 400)
             ' Subtracting 34 from the row width keeps the text, and its ellipsis, clear of the
             ' check mark drawn next.
-            Dibujo.Poner(g, _textos(i), Dibujo.Fuente(13.5F, fono, "Segoe UI"), trecha,
+            Dibujo.Poner(g, _textos(i), Dibujo.Fuente(13.5F, peso, "Segoe UI"), tinta,
                          fila.X + 10, fila.Y + fila.Height / 2,
                          fila.Width - 34, StringAlignment.Near, StringTrimming.EllipsisCharacter)
             ' El visto del elegido, a la derecha, dentro de la fila.
