@@ -267,7 +267,7 @@ Public Class FrmAyuda
                 ' The text is measured at width 562 and line height 18.85, the same values
                 ' PintarLista uses to draw it, so the reserved height matches what is painted.
                 f.AltoTexto = Parrafo(Medidor, {Tuple.Create(f.Texto, Fuente(13, 400, "Segoe UI"))},
-                    0, 0, 562, 18.85F, Color.Black, False)
+                    0, 0, AnchoTextoFila, LineaFila, Color.Black, False)
                 y += AltoFila(f) + 1
             Next
         Next
@@ -652,32 +652,32 @@ Public Class FrmAyuda
     ''' The caller disposes the returned path.
     ''' </summary>
     Private Shared Function Mano() As GraphicsPath
-        Dim CM As New GraphicsPath()
+        Dim Contorno As New GraphicsPath()
 
-        CM.StartFigure()
-        CM.AddLine(9, 11, 9, 4.5F)
-        CM.AddArc(9, 3, 3, 3, 180, 180)
-        CM.AddLine(12, 4.5F, 12, 11)
+        Contorno.StartFigure()
+        Contorno.AddLine(9, 11, 9, 4.5F)
+        Contorno.AddArc(9, 3, 3, 3, 180, 180)
+        Contorno.AddLine(12, 4.5F, 12, 11)
 
-        CM.StartFigure()
-        CM.AddLine(12, 10, 12, 3.5F)
-        CM.AddArc(12, 2, 3, 3, 180, 180)
-        CM.AddLine(15, 3.5F, 15, 11)
+        Contorno.StartFigure()
+        Contorno.AddLine(12, 10, 12, 3.5F)
+        Contorno.AddArc(12, 2, 3, 3, 180, 180)
+        Contorno.AddLine(15, 3.5F, 15, 11)
 
-        CM.StartFigure()
-        CM.AddLine(15, 10.5F, 15, 5.5F)
-        CM.AddArc(15, 4, 3, 3, 180, 180)
-        CM.AddLine(18, 5.5F, 18, 14)
+        Contorno.StartFigure()
+        Contorno.AddLine(15, 10.5F, 15, 5.5F)
+        Contorno.AddArc(15, 4, 3, 3, 180, 180)
+        Contorno.AddLine(18, 5.5F, 18, 14)
 
-        CM.AddArc(2, 6, 16, 16, 0, 90)
-        CM.AddLine(10, 22, 9.5F, 22)
-        CM.AddArc(2.5F, 8, 14, 14, 90, 53.13F)
-        CM.AddLine(3.9F, 19.2F, 2.6F, 15.4F)
-        CM.AddArc(2.2492F, 12.7992F, 3.2016F, 3.2016F, 141.34F, 180)
-        CM.AddLine(5.1F, 13.4F, 7, 15.5F)
-        CM.AddLine(7, 15.5F, 7, 7.5F)
-        CM.AddArc(7, 6, 3, 3, 180, 180)
-        Return CM
+        Contorno.AddArc(2, 6, 16, 16, 0, 90)
+        Contorno.AddLine(10, 22, 9.5F, 22)
+        Contorno.AddArc(2.5F, 8, 14, 14, 90, 53.13F)
+        Contorno.AddLine(3.9F, 19.2F, 2.6F, 15.4F)
+        Contorno.AddArc(2.2492F, 12.7992F, 3.2016F, 3.2016F, 141.34F, 180)
+        Contorno.AddLine(5.1F, 13.4F, 7, 15.5F)
+        Contorno.AddLine(7, 15.5F, 7, 7.5F)
+        Contorno.AddArc(7, 6, 3, 3, 180, 180)
+        Return Contorno
     End Function
 
     ''' <summary>
@@ -910,23 +910,23 @@ Public Class FrmAyuda
     ''' plus the installed apps indented below, appear only for ready devices. With no devices, a
     ''' single none-detected line is written.
     ''' </summary>
-    Private Shared Function Datos_DelSoporte() As String
-        Dim D As New StringBuilder()
-        D.AppendLine("Cliente: " & Ajustes.Cliente)
-        D.AppendLine("Programa: " & Application.ProductVersion & " · " & DatosPc.NombreWindows())
+    Private Shared Function DatosDelSoporte() As String
+        Dim texto As New StringBuilder()
+        texto.AppendLine("Cliente: " & Ajustes.Cliente)
+        texto.AppendLine("Programa: " & Application.ProductVersion & " · " & DatosPc.NombreWindows())
 
         Dim Equipos = ServicioEquipos.Buscar()
-        If Equipos.Count = 0 Then D.AppendLine("Equipos: ninguno detectado")
-        For Each Equipo In Equipos
-            D.AppendLine("Equipo: " & Equipo.Modelo & " · Serie " & Equipo.Serie & " · " & Equipo.EstadoTexto &
-                         If(Equipo.Listo, " · Android " & Equipo.Android & " · Compilación " & Equipo.Compilacion & " · Batería " & Equipo.Bateria, ""))
-            If Equipo.Listo Then
-                For Each APK In ServicioEquipos.Aplicaciones(Equipo)
-                    D.AppendLine("   " & APK.ToString)
+        If Equipos.Count = 0 Then texto.AppendLine("Equipos: ninguno detectado")
+        For Each eq In Equipos
+            texto.AppendLine("Equipo: " & eq.Modelo & " · Serie " & eq.Serie & " · " & eq.EstadoTexto &
+                         If(eq.Listo, " · Android " & eq.Android & " · Compilación " & eq.Compilacion & " · Batería " & eq.Bateria, ""))
+            If eq.Listo Then
+                For Each aplicacion In ServicioEquipos.Aplicaciones(eq)
+                    texto.AppendLine("   " & aplicacion.ToString)
                 Next
             End If
         Next
-        Return D.ToString()
+        Return texto.ToString()
     End Function
 
     ''' <summary>
@@ -951,7 +951,7 @@ Public Class FrmAyuda
             Me.UseWaitCursor = True
             ' The data is gathered on a worker thread. After the Await the code is back on the UI
             ' thread, which the clipboard requires.
-            Dim Datos = Await Task.Run(Function() Datos_DelSoporte())
+            Dim Datos = Await Task.Run(Function() DatosDelSoporte())
             Clipboard.SetText(Datos)
             Mensajes.Exito(Me, "Datos copiados", "Péguelos en su mensaje.")
         Catch ex As Exception

@@ -15,7 +15,7 @@ Public Class FrmMensaje
         btnCancelar.Visible = conCancelar
         ' Escape presses the cancel button when it is shown; otherwise it presses Aceptar, whose
         ' DialogResult is OK, so Escape then closes the dialog with OK.
-        Me.CancelButton = If(conCancelar, CType(btnCancelar, IButtonControl), CType(btnAceptar, IButtonControl))
+        Me.CancelButton = If(conCancelar, btnCancelar, btnAceptar)
     End Sub
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
@@ -65,10 +65,10 @@ Public Class FrmMensaje
         ' Alerta uses amber and Correcto green; every other symbol keeps the blue circle.
         If _icono = Simbolo.Alerta Then
             fondo = Color.FromArgb(255, 241, 214)
-            tinta = Color.FromArgb(154, 91, 0)
+            tinta = Dibujo.AmbarTinta
         ElseIf _icono = Simbolo.Correcto Then
-            fondo = Color.FromArgb(227, 243, 231)
-            tinta = Color.FromArgb(27, 127, 51)
+            fondo = Dibujo.VerdeFondo
+            tinta = Dibujo.VerdeTinta
         End If
         Using fondoPincel As New SolidBrush(fondo)
             g.FillEllipse(fondoPincel, 18, 58, 42, 42)
