@@ -346,7 +346,7 @@ Partial Public Class FrmConfigurar
 	Private Sub ConstruirSecciones()
 		' The list is emptied first so it holds only the controls of the current build; the pages
 		' are then built in this order.
-		_nuevas.Clear()
+		_construidos.Clear()
 		ConstruirGeneral()
 		ConstruirEquipo()
 		ConstruirVideo()
@@ -371,7 +371,7 @@ Partial Public Class FrmConfigurar
 		' with an ellipsis within its 652 width.
 		etiquetaT.SetBounds(Em(24), Em(18), Em(600), Em(26))
 		pagina.Controls.Add(etiquetaT)
-		_nuevas.Add(etiquetaT)
+		_construidos.Add(etiquetaT)
 
 		Dim etiquetaA As New Label With {
 			.AutoSize = False,
@@ -384,7 +384,7 @@ Partial Public Class FrmConfigurar
 		}
 		etiquetaA.SetBounds(Em(24), Em(45), Em(Colores.AnchoTarjeta), Em(18))
 		pagina.Controls.Add(etiquetaA)
-		_nuevas.Add(etiquetaA)
+		_construidos.Add(etiquetaA)
 	End Sub
 
 	' Etiqueta en dos líneas (título y, debajo, ayuda pequeña) por dentro de una fila.
@@ -411,7 +411,7 @@ Partial Public Class FrmConfigurar
 		' labels to 552.
 		etiquetaT.SetBounds(Em(Colores.RellenoLateral), Em(arriba), Em(ancho), Em(altoLinea))
 		fila.Controls.Add(etiquetaT)
-		_nuevas.Add(etiquetaT)
+		_construidos.Add(etiquetaT)
 
 		If conAyuda Then
 			Dim etiquetaA As New Label With {
@@ -425,7 +425,7 @@ Partial Public Class FrmConfigurar
 			}
 			etiquetaA.SetBounds(Em(Colores.RellenoLateral), Em(30), Em(ancho), Em(17))
 			fila.Controls.Add(etiquetaA)
-			_nuevas.Add(etiquetaA)
+			_construidos.Add(etiquetaA)
 		End If
 	End Sub
 
@@ -448,7 +448,7 @@ Partial Public Class FrmConfigurar
 		' line.
 		AddHandler fila.Paint, Sub(o, e) PintarLineaFila(DirectCast(o, Panel), e, primera)
 		tarjeta.Controls.Add(fila)
-		_nuevas.Add(fila)
+		_construidos.Add(fila)
 		Return fila
 	End Function
 
@@ -471,7 +471,7 @@ Partial Public Class FrmConfigurar
 		' y 6 to 46, centred in a 52 row.
 		control.SetBounds(Em(x - Colores.AltoHalo), Em((altoFila - alto) / 2 - Colores.AltoHalo), Em(ancho + 2 * Colores.AltoHalo), Em(alto + 2 * Colores.AltoHalo))
 		fila.Controls.Add(control)
-		_nuevas.Add(control)
+		_construidos.Add(control)
 	End Sub
 
 	' El interruptor a la derecha de una fila; ensancha las etiquetas hasta
@@ -485,7 +485,7 @@ Partial Public Class FrmConfigurar
 		Next
 		interruptor.SetBounds(Em(594), Em((altoFila - 22) / 2), Em(40), Em(22))
 		fila.Controls.Add(interruptor)
-		_nuevas.Add(interruptor)
+		_construidos.Add(interruptor)
 	End Sub
 
 	' Una tarjeta de la página, debajo del título; la pinta PintarTarjeta.
@@ -497,7 +497,7 @@ Partial Public Class FrmConfigurar
 		tarjeta.SetBounds(Em(24), Em(78), Em(Colores.AnchoTarjeta), Em(Colores.AltoFila))
 		AddHandler tarjeta.Paint, Sub(o, e) PintarTarjeta(DirectCast(o, Panel), e)
 		pagina.Controls.Add(tarjeta)
-		_nuevas.Add(tarjeta)
+		_construidos.Add(tarjeta)
 		Return tarjeta
 	End Function
 
@@ -508,7 +508,7 @@ Partial Public Class FrmConfigurar
 		Dim boton As New BotonBarra With {.Text = texto, .Simbolo = cual, .Borde = True, .TabStop = False}
 		boton.SetBounds(Em(x), Em(y), Em(200), Em(36))
 		pagina.Controls.Add(boton)
-		_nuevas.Add(boton)
+		_construidos.Add(boton)
 		Return boton
 	End Function
 

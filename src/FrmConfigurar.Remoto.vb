@@ -55,7 +55,7 @@ Partial Public Class FrmConfigurar
         ' while the fields are locked.
         Me._btnCambiarServidor.SetBounds(Em(550), Em(9), Em(84), Em(34))
         Me._filaServidorRemota.Controls.Add(Me._btnCambiarServidor)
-        Me._nuevas.Add(Me._btnCambiarServidor)
+        Me._construidos.Add(Me._btnCambiarServidor)
         AddHandler Me._btnCambiarServidor.Click, Sub(o, a) CambiarServidor()
 
         Me._filaClaveRemota = NuevaFila(tarjeta, False, "Clave del cliente", "La que le entregó SELBENOR.", Colores.AltoFila)
@@ -65,7 +65,7 @@ Partial Public Class FrmConfigurar
         Me._btnCambiarClave = New BotonBarra() With {.Text = "Cambiar", .Borde = True, .SinIcono = True, .TabStop = False}
         Me._btnCambiarClave.SetBounds(Em(550), Em(9), Em(84), Em(34))
         Me._filaClaveRemota.Controls.Add(Me._btnCambiarClave)
-        Me._nuevas.Add(Me._btnCambiarClave)
+        Me._construidos.Add(Me._btnCambiarClave)
         AddHandler Me._btnCambiarClave.Click, Sub(o, a) CambiarClaveCliente()
 
         Me._filaNombreRemota = NuevaFila(tarjeta, False, "Nombre de esta PC", "Así la ve el administrador en la web.", Colores.AltoFila)
@@ -77,20 +77,20 @@ Partial Public Class FrmConfigurar
         Me._panelEstadoRemoto.SetBounds(Em(24), Em(226), Em(Colores.AnchoTarjeta), Em(AltoEstadoRemoto))
         AddHandler Me._panelEstadoRemoto.Paint, AddressOf PintarEstadoRemoto
         pag.Controls.Add(Me._panelEstadoRemoto)
-        Me._nuevas.Add(Me._panelEstadoRemoto)
+        Me._construidos.Add(Me._panelEstadoRemoto)
 
         Me._panelPasosRemoto = New Panel() With {.BackColor = Colores.Fondo}
         Me._panelPasosRemoto.SetBounds(Em(24), Em(308), Em(Colores.AnchoTarjeta), Em(AltoPasosRemoto))
         AddHandler Me._panelPasosRemoto.Paint, AddressOf PintarPasosRemoto
         pag.Controls.Add(Me._panelPasosRemoto)
-        Me._nuevas.Add(Me._panelPasosRemoto)
+        Me._construidos.Add(Me._panelPasosRemoto)
 
         Me._panelDetalleRemoto = New Panel() With {.BackColor = Colores.Fondo}
         Me._panelDetalleRemoto.SetBounds(Em(24), Em(336), Em(Colores.AnchoTarjeta), Em(Colores.AltoFila))
         AddHandler Me._panelDetalleRemoto.Paint,
             Sub(o, a) PintarTarjeta(CType(o, Panel), a)
         pag.Controls.Add(Me._panelDetalleRemoto)
-        Me._nuevas.Add(Me._panelDetalleRemoto)
+        Me._construidos.Add(Me._panelDetalleRemoto)
         ' The new panel is empty, so the next RefrescarRemoto fills it whatever the situation.
         Me._detalleArmado = ""
         ' Clips the card to rounded corners. The Region is fixed-size, so it must be rebuilt
@@ -268,7 +268,7 @@ Partial Public Class FrmConfigurar
         Me._btnConectarRemoto.SetBounds(Em(334), Em(9), Em(300), Em(34))
         AddHandler Me._btnConectarRemoto.Click, Sub(o, a) ConectarRemoto()
         fila.Controls.Add(Me._btnConectarRemoto)
-        Me._nuevas.Add(Me._btnConectarRemoto)
+        Me._construidos.Add(Me._btnConectarRemoto)
         ' A single row, so the card is 52 tall.
         AjustarAltoDetalle(Colores.AltoFila)
     End Sub
@@ -311,7 +311,7 @@ Partial Public Class FrmConfigurar
         Me._btnIngresarRemoto.SetBounds(Em(334), Em(9), Em(300), Em(34))
         AddHandler Me._btnIngresarRemoto.Click, Sub(o, a) IngresarRemoto()
         filaIngresar.Controls.Add(Me._btnIngresarRemoto)
-        Me._nuevas.Add(Me._btnIngresarRemoto)
+        Me._construidos.Add(Me._btnIngresarRemoto)
 
         ' One row each for email, password, remember and sign in gives 4 × 52 = 208. With the code
         ' row it is 5 × 52 = 260.
@@ -327,7 +327,7 @@ Partial Public Class FrmConfigurar
         techo.SetBounds(0, 0, Me._panelDetalleRemoto.Width, Em(70))
         AddHandler techo.Paint, AddressOf PintarSesionRemota
         Me._panelDetalleRemoto.Controls.Add(techo)
-        Me._nuevas.Add(techo)
+        Me._construidos.Add(techo)
 
         '   Cerrar sesión.
         Me._btnSalirRemoto = New BotonBarra() With {.Text = "Cerrar sesión",
@@ -336,7 +336,7 @@ Partial Public Class FrmConfigurar
         Me._btnSalirRemoto.SetBounds(techo.Width - Em(24) - Em(150), Em(17), Em(150), Em(36))
         AddHandler Me._btnSalirRemoto.Click, Sub(o, a) CerrarSesionRemota()
         techo.Controls.Add(Me._btnSalirRemoto)
-        Me._nuevas.Add(Me._btnSalirRemoto)
+        Me._construidos.Add(Me._btnSalirRemoto)
 
         '   El parámetro de recordar, justo bajo el techo, guarda al apretarlo.
         Dim filaRecordar = NuevaFila(Me._panelDetalleRemoto, False, "Recordar la sesión en esta PC",
@@ -354,7 +354,7 @@ Partial Public Class FrmConfigurar
         lista.SetBounds(0, Em(122), Me._panelDetalleRemoto.Width, Em(92))
         AddHandler lista.Paint, AddressOf PintarListaRemota
         Me._panelDetalleRemoto.Controls.Add(lista)
-        Me._nuevas.Add(lista)
+        Me._construidos.Add(lista)
         AjustarAltoDetalle(214)
     End Sub
 

@@ -12,7 +12,7 @@ Partial Public Class FrmConfigurar
     ''' disposes every other child. The list and the custom Guardar button are added here as they
     ''' are created.
     ''' </summary>
-    Private _nuevas As New List(Of Control)()
+    Private _construidos As New List(Of Control)()
     Private _ayudaCajas As New ToolTip()
     Private _carpeta As String = ""
 
@@ -56,16 +56,16 @@ Partial Public Class FrmConfigurar
         PonerTitulo(pagina, "Aplicaciones", _
                     "Aplicaciones del cliente que se manejan desde Soporte Móvil.")
 
-        ' A new list is made on each build and registered in _nuevas, so a later LimpiarPagina
+        ' A new list is made on each build and registered in _construidos, so a later LimpiarPagina
         ' detaches it without disposing it; the list of an earlier build is disposed here.
         If _listaApps IsNot Nothing Then
-            _nuevas.Remove(_listaApps)
+            _construidos.Remove(_listaApps)
             _listaApps.Dispose()
         End If
         _listaApps = New ListaAplicaciones()
         _listaApps.SetBounds(Em(24), Em(78), Em(Colores.AnchoTarjeta), Em(196))
         pagina.Controls.Add(_listaApps)
-        _nuevas.Add(_listaApps)
+        _construidos.Add(_listaApps)
         ' Picking an entry in the list runs MostrarAppElegida. btnRestablecer_Click calls the same
         ' method after a reset.
         AddHandler _listaApps.Elegida, _
@@ -104,18 +104,18 @@ Partial Public Class FrmConfigurar
 
 #Region "Estructura"
 
-    ' Vacía una página. Los controles que están en _nuevas se quitan sin
+    ' Vacía una página. Los controles que están en _construidos se quitan sin
     ' desecharse; el resto se desecha.
     Private Sub LimpiarPagina(ByVal pagina As Panel)
         ' ToList takes a snapshot first, because removing controls while walking the live Controls
         ' collection would change it mid-loop.
         For Each c As Control In pagina.Controls.Cast(Of Control)().ToList()
             pagina.Controls.Remove(c)
-            If Not _nuevas.Contains(c) Then c.Dispose()
+            If Not _construidos.Contains(c) Then c.Dispose()
         Next
 
-        ' Drops disposed entries so _nuevas keeps no dead references.
-        _nuevas.RemoveAll(Function(c) c.IsDisposed)
+        ' Drops disposed entries so _construidos keeps no dead references.
+        _construidos.RemoveAll(Function(c) c.IsDisposed)
     End Sub
 
     ' Acomoda la ventana: barra de título, viñetas, páginas y pie.
@@ -172,7 +172,7 @@ Partial Public Class FrmConfigurar
             AddHandler _botonGuardar.Click, _
                 Sub(o As Object, a As EventArgs) Guardar()
             pnlPie.Controls.Add(_botonGuardar)
-            _nuevas.Add(_botonGuardar)
+            _construidos.Add(_botonGuardar)
         End If
         _botonGuardar.SinIcono = True
         _botonGuardar.Centrado = True
@@ -337,7 +337,7 @@ Partial Public Class FrmConfigurar
         Close()
     End Sub
 
-#Region "Servidor, sesión remota y aplicaciones"
+#Region "Servidor y sesión remota"
 
     ' El botón junto a la dirección del servidor cambia de estado al pulsarse:
     ' "Cambiar" habilita la caja para escribir; "Probar" verifica en vivo que

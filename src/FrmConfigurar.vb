@@ -309,7 +309,7 @@ Partial Public Class FrmConfigurar
 
 #End Region
 
-#Region "Columnas y filas"
+#Region "Lienzo y tarjeta"
 
     ''' <summary>
     ''' _lienzo is the clipped card panel holding all visible controls. _fondo is the composed
@@ -324,7 +324,7 @@ Partial Public Class FrmConfigurar
 
 #End Region
 
-#Region "Pagina Video"
+#Region "Controles de las páginas"
 
     Private _cajaCarpeta As CajaTexto
     Private _btnCambiarCarpeta As BotonBarra
