@@ -323,17 +323,17 @@ Friend Module Adb
         End If
         Dim lista = If(File.Exists(desde), {desde}, Directory.GetFiles(desde, "*", SearchOption.AllDirectories))
         For Each f In lista
-            Dim a2 = If(f = desde, hasta, Path.Combine(hasta, f.Substring(desde.Length).TrimStart(Path.DirectorySeparatorChar)))
-            Directory.CreateDirectory(Path.GetDirectoryName(a2))
+            Dim copia = If(f = desde, hasta, Path.Combine(hasta, f.Substring(desde.Length).TrimStart(Path.DirectorySeparatorChar)))
+            Directory.CreateDirectory(Path.GetDirectoryName(copia))
             Dim listo = False
             Try
-                Using de = File.OpenRead(f), a3 = File.Create(a2)
-                    de.CopyTo(a3)
+                Using de = File.OpenRead(f), hacia = File.Create(copia)
+                    de.CopyTo(hacia)
                     bytes += de.Length
                 End Using
                 listo = True
             Finally
-                If Not listo AndAlso File.Exists(a2) Then File.Delete(a2)
+                If Not listo AndAlso File.Exists(copia) Then File.Delete(copia)
             End Try
             archivos += 1
         Next
