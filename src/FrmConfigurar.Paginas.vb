@@ -97,7 +97,7 @@ Partial Public Class FrmConfigurar
 
 	' La fecha en que se aprobó esta PC, leída de AprobadoEl: primero como
 	' «yyyy-MM-dd HH:mm:ss» en hora universal y, si no, en cualquier formato
-	' estándar. Lo que no se entienda se pinta texto cual.
+	' estándar. Lo que no se entienda se pinta tal cual.
 	Private Shared Function FechaDeAprobacion() As String
 		' Reads only ServicioRemoto.AprobadoEl; it needs no instance, which is why it is Shared.
 		Dim texto As String = ServicioRemoto.AprobadoEl
